@@ -1,11 +1,11 @@
 Module PicturesASP
 	Private sSort As String
 	Private bAscending As Boolean
-	Public Function PicturesPage(ByVal RequestObject, ByVal sFile As String) As String
+	Public Function PicturesPage(ByVal RequestObject As Object, ByVal sFile As String) As String
 		Return Pictures(Replace(sFile, "^", "."), RequestObject)
 		Exit Function
 	End Function
-	Public Function Pictures(ByVal sFile As String, ByVal oRequest) As String
+	Public Function Pictures(ByVal sFile As String, ByVal oRequest As Object) As String
 		Try
 
 			Using _StringBuilder As New FastString
