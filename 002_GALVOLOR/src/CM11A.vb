@@ -191,7 +191,7 @@ Class CM11A
     ''' each only if the device is not already in that state. An empty sDC queues nothing and just
     ''' pushes the queue.
     ''' </summary>
-    Public Sub SendCM11A(ByVal sDC As String, ByVal iCommand As Byte, ByVal iRetryCommand As Byte, ByVal bNoStatusUpdate As Boolean)
+    Public Sub SendCM11A(ByVal sDC As String, ByVal iCommand As Byte, ByVal iRetryCommand As Byte, Optional ByVal bNoStatusUpdate As Boolean = False)
         Dim iStep As Integer
         Try
             iStep = 20

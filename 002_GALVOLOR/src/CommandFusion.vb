@@ -758,7 +758,7 @@ Public Class CommandFusion
     Private Sub UpdateMessage(ByVal bUnconditional As Boolean)
         'Fix 2.14.0.15
         Try
-            Dim sMessage = Replace(Join(GlobalData.gTrace, LINE_BREAK), "dalraTo | ", "")
+            Dim sMessage = Replace(Strings.Join(GlobalData.gTrace, LINE_BREAK), "dalraTo | ", "")
             If bUnconditional = True Or sMessage <> sShowingMessage Then
                 sendList.Enqueue("s" & VIEWER_SELECTED_MESSAGES & "=" & sMessage)
             End If

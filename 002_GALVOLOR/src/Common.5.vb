@@ -12,7 +12,7 @@ Partial Module Common
     ''' 2 for on and 3 for off, and the value becomes the number times 100. Any change records the
     ''' time, broadcasts over xAP and saves to the database. Errors are logged, not rethrown.
     ''' </summary>
-    Public Sub FormatHTML(ByVal iStatusIndex As Short, ByVal strValueIn As String, ByVal bStatus As Boolean)
+    Public Sub FormatHTML(ByVal iStatusIndex As Short, Optional ByVal strValueIn As String = "", Optional ByVal bStatus As Boolean = False)
 
         Dim l_Unit As String
         Dim l_Position As Integer

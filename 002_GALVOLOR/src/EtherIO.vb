@@ -552,7 +552,7 @@ Public Class EtherIO
     ' Functions to support asynchronous callbacks
     '****************************************************************
 
-    Public Sub EtherRainSend(ByVal sCommand As String, ByVal sDCIn As String, ByVal sDuration As String)
+    Public Sub EtherRainSend(ByVal sCommand As String, Optional ByVal sDCIn As String = "", Optional ByVal sDuration As String = "")
         Dim oByteQueue As ByteQueue
         Dim iStep As Integer
         Dim e As Exception

@@ -7,7 +7,6 @@ Imports System.Drawing.Printing
 Imports System.Drawing.Text
 Imports System.Drawing.Imaging
 Imports System.Drawing.Bitmap
-Imports System.Drawing.SolidBrush
 Imports System.Security.Cryptography
 #End Region
 Module Graphics

@@ -444,7 +444,7 @@ Imports System.IO
 610:
             Common.TraceMessage("Startup 240", False, False)
 620:
-            process.StartupLaunch()
+            ProcessLauncher.StartupLaunch()
 630:
             Common.TraceMessage("Startup 260", False, False)
 640:
@@ -1373,7 +1373,7 @@ Imports System.IO
 
             GlobalData.gShutdown = True
 30:
-            process.StopRoleMonitor()
+            ProcessLauncher.StopRoleMonitor()
 40:
             RTData.oCM11AClass.Shutdown_CM11A()
             RTData.oW800Class.ShutdownW800()

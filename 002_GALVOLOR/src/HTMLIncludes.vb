@@ -3,9 +3,9 @@ Imports System
 #End Region
 Module HTMLIncludes
     ' these subs replace the xlations dlls 
-    Public Function FormatCell(ByVal p1 As String, ByVal p2 As String, ByVal p3 As String, ByVal p4 As String) As String
+    Public Function FormatCell(ByVal sCell As String, ByVal sColor As String, ByVal sSpan As String, ByVal sAlign As String) As String
 
-        Return Headers.XFormatCell(p1, p2, p3, p4)
+        Return Headers.XFormatCell(sCell, sColor, sSpan, sAlign)
 
     End Function
     Public Function CustomHeader(ByVal s1 As String, ByVal s2 As String, ByVal s3 As String, ByVal s4 As String, ByVal s5 As String, ByVal s6 As String, ByVal s7 As String, ByVal s8 As String, ByVal s9 As String, ByVal s10 As String, ByVal s11 As String, ByVal oRequest As Object) As String

@@ -83,7 +83,7 @@ Class HomeseerApp
         HSEvent2(oParams)
     End Sub
 
-    Sub HSEvent2(ByVal parms() As String)
+    Sub HSEvent2(ByVal ParamArray parms() As String)
         Dim sEvent As String
 
         Try

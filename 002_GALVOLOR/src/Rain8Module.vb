@@ -430,8 +430,8 @@ Module Rain8Module
 
     End Sub
     Public Function GetIniNumber(ByVal sKey As String, _
-                                 ByVal iDefault As Short, _
-                                 ByVal sGroup As String) As Short
+                                 Optional ByVal iDefault As Short = 0, _
+                                 Optional ByVal sGroup As String = "") As Short
 
         Dim s As String
 

@@ -10,7 +10,7 @@ Public Class Rain8Net
 
     Private WithEvents Rain8FlowTimer As Timers.Timer 'This timer keeps net command transmissions synchronized because if two commands issued in rapid succession 1st command often ignored
 
-    Private WithEvents Rain8NetWinsock As TcpClient
+    Private WithEvents Rain8NetWinsock As System.Net.Sockets.TcpClient
     Private WithEvents Net_Port As SerialPort
     Private NetReceiveQueue As Queue
 
@@ -697,12 +697,12 @@ Public Class Rain8Net
                 i = 2
                 While i > 0
                     If Rain8NetWinsock Is Nothing Then
-                        Rain8NetWinsock = New TcpClient
+                        Rain8NetWinsock = New System.Net.Sockets.TcpClient
                     End If
                     ' A closed TcpClient has no Client socket and cannot be reused, so a new one
                     ' is created.
                     If Rain8NetWinsock.Client Is Nothing Then
-                        Rain8NetWinsock = New TcpClient
+                        Rain8NetWinsock = New System.Net.Sockets.TcpClient
                     End If
 
 

@@ -45,7 +45,7 @@ Friend Class Rain8UPB
     Private sRain8UPBIP As String
 
     Private WithEvents Rain8UPBSendTimer As System.Timers.Timer
-    Private WithEvents Rain8UPBWinsock As TcpClient
+    Private WithEvents Rain8UPBWinsock As System.Net.Sockets.TcpClient
 
     Private WithEvents UPBReceiveTimer As System.Timers.Timer
     Private WithEvents Rain8UPBConnectTimer As System.Timers.Timer
@@ -1812,7 +1812,7 @@ Friend Class Rain8UPB
 
             If Rain8UPBConnectTimer Is Nothing Then
                 Rain8UPBConnectTimer = New System.Timers.Timer
-                Rain8UPBWinsock = New TcpClient
+                Rain8UPBWinsock = New System.Net.Sockets.TcpClient
             End If
 
             With Rain8UPBWinsock

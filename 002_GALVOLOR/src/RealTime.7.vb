@@ -310,7 +310,7 @@ Partial Friend Class RealTime
 	
 #Region "   Advance to Next Time Slot"
 	
-	Public Sub AdvanceToNextTimeSlot(ByVal bSetFirstAvailableTime As Boolean)
+	Public Sub AdvanceToNextTimeSlot(Optional ByVal bSetFirstAvailableTime As Boolean = False)
 		
 		'   Purpose:    To advance autonomous watering to next time slot
 		

@@ -2,7 +2,7 @@ Partial Friend Class RealTime
 
 
 
-	Private Sub Safety(ByVal bConditional As Boolean)
+	Private Sub Safety(Optional ByVal bConditional As Boolean = False)
 		'called if sprinklers not turned on extenally via branelorRST, meaning not operated manually
 		Try
 			Dim iStep As Integer = 20

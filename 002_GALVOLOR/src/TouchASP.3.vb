@@ -30,7 +30,6 @@ Partial Module TouchASP
             ' three zones, "a;b;c".
             GetTimeSlots = s.Value.Substring(1)
             s.Dispose()
-            s = Nothing
         End Using
 
     End Function

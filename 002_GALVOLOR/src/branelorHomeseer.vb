@@ -873,7 +873,7 @@ GotIt:
         End Try
     End Function
     Public Function GetIniSetting(ByVal Group As String, ByVal Key As String, _
-                ByVal Default_Renamed As String, ByVal sFile As String) As String
+                Optional ByVal Default_Renamed As String = "", Optional ByVal sFile As String = "dalraTo.ini") As String
         Dim iIniFile As Short
         Dim iState As Integer
         Try

@@ -1,4 +1,4 @@
-Module process
+Module ProcessLauncher
 
     'Given a process name, return a PID
     Public Function GetPID(ByVal sProcessName As String) As Integer
