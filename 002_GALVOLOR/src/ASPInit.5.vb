@@ -2,6 +2,8 @@ Imports HomeSeerAPI
 Imports Scheduler
 
 Partial Module ASPInit
+    Private Const gINIFile As String = RTData.dalraToIniFile
+    Private Const DQ As String = GlobalData.q
 
     Public Sub SetXapUID()
         ' When rtbXapV13 is set, the UIDs use the dotted and colon form. Otherwise they use the

@@ -2,6 +2,7 @@ Imports System.IO
 Imports System.Text.Encoding
 Imports System.Text
 Module HelpASP
+   Private Const gAppName As String = GlobalData.PLUGIN_NAME
    Public Sub AddPopupHelp(ByRef fs As FastString)
       Const sSUB As String = "AddPopupHelp"
       Dim w_error As Integer

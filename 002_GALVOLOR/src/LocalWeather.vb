@@ -3,6 +3,8 @@ Imports System.Net
 Imports System.Text
 
 Module LocalWeather
+    Private Const DEV_SECTION As String = RTData.OTHERS_GROUP
+    Private Const INI_NAME As String = RTData.dalraToIniFile
     Private pResponse As String, iPID As Integer
     ''' <summary>
     ''' Starts at 0, which no day of month equals, so the first rain reading after start-up always

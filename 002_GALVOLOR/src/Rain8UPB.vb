@@ -9,6 +9,7 @@ Friend Class Rain8UPB
 
 #Region "Variables"
 
+    Private Const msAppName As String = GlobalData.PLUGIN_NAME
     Private Const UPB_STATUS_OFF As Short = 0
     Private Const UPB_STATUS_ON As Short = 1
     Private Const UPB_ACTION_STATUS As Short = -1
