@@ -147,7 +147,7 @@ Partial Module InterviewASP
                     CurrentInterviewStep = xAPInterface(sTitle, oRequest)
                 Case 43
                     LineNumber = 870
-                    CurrentInterviewStep = Database(sTitle, oRequest)
+                    CurrentInterviewStep = DatabaseSetup(sTitle, oRequest)
                 Case 44
                     LineNumber = 890
                     CurrentInterviewStep = HomeseerOptions(sTitle, oRequest)

@@ -1349,7 +1349,7 @@ Module OtherASP
         End Try
     End Sub
     ' Changes for v2.0.0.111 begin
-    Private Sub AddCalendar(ByRef fs As FastString)
+    Public Sub AddCalendar(ByRef fs As FastString)
         Dim sChecked As String
         Try
 20:         If rtiVersion = BASIC_VERSION Or rtiVersion = STANDARD_VERSION Then 'Changes for v2.0.0.39 Added error logging
