@@ -45,6 +45,36 @@ Class CM11A
     ''' </summary>
     Const X10_TIMEOUT As Short = 2000
 
+    ' Transmit states of X10Queue.State, numbered as in the error texts ("state 1" ... "state 7").
+    ' The last 0x00 leaves the command in state 7, and the 0x55 that answers it is handled under
+    ' X10_TRANSMIT_STATE_STATUS_REQUEST, so the two names are one state.
+    Const X10_TRANSMIT_STATE_IDLE As Short = 0
+    Const X10_TRANSMIT_STATE_ADDRESS_HEADER_SENT As Short = 1
+    Const X10_TRANSMIT_STATE_ADDRESS_SENT As Short = 2
+    Const X10_TRANSMIT_STATE_COMMAND_HEADER_SENT As Short = 3
+    Const X10_TRANSMIT_STATE_COMMAND_SENT As Short = 4
+    Const X10_TRANSMIT_STATE_SECOND_HEADER_SENT As Short = 5
+    Const X10_TRANSMIT_STATE_SECONDCOMMAND_SENT As Short = 6
+    Const X10_TRANSMIT_STATE_STATUS_REQUEST As Short = 7
+    Const X10_TRANSMIT_STATE_SECOND_CMD_SENT As Short = X10_TRANSMIT_STATE_STATUS_REQUEST
+    ''' <summary>
+    ''' Checksum correct, transmit; the interface answers &amp;H55.
+    ''' </summary>
+    Const X10_TRANSMIT_COMMAND_END As Byte = &H0
+    Const X10_INTERFACE_POLL As Byte = &H5A
+    Const X10_INTERFACE_CLOCK_REQUEST As Byte = &HA5
+    Const X10_RETRY_START As Short = 0
+    Const X10_RETRY_LIMIT As Short = 3
+    ''' <summary>
+    ''' The receive event of OnComm. W800 passes serial error codes in the same argument, and those
+    ''' are not processed.
+    ''' </summary>
+    Const CM11A_DATA_RECEIVED As Short = 2
+    ''' <summary>
+    ''' X10 status request, sent after a command whose reply is awaited.
+    ''' </summary>
+    Const CM11A_DUMMY_COMMAND As Byte = 15
+
     Public Sub New()
 
         ' Bit masks for the mask byte of a received message, bit 0 first.

@@ -1137,6 +1137,13 @@ Module GlobalData
     ''' </summary>
     Public gUserSensorIndex(5) As Short
     Public gUserSensorLast(5) As Integer
+
+    ''' <summary>
+    ''' Zero-based status index, as ReportTypes. The runtime factor is the last hour solar index.
+    ''' </summary>
+    Public Enum eStatusType As Short
+        RuntimeFactor = ReportTypes.SolarArchive
+    End Enum
     ''' <summary>
     ''' Entry i is 2 to the power i, the mask for bit i of a byte. gArrMask(3) is 8, so value And
     ''' gArrMask(3) is nonzero only when bit 3 is set. The eight entries cover bits 0 to 7, and

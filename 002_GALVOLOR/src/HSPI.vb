@@ -1236,7 +1236,7 @@ Imports System.IO
 175:
                     ' Only Enterprise licences are date-checked. A key of "none", or text that is
                     ' not a date, opens the registration page at once.
-                    If GlobalData.gLicensedVersion = Sprinklers.HSPI.LicensedVersion.Enterprise Then
+                    If GlobalData.gLicensedVersion = ProgramType.Enterprise Then
                         If GlobalData.sLicenseKey <> "none" Then
 
 651:

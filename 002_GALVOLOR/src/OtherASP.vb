@@ -2,6 +2,7 @@ Module OtherASP
     ' Changes for v2.2.0.20 begin
     Dim iBackupCount As Int16
     ' Changes for v2.2.0.20 end
+    Private Const PROFESSIONAL_VERSION As Short = ProgramType.Professional
     Public Function OthersPage(ByVal RequestObject) As String
         Try
 40:         OthersPage = OthersASP(RequestObject)

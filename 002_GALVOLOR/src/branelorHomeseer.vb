@@ -27,6 +27,14 @@ Class branelorHomeseer
 
     Private Const INI_READ As Boolean = False
     Private Const INI_WRITE As Boolean = True
+    ' Inside this class DeviceStatus is the function below, so the enum is named in full.
+    Private Const Sprinker_Status_ON As Short = GALVOLOR.DeviceStatus.ON_
+    Private Const Sprinker_Status_OFF As Short = GALVOLOR.DeviceStatus.OFF_
+    Private Const St_Unknown As Short = GALVOLOR.DeviceStatus.DISABLED
+    ''' <summary>
+    ''' X10 interface option 2, commands go through the host.
+    ''' </summary>
+    Private Const TOTALCONTROL_X10 As Short = RTData.rtiX10_INTERFACE_HOMESEER
     ''' <summary>
     ''' Slot 0 is preloaded with dalraTo.ini, and LastIniUbound = 0 marks it as the only
     ''' slot. With iMaxReference at -1, the first NewDevice gets 0 when no rows are loaded. Only
