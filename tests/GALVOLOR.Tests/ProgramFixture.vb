@@ -1,0 +1,86 @@
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Collections.Specialized
+
+''' <summary>
+''' Starts the controller once for the whole run, the way the tray's Launch does: a fresh data
+''' folder holding the shipped files, New HSPI, VideoAsp(folder, "-1"), RegisterCallback(tray
+''' form), InitIO(0). SQLite is the database and the web server listens on a free local port.
+''' The licence gate is left in force: tests that need the engine press the Trial button.
+''' </summary>
+Public Class ProgramFixture
+    Implements IDisposable
+
+    Public ReadOnly DataPath As String
+    Public ReadOnly Port As Integer
+    Public ReadOnly Plugin As GALVOLOR.HSPI
+    Public ReadOnly Tray As dalraTo.dalraToTraySetup
+
+    Public Sub New()
+        DataPath = Path.Combine(Path.GetTempPath(), "dalraTo-test-" & Guid.NewGuid().ToString("N"))
+        CopyTree(AppDomain.CurrentDomain.BaseDirectory, DataPath, {"Config", "HTML", "Bin"})
+        Directory.CreateDirectory(Path.Combine(DataPath, "Config"))
+        Port = FreePort()
+        File.WriteAllText(Path.Combine(DataPath, "Config", "dalraTo.ini"),
+                          "[Homeseer Devices]" & vbCrLf & "UseSQL=3" & vbCrLf & "Database=dalraTo" & vbCrLf & "ServerPort=" & Port & vbCrLf)
+        Tray = New dalraTo.dalraToTraySetup()
+        Plugin = New GALVOLOR.HSPI()
+        Plugin.VideoAsp(DataPath, "-1")
+        Plugin.RegisterCallback(Tray)
+        Plugin.InitIO(0)
+    End Sub
+
+    ''' <summary>Presses the registration page's Trial button once (the program's own trial).</summary>
+    Public Sub StartTrial()
+        If GALVOLOR.RTData.rtbTrialButtonPressed Then Exit Sub
+        Post("/registration", New NameValueCollection From {{"Trial", "1st 15 Day Trial"}})
+    End Sub
+
+    Public Function GetPage(ByVal sPath As String) As String
+        Using oClient As New WebClient()
+            Return oClient.DownloadString("http://localhost:" & Port & sPath)
+        End Using
+    End Function
+
+    Public Function Post(ByVal sPath As String, ByVal colFields As NameValueCollection) As String
+        Using oClient As New WebClient()
+            Return Text.Encoding.UTF8.GetString(oClient.UploadValues("http://localhost:" & Port & sPath, colFields))
+        End Using
+    End Function
+
+    Public Function Ini(ByVal sFile As String) As String
+        GALVOLOR.GlobalData.hs.FlushIniCache()
+        Return File.ReadAllText(Path.Combine(DataPath, "Config", sFile))
+    End Function
+
+    Private Shared Function FreePort() As Integer
+        Dim oListener As New TcpListener(IPAddress.Loopback, 0)
+        oListener.Start()
+        FreePort = CType(oListener.LocalEndpoint, IPEndPoint).Port
+        oListener.Stop()
+    End Function
+
+    Private Shared Sub CopyTree(ByVal sFrom As String, ByVal sTo As String, ByVal aFolders() As String)
+        For Each sFolder As String In aFolders
+            Dim sSource As String = Path.Combine(sFrom, sFolder)
+            If Not Directory.Exists(sSource) Then Continue For
+            For Each sFile As String In Directory.GetFiles(sSource, "*", SearchOption.AllDirectories)
+                Dim sTarget As String = Path.Combine(sTo, sFile.Substring(sFrom.TrimEnd("/"c).Length + 1))
+                Directory.CreateDirectory(Path.GetDirectoryName(sTarget))
+                File.Copy(sFile, sTarget, True)
+            Next
+        Next
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Try
+            Plugin.ShutdownIO()
+        Catch
+        End Try
+    End Sub
+End Class
+
+<CollectionDefinition("Program")>
+Public Class ProgramCollection
+    Implements ICollectionFixture(Of ProgramFixture)
+End Class
