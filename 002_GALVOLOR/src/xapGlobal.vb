@@ -253,6 +253,29 @@ Module xapASP
         Return xAP_ASP(RequestObject)
     End Function
     ''' <summary>
+    ''' The saved sort column and direction are read first, so a restart keeps the sort. A post
+    ''' is applied only when the form loaded completely, then the page is rendered.
+    ''' </summary>
+    Private Function xAP_ASP(ByVal oRequest) As String
+        Try
+            sSort = Replace(hs.GetIniSetting("Sprinklers", "XAPSortKey", "", "dalraTo_State.ini"), """", "")
+            sDirection = Replace(hs.GetIniSetting("Sprinklers", "XAPSortDirection", "", "dalraTo_State.ini"), """", "")
+
+            If hsForm(oRequest, "clientinput") <> "" Then
+                If hsForm(oRequest, "complete") = "" Then
+                    hsWritelog("dalraTo", "xAP Changes not accepted due to detection of error during load of page")
+                Else
+                    ClientRequest(oRequest)
+                End If
+            End If
+            gLastErrorNumber = ""
+            Return FormatScreen(oRequest)
+        Catch ex As Exception
+            hsWritelogEx("dalraTo", "xAP_ASP", ex.Message)
+            Return ""
+        End Try
+    End Function
+    ''' <summary>
     ''' Builds the device list page. Returns an empty string on any failure, including a sort key
     ''' that names no column.
     ''' </summary>
