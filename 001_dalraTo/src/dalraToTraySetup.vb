@@ -39,7 +39,7 @@ Public Class dalraToTraySetup
     Private obj As GALVOLOR.HSPI
 
     Public sMyPath As String = My.Application.Info.DirectoryPath
-    Private sAppPath As String = LCase(My.Application.Info.DirectoryPath) & Slash
+    Private sAppPath As String = My.Application.Info.DirectoryPath & Slash
     Private Event BalloonTipClicked As EventHandler
     Private Event BalloonTipClosed As EventHandler
     Private bRestarting As Boolean = False
