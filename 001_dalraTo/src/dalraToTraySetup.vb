@@ -330,6 +330,8 @@ Public Class dalraToTraySetup
     ' Launch html site with (possibly) command
     '*****************************************************************************************************
     Private Sub LaunchBrowser(ByVal sCommand As String)
+        ' The menus write the page after a backslash, which only a Windows browser turns into "/".
+        sCommand = Replace(sCommand, "\", "/")
         Dim p As Process() = System.Diagnostics.Process.GetProcessesByName(IE)
 
 

@@ -126,7 +126,7 @@ Public Class HttpWorker
                     iStep = 810
                     SendText(Context, FullPath(sSource2))
                 ElseIf Not rtbHSLicenseVerified Or (rtbTrialButtonPressed = False And gLicensedVersion = 3) Then
-                    If sSource2 = "tray" Then
+                    If sSource2 = Slash & "tray" Then
                         Me.SendString(Context, TCPServerModule.TrayPage(oRequest))
                     Else
                         Me.SendString(Context, RegistrationASP.RegistrationPage(oRequest))

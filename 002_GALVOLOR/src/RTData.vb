@@ -720,7 +720,7 @@ Module RTData
     Public rtsValveProtectDevice As String
     Public rtiNotifyMinutes As Short
     Public rtbSiteWaterMeterNotified As Boolean
-    Public rtiZoneUbound As Short
+    Public rtiZoneUbound As Short = -1
     Public rtbNotificationOfAreaStarting As Boolean
     Public rtbZoneToBeWatered() As Boolean
     Public rtsZoneSoilSensorID() As String

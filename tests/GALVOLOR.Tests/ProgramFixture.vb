@@ -22,7 +22,7 @@ Public Class ProgramFixture
         Directory.CreateDirectory(Path.Combine(DataPath, "Config"))
         Port = FreePort()
         File.WriteAllText(Path.Combine(DataPath, "Config", "dalraTo.ini"),
-                          "[Homeseer Devices]" & vbCrLf & "UseSQL=3" & vbCrLf & "Database=dalraTo" & vbCrLf & "ServerPort=" & Port & vbCrLf)
+                          "[Homeseer Devices]" & vbCrLf & "UseSQL=3" & vbCrLf & "Database=" & Path.Combine(DataPath, "Data", "dalraTo", "dalraTo.db") & vbCrLf & "ServerPort=" & Port & vbCrLf)
         Tray = New dalraTo.dalraToTraySetup()
         Plugin = New GALVOLOR.HSPI()
         Plugin.VideoAsp(DataPath, "-1")
