@@ -3,10 +3,12 @@ Imports System.Net.Sockets
 Imports System.Collections.Specialized
 
 ''' <summary>
-''' Starts the controller once for the whole run, the way the tray's Launch does: a fresh data
-''' folder holding the shipped files, New HSPI, VideoAsp(folder, "-1"), RegisterCallback(tray
-''' form), InitIO(0). SQLite is the database and the web server listens on a free local port.
-''' The licence gate is left in force: tests that need the engine press the Trial button.
+''' Starts the controller once for the whole run through the tray: the tray form loads (its
+''' shipped dalraToTray.ini says Launch=0) and its Launch creates HSPI and calls VideoAsp,
+''' RegisterCallback and InitIO, with a fresh data folder holding the shipped files as the
+''' tray's folder. SQLite is the database and the web server listens on a free local port. The
+''' tray's 30 s poll is stopped; tests poll through GetTrayData. The licence gate is left in
+''' force: tests that need the engine press the Trial button.
 ''' </summary>
 Public Class ProgramFixture
     Implements IDisposable
@@ -24,10 +26,11 @@ Public Class ProgramFixture
         File.WriteAllText(Path.Combine(DataPath, "Config", "dalraTo.ini"),
                           "[Homeseer Devices]" & vbCrLf & "UseSQL=3" & vbCrLf & "Database=" & Path.Combine(DataPath, "Data", "dalraTo", "dalraTo.db") & vbCrLf & "ServerPort=" & Port & vbCrLf)
         Tray = New dalraTo.dalraToTraySetup()
-        Plugin = New GALVOLOR.HSPI()
-        Plugin.VideoAsp(DataPath, "-1")
-        Plugin.RegisterCallback(Tray)
-        Plugin.InitIO(0)
+        Tray.sMyPath = DataPath
+        TrayMember("Form1_Load").Invoke(Tray, {Nothing, EventArgs.Empty})
+        CType(TrayField("_HeartbeatTimer").GetValue(Tray), Timers.Timer).Stop()
+        TrayField("sPort").SetValue(Tray, CStr(Port))
+        Plugin = CType(TrayField("obj").GetValue(Tray), GALVOLOR.HSPI)
     End Sub
 
     ''' <summary>Presses the registration page's Trial button once (the program's own trial).</summary>
@@ -51,6 +54,14 @@ Public Class ProgramFixture
     Public Function Ini(ByVal sFile As String) As String
         GALVOLOR.GlobalData.hs.FlushIniCache()
         Return File.ReadAllText(Path.Combine(DataPath, "Config", sFile))
+    End Function
+
+    Public Shared Function TrayField(ByVal sName As String) As Reflection.FieldInfo
+        Return GetType(dalraTo.dalraToTraySetup).GetField(sName, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+    End Function
+
+    Public Shared Function TrayMember(ByVal sName As String) As Reflection.MethodInfo
+        Return GetType(dalraTo.dalraToTraySetup).GetMethod(sName, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
     End Function
 
     Private Shared Function FreePort() As Integer
