@@ -86,3 +86,44 @@ Public Class TrayTests
         End Try
     End Sub
 End Class
+
+''' <summary>
+''' RESTART.exe, started as "RESTART.exe &lt;process name&gt;", waits for that process to end and then
+''' starts dalraTo.exe from its own folder again.
+''' </summary>
+Public Class RestartTests
+    <Fact>
+    Public Sub RestartWaitsForTheProcessThenStartsTheTray()
+        Dim sBin As String = AppDomain.CurrentDomain.BaseDirectory
+        Dim sFolder As String = Path.Combine(Path.GetTempPath(), "dalraTo-restart-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(Path.Combine(sFolder, "Config"))
+        For Each sFile As String In {"RESTART.exe", "dalraTo.exe", "GALVOLOR.dll", "Mono.Data.Sqlite.dll", "MySql.Data.dll"}
+            File.Copy(Path.Combine(sBin, sFile), Path.Combine(sFolder, sFile))
+        Next
+        ' the restarted tray only loads (Inhibit): its Load makes the Backup folder
+        File.WriteAllText(Path.Combine(sFolder, "Config", "dalraToTray.ini"), "Launch=1" & vbCrLf)
+        File.Copy("/bin/sleep", Path.Combine(sFolder, "waitme"))
+        Process.Start("chmod", "+x " & Path.Combine(sFolder, "waitme")).WaitForExit()
+        Dim oWaited As Process = Process.Start(Path.Combine(sFolder, "waitme"), "3")
+        Dim oRestart As Process = Process.Start("mono", Path.Combine(sFolder, "RESTART.exe") & " waitme")
+        Try
+            Threading.Thread.Sleep(1500)
+            Assert.False(Directory.Exists(Path.Combine(sFolder, "Backup")))
+            For i As Integer = 1 To 150
+                If Directory.Exists(Path.Combine(sFolder, "Backup")) Then Exit For
+                Threading.Thread.Sleep(100)
+            Next
+            Assert.True(oWaited.HasExited)
+            Assert.True(Directory.Exists(Path.Combine(sFolder, "Backup")))
+        Finally
+            For Each sPid As String In Directory.GetDirectories("/proc")
+                Try
+                    If File.ReadAllText(Path.Combine(sPid, "cmdline")).Contains(Path.Combine(sFolder, "dalraTo.exe")) Then
+                        Process.GetProcessById(CInt(Path.GetFileName(sPid))).Kill()
+                    End If
+                Catch
+                End Try
+            Next
+        End Try
+    End Sub
+End Class
