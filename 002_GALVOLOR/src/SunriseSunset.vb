@@ -2,8 +2,9 @@
 ''' Sunrise and sunset from the sun's position: mean anomaly, equation of centre, ecliptic
 ''' longitude and declination give the solar transit and the hour angle at which the sun's upper
 ''' limb touches the horizon (-0.833 degrees, refraction included). Accurate to about a minute.
-''' Longitude is positive west, as the project stores it. dTimeZone is the standard offset from
-''' UTC in hours (negative west), and bDST adds one hour.
+''' Longitude is positive west, as the project stores it. dTimeZone is the offset from UTC in
+''' hours (negative west) as the callers pass it: GetCurrentTimeBias already holds daylight saving,
+''' so bDST, which says whether it is in force, adds nothing more.
 ''' </summary>
 Public Class SunriseSunset
 
@@ -40,7 +41,7 @@ Public Class SunriseSunset
         Else
             dEvent = dTransit + dHour / 360.0
         End If
-        Return dEpoch.AddDays(dEvent).AddHours(dTimeZone + If(bDST, 1, 0))
+        Return dEpoch.AddDays(dEvent).AddHours(dTimeZone)
     End Function
 
 End Class

@@ -1,0 +1,40 @@
+''' <summary>
+''' The rules of the logging core that the pages read back: a notice is a trace line that the
+''' Messages page shows and the tray carries, a plain trace line is not; EchoText feeds the IO
+''' window.
+''' </summary>
+<Collection("Program")>
+Public Class GapsTests
+    Private ReadOnly oProgram As ProgramFixture
+
+    Public Sub New(ByVal fixture As ProgramFixture)
+        oProgram = fixture
+        oProgram.StartTrial()
+    End Sub
+
+    <Fact>
+    Public Sub MessagesPageShowsNoticesButNotPlainTrace()
+        Dim sTag As String = Guid.NewGuid().ToString("N")
+        GALVOLOR.Common.TraceMessage("notice " & sTag, True, False)
+        GALVOLOR.Common.TraceMessage("plain " & sTag)
+        Dim sPage As String = oProgram.GetPage("/messages")
+        Assert.Contains("notice " & sTag, sPage)
+        Assert.DoesNotContain("plain " & sTag, sPage)
+    End Sub
+
+    <Fact>
+    Public Sub IoWindowShowsEchoedText()
+        Dim sTag As String = Guid.NewGuid().ToString("N")
+        GALVOLOR.Common.EchoText("sent " & sTag)
+        Assert.Contains("sent " & sTag, oProgram.GetPage("/iowindow"))
+    End Sub
+
+    <Fact>
+    Public Sub SunriseComesBeforeSunsetAtTheSite()
+        ' Greenwich on the equinox: both within minutes of 06:00 and 18:00 UTC
+        Dim dRise As Date = GALVOLOR.SunriseSunset.SunriseDay(51.48, 0, 2026, 3, 20, 0, False)
+        Dim dSet As Date = GALVOLOR.SunriseSunset.SunsetDay(51.48, 0, 2026, 3, 20, 0, True)
+        Assert.InRange(dRise, #3/20/2026 5:55:00 AM#, #3/20/2026 6:10:00 AM#)
+        Assert.InRange(dSet, #3/20/2026 6:05:00 PM#, #3/20/2026 6:20:00 PM#)
+    End Sub
+End Class
