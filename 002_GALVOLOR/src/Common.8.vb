@@ -120,18 +120,23 @@ Partial Module Common
     End Function
 
     ''' <summary>
-    ''' Standalone e-mail with attachments. For now it hands each attachment on to hs.SendEmail,
-    ''' which takes one path per message; with no attachments it sends the message alone.
+    ''' Standalone e-mail: one message carrying every attachment, sent with the framework's SMTP
+    ''' client to the server, port, SSL and login that OthersIni read from dalraTo.ini.
     ''' </summary>
     Public Sub SendEmail(ByVal sTo As String, ByVal sFrom As String, ByVal sSubject As String, ByVal sBody As String, ByVal colAttachments As Collection)
         Try
-            If colAttachments Is Nothing Then
-                GlobalData.hs.SendEmail(sTo, sFrom, sSubject, sBody)
-            Else
-                For Each sFile As String In colAttachments
-                    GlobalData.hs.SendEmail(sTo, sFrom, sSubject, sBody, sFile)
-                Next
-            End If
+            Using oMessage As New System.Net.Mail.MailMessage(sFrom, sTo, sSubject, sBody)
+                If colAttachments IsNot Nothing Then
+                    For Each sFile As String In colAttachments
+                        oMessage.Attachments.Add(New System.Net.Mail.Attachment(sFile))
+                    Next
+                End If
+                Using oClient As New System.Net.Mail.SmtpClient(GlobalData.gSMTPServer, CInt(Val(GlobalData.gSMTPPort)))
+                    oClient.EnableSsl = GlobalData.gSSLRequired
+                    If GlobalData.gAuthRequired Then oClient.Credentials = New System.Net.NetworkCredential(GlobalData.gUserName, GlobalData.gPassword)
+                    oClient.Send(oMessage)
+                End Using
+            End Using
         Catch ex As Exception
             hsWritelogEx("dalraTo", "SendEmail", ex.Message)
         End Try

@@ -2298,7 +2298,9 @@ GotIt:
     Public Sub SendEmail(ByVal sTo As String, ByVal sFrom As String, ByVal sSubject As String, _
             ByVal sBody As String, Optional ByVal sAttachmentPath As String = "")
         If rtbParentIsStandAlone Then
-            'Not available in standalone mode
+            Dim colAttachments As New Collection
+            If sAttachmentPath <> "" Then colAttachments.Add(sAttachmentPath)
+            Common.SendEmail(sTo, sFrom, sSubject, sBody, colAttachments)
         Else
             If rtbDebugLog Then
                 hsWritelog("dalraTo Debug", "SendEmail via HS to " & sTo & ", From " & sFrom & _
