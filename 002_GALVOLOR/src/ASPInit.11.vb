@@ -421,6 +421,9 @@ Partial Module ASPInit
                                 'and delete from device SQL Table
                                 hs.DeleteDevice(oDev.Value.ref)
                                 DeleteDeviceFromDB(sDC)
+                                ' The host's DeleteDevice leaves this cache as it is; without the
+                                ' Remove the loop finds the same device again, for ever.
+                                oDevices.Remove(oDev.Key)
                                 bValueChanged = True
                                 Exit For
                             End If

@@ -282,8 +282,10 @@ Partial Module Common
             If HS2 Or HS3 Then
                 If Not rtbHSLicenseVerified Then
                     ' On HS2 or HS3 without a verified licence, the version is set to 2 and "" is
-                    ' returned; other hosts fall through to "No License Verified".
+                    ' returned; other hosts fall through to "No License Verified". Initialization
+                    ' ends here, so that Timer1 goes on retrying the licence check.
                     gLicensedVersion = 2
+                    rtbInitializationActive = False
                     Return ""
                 Else
                     sDriverVersion = InitHW2(Port)

@@ -310,6 +310,9 @@ Imports System.IO
                 GlobalData.gSprinklerLinks = "dalraTo" & GlobalData.Slash & "branelorSprinkler_links.htm"
 330:
                 Common.CheckLicensedVersion()
+                ' A licence starts the timers in DefineVersion; unlicensed, they are started here so
+                ' that Timer1 retries the licence check every 5 s.
+                If Not RTData.rtbHSLicenseVerified Then RTData.oRealTimeClass.InitTimers()
 340:
             End If
 
