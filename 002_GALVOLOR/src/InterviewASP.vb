@@ -16,9 +16,8 @@ Partial Module InterviewASP
         Dim content As String
         Dim level1, level2 As String
         Try
-            ' The steps below run only on the first call. Later calls return at once, so the
-            ' titles, including step 50, and the help dictionary keep whatever the first call
-            ' produced.
+            ' The steps below run only on the first call after InitHW or a version read
+            ' (RegisterCallback2) clears the dictionary. Later calls return at once.
             If (Not GlobalData.InterviewDictionary Is Nothing) Then Exit Sub
             sInterviewTitle(0) = "Load Sample Configuration"
             iApplicableVersion(0) = 0 'global - all versions
@@ -120,8 +119,7 @@ Partial Module InterviewASP
             iApplicableVersion(48) = 0 'downup to version
             iApplicableVersion(49) = 0
             sInterviewTitle(49) = "Internet Security"
-            ' The title of the final step follows rtiVersion only at the first call. A later
-            ' change to rtiVersion does not relabel step 50.
+            ' The title of the final step follows rtiVersion.
             If (rtiVersion = 0) Or (rtiVersion = 1) Then
                 sInterviewTitle(50) = "Interview Complete"
             Else
