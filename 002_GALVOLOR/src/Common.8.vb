@@ -21,11 +21,13 @@ Partial Module Common
 
     ''' <summary>
     ''' Logs without a notice: hs.Writelog (host log and xAP) and, while debugging, the debug file.
+    ''' Debug lines go to the debug file only: the xAP send logs a debug line of its own, so with
+    ''' the log sent to xAP they would call each other without end.
     ''' Every failure is swallowed, since a failing logger has nowhere to report to.
     ''' </summary>
     Public Sub hsWritelogNoBlink(ByVal sType As String, ByVal sMsg As String)
         Try
-            If GlobalData.hs IsNot Nothing Then GlobalData.hs.Writelog(sType, sMsg)
+            If GlobalData.hs IsNot Nothing AndAlso sType <> GlobalData.PLUGIN_DEBUG Then GlobalData.hs.Writelog(sType, sMsg)
             If GlobalData.Debugtso IsNot Nothing Then GlobalData.Debugtso.WriteLine(Now & " | " & sType & " | " & sMsg)
         Catch ex As Exception
         End Try
