@@ -1485,7 +1485,7 @@ Module OtherASP
         Try
 20:         If rtiVersion = BASIC_VERSION Or rtiVersion = STANDARD_VERSION Then
 30:             fs.Add("<input type='hidden' name ='UseSQL' value='" & hs.GetIniSetting("Homeseer Devices", "UseSQL", "0", "dalraTo.ini") & "'>")
-40:             fs.Add("<input type='hidden' name ='Database' value='" & hs.GetIniSetting("Homeseer Devices", "SQLSource", gDataPath & Slash & "Data" & Slash & "dalraTo" & Slash & "dalraTo.mdb", "dalraTo.ini") & "'>")
+40:             fs.Add("<input type='hidden' name ='Database' value='" & hs.GetIniSetting("Homeseer Devices", "Database", gDataPath & Slash & "Data" & Slash & "dalraTo" & Slash & "dalraTo.mdb", "dalraTo.ini") & "'>")
 41:             fs.Add("<input type='hidden' name ='SQLSource' value='" & hs.GetIniSetting("Homeseer Devices", "SQLSource", "", "dalraTo.ini") & "'>")
 42:             fs.Add("<input type='hidden' name ='SQLUsername' value='" & hs.GetIniSetting("Homeseer Devices", "SQLUsername", "", "dalraTo.ini") & "'>")
 43:             fs.Add("<input type='hidden' name ='SQLPassword' value='" & hs.GetIniSetting("Homeseer Devices", "SQLPassword", "", "dalraTo.ini") & "'>")
