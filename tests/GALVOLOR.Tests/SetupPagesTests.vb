@@ -244,11 +244,16 @@ Public Class SetupPagesTests
         Dim iVersion As Short = GALVOLOR.RTData.rtiVersion
         Dim sDatabase As String = IniValue("Homeseer Devices", "Database")
         Try
+            ' Basic and Standard carry the database settings in hidden fields that a save posts back.
+            If iVersion < 2 Then Assert.Contains("name ='Database' value='" & sDatabase & "'", oProgram.GetPage("/other"))
             Dim sPage As String = SaveMultipart("/other", "", "", Nothing, "Version", "2", "ServerPort", CStr(oProgram.Port), "UseSQL", "3",
-                                                "Database", sDatabase, "CalendarDays", "45", "StatusRefresh", "30", "HeaderHelp", "1")
+                                                "Database", sDatabase, "CalendarDays", "45", "StatusRefresh", "30", "HeaderHelp", "1",
+                                                "LoginUsername", "gardener", "LoginPassword", "Hose-42")
             Assert.Equal("2", IniValue("Homeseer Devices", "Version"))
             Assert.Equal(2, CInt(GALVOLOR.RTData.rtiVersion))
             Assert.Equal(45, CInt(GALVOLOR.GlobalData.gCalendarDays))
+            Assert.Equal("gardener", GALVOLOR.GlobalData.gLoginUserName)
+            Assert.Equal("Hose-42", GALVOLOR.GlobalData.gLoginPassword)
             Assert.Contains("name='Version' value='2' checked", sPage)
             Assert.Contains("General Status", oProgram.GetPage("/status"))
         Finally
@@ -269,6 +274,25 @@ Public Class SetupPagesTests
             Assert.Equal("Uploaded", IniValue("Homeseer Devices", "ConfigFolder"))
         Finally
             RestoreIni(dKept)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub OtherPageDownloadsUpdateFromPostedUrl()
+        ' Served by the program itself: a file whose version starts with "2." (the xunit core).
+        Dim sServed As String = Path.Combine(oProgram.DataPath, "HTML", "dalraTo", "update.jpg")
+        Dim sUpdate As String = Path.Combine(oProgram.DataPath, "~update")
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "xunit.core.dll"), sServed, True)
+        Try
+            Dim sPage As String = SaveMultipart("/other", "", "", Nothing, "restart", "http://localhost:" & oProgram.Port & "/dalraTo/update.jpg")
+            Assert.Contains("Updating and Reinitializing", sPage)
+            Assert.Equal(New FileInfo(sServed).Length, New FileInfo(sUpdate).Length)
+            Assert.True(GALVOLOR.RTData.rtbRestart)
+            Assert.Contains("Restart=True", oProgram.GetPage("/tray?Acknowledge=False"))
+        Finally
+            GALVOLOR.RTData.rtbRestart = False
+            File.Delete(sUpdate)
+            File.Delete(sServed)
         End Try
     End Sub
 
@@ -379,6 +403,9 @@ Public Class SetupPagesTests
     <Fact>
     Public Sub InterviewLoadsSampleScenario()
         Dim dKept = KeepIni()
+        ' The sample has no ServerPort: keep clear of the engine's whole-minute check of the web
+        ' server, which would move it to the default port while the sample is loaded.
+        If Now.Second >= 55 Then Threading.Thread.Sleep((62 - Now.Second) * 1000)
         Try
             Dim sPage As String = Save("/interview", "Scenario", "2")
             Assert.Contains("Zone Status", sPage)
