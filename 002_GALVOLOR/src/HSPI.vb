@@ -526,9 +526,6 @@ Imports System.IO
             ' Rebuilt now that rtiVersion holds the ini Version, which defaults to the licensed
             ' version.
             GlobalData.gDisplayVersion = MasterASP.DisplayVersion()
-            ' The interview's step titles follow rtiVersion, so they are read again on its next
-            ' visit, as after InitHW.
-            GlobalData.InterviewDictionary = Nothing
 
             Common.TraceMessage("Startup 300", False, False)
 180:

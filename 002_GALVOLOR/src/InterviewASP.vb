@@ -16,9 +16,8 @@ Partial Module InterviewASP
         Dim content As String
         Dim level1, level2 As String
         Try
-            ' The steps below run only on the first call after InitHW or a version read
-            ' (RegisterCallback2) clears the dictionary. Later calls return at once.
-            If (Not GlobalData.InterviewDictionary Is Nothing) Then Exit Sub
+            ' The titles are set on every call, so step 50 follows the current rtiVersion. The
+            ' help dictionary is parsed only on the first call.
             sInterviewTitle(0) = "Load Sample Configuration"
             iApplicableVersion(0) = 0 'global - all versions
             sInterviewTitle(1) = "Version Configuration"
@@ -126,6 +125,7 @@ Partial Module InterviewASP
                 sInterviewTitle(50) = "Rain8 EPROM"
             End If
             iApplicableVersion(50) = 0
+            If (Not GlobalData.InterviewDictionary Is Nothing) Then Exit Sub
             ' Keys match case-insensitively under the current culture. Add throws on a duplicate
             ' heading, and the Catch ends parsing, leaving the dictionary only partly filled.
             ' Because it is no longer Nothing, later calls will not parse again.
