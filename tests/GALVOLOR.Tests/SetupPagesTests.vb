@@ -79,8 +79,12 @@ Public Class SetupPagesTests
         GALVOLOR.ASPInit.ASPIniSync()
     End Sub
 
+    ''' <summary>A value as the ini file on disk holds it (what the page's flush wrote); "(none)" when absent.</summary>
     Private Function IniValue(ByVal sSection As String, ByVal sKey As String, Optional ByVal sFile As String = "dalraTo.ini") As String
-        Return GALVOLOR.GlobalData.hs.GetIniSetting(sSection, sKey, "<none>", sFile)
+        Dim sText As String = File.ReadAllText(Path.Combine(oProgram.DataPath, "Config", sFile))
+        Dim oMatch = Text.RegularExpressions.Regex.Match(sText, "^\[" & sSection & "\][^\[]*?^" & sKey & "=(.*?)\r?$",
+                                                         Text.RegularExpressions.RegexOptions.IgnoreCase Or Text.RegularExpressions.RegexOptions.Multiline Or Text.RegularExpressions.RegexOptions.Singleline)
+        Return If(oMatch.Success, oMatch.Groups(1).Value, "(none)")
     End Function
 
     ''' <summary>One Rain8Net master with unit 1 (valves R1..R8) wired to harness 0: the valves the zone pages offer.</summary>
@@ -224,7 +228,7 @@ Public Class SetupPagesTests
     Public Sub SensorPageSavesWeatherSetupAndEngineUsesIt()
         Dim dKept = KeepIni()
         Try
-            Save("/sensor", "zipCode", IniValue("Homeseer Devices", "zipcode").Replace("<none>", ""), "Latitude", "40.5", "Longitude", "-75.25",
+            Save("/sensor", "zipCode", IniValue("Homeseer Devices", "zipcode").Replace("(none)", ""), "Latitude", "40.5", "Longitude", "-75.25",
                             "ETLimit", "60", "UseETHistory", "1", "rtbMetricTemp", "1", "weathertimeout", "30")
             Assert.Equal("40.5", IniValue("Homeseer Devices", "Latitude"))
             Assert.Equal(40.5, GALVOLOR.RTData.rtnLatitude, 3)
@@ -344,7 +348,7 @@ Public Class SetupPagesTests
         Try
             ' A zip that is not five digits gets the "?????" mark without asking the lookup server.
             Dim sPage As String = oProgram.Post("/registration", New Specialized.NameValueCollection From {{"zipcode", "123"}})
-            Assert.Equal("?????", IniValue("Homeseer Devices", "ZipCode"))
+            Assert.Equal("?????", GALVOLOR.GlobalData.hs.GetIniSetting("Homeseer Devices", "ZipCode", "", "dalraTo.ini"))
             Assert.Contains("value='?????'", sPage)
         Finally
             RestoreIni(dKept)
