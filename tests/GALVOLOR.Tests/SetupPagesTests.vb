@@ -405,6 +405,22 @@ Public Class SetupPagesTests
     End Sub
 
     <Fact>
+    Public Sub InterviewStayKeepsTheStepAndExitEndsIt()
+        Dim dKept = KeepIni()
+        Try
+            Dim sPage As String = Save("/interview", "interview", "start again")
+            Assert.Equal("Load Sample Configuration", InterviewTitle(sPage))
+            sPage = Save("/interview", "interview", "Load Sample Configuration", "StayButton", "Stay")
+            Assert.Equal("Load Sample Configuration", InterviewTitle(sPage))
+            Assert.Equal("Version Configuration", InterviewTitle(InterviewAdvance(sPage)))
+            Assert.Contains("Zone Status", Save("/interview", "ExitButton", "Exit Interview"))
+            Assert.Equal("1", GALVOLOR.GlobalData.hs.GetIniSetting("Interview", "InterviewDone50", "", "dalraTo_Interview.ini"))
+        Finally
+            RestoreIni(dKept)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub InterviewLoadsSampleScenario()
         Dim dKept = KeepIni()
         ' The sample has no ServerPort: keep clear of the engine's whole-minute check of the web
