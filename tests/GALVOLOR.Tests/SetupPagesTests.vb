@@ -69,14 +69,17 @@ Public Class SetupPagesTests
         Return dKept
     End Function
 
-    ''' <summary>Writes the kept ini files back, reloads them and lets the program re-read them.</summary>
+    ''' <summary>
+    ''' Writes the kept ini files back, reloads them and re-initialises as a restored configuration
+    ''' does (InitHW2), so valve modules and drivers set up by a test are gone again.
+    ''' </summary>
     Private Sub RestoreIni(ByVal dKept As Dictionary(Of String, String))
         GALVOLOR.GlobalData.hs.FlushIniCache()
         For Each kvp As KeyValuePair(Of String, String) In dKept
             File.WriteAllText(Path.Combine(oProgram.DataPath, "Config", kvp.Key), kvp.Value)
             GALVOLOR.GlobalData.hs.ReLoadIniFile(kvp.Key)
         Next
-        GALVOLOR.ASPInit.ASPIniSync()
+        GALVOLOR.Common.InitHW2(0)
     End Sub
 
     ''' <summary>A value as the ini file on disk holds it (what the page's flush wrote); "(none)" when absent.</summary>
