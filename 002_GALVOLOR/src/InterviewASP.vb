@@ -16,10 +16,8 @@ Partial Module InterviewASP
         Dim content As String
         Dim level1, level2 As String
         Try
-            ' The steps below run only on the first call. Later calls return at once, so the
-            ' titles, including step 50, and the help dictionary keep whatever the first call
-            ' produced.
-            If (Not GlobalData.InterviewDictionary Is Nothing) Then Exit Sub
+            ' The titles are set on every call, so step 50 follows the current rtiVersion. The
+            ' help dictionary is parsed only on the first call.
             sInterviewTitle(0) = "Load Sample Configuration"
             iApplicableVersion(0) = 0 'global - all versions
             sInterviewTitle(1) = "Version Configuration"
@@ -120,14 +118,14 @@ Partial Module InterviewASP
             iApplicableVersion(48) = 0 'downup to version
             iApplicableVersion(49) = 0
             sInterviewTitle(49) = "Internet Security"
-            ' The title of the final step follows rtiVersion only at the first call. A later
-            ' change to rtiVersion does not relabel step 50.
+            ' The title of the final step follows rtiVersion.
             If (rtiVersion = 0) Or (rtiVersion = 1) Then
                 sInterviewTitle(50) = "Interview Complete"
             Else
                 sInterviewTitle(50) = "Rain8 EPROM"
             End If
             iApplicableVersion(50) = 0
+            If (Not GlobalData.InterviewDictionary Is Nothing) Then Exit Sub
             ' Keys match case-insensitively under the current culture. Add throws on a duplicate
             ' heading, and the Catch ends parsing, leaving the dictionary only partly filled.
             ' Because it is no longer Nothing, later calls will not parse again.
