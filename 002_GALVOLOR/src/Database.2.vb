@@ -366,6 +366,7 @@ Partial Module Database
                         SchemaList.Add("Sensors")
                         SchemaList.Add("Sensors~ID")
                         SchemaList.Add("Sensors~SampleDate")
+                        SchemaList.Add("Sensors~" & arrDatabaseField(0))
 
                         ' Starts at 1 because element 0 was already added as the text column
                         ' above.

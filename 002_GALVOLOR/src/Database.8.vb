@@ -142,7 +142,7 @@ Partial Module Database
 
             Using sb As New FastString
                 With sb
-                    .add("UPDATE SENSORS SET ") : .add("SampleDate=" & GlobalData.Pound & Common.StdTime(Now) & GlobalData.Pound & ",")
+                    .add("UPDATE Sensors SET ") : .add("SampleDate=" & GlobalData.Pound & Common.StdTime(Now) & GlobalData.Pound & ",")
 
                     Select Case sField
                         Case "ForecastMax"

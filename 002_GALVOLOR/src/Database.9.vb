@@ -76,7 +76,6 @@ Partial Module Database
 
             Dim sSQL As String
             sSQL = "DELETE "
-            If gSQL = eSQLType.SQLITE Then sSQL = sSQL & "SampleDate"
             ' Keeps only the last 24 hours of wind samples, measured back from the current time.
             sSQL = sSQL & " FROM Wind WHERE " & SQLDateWhereLT((DateAdd(DateInterval.Day, -1.0#, Now)))
             ExecuteCommand(sSQL)
