@@ -512,8 +512,30 @@ Partial Module Database
     End Function
 #End Region
 #Region "Database Backup"
+    ''' <summary>
+    ''' Keeps a copy of a file database (Access or SQLite) in the program's Backup folder, made
+    ''' again once the copy there is 3 or more days old. With bRename the copy it replaces is kept
+    ''' as the same name plus ".bak". The server databases (SQL Server, MySQL) are left to the
+    ''' server.
+    ''' </summary>
     Public Sub BackupDB(ByVal bRename As Boolean)
-
+        Try
+            If UseSQL Or UseMySQL Then Exit Sub
+            If Not IO.File.Exists(gTemperatureDatabase) Then Exit Sub
+            Dim sBackup As String = gDataPath & Slash & "Backup" & Slash & IO.Path.GetFileName(gTemperatureDatabase)
+            If IO.File.Exists(sBackup) Then
+                If DateDiff(DateInterval.Day, IO.File.GetLastWriteTime(sBackup), Now) < 3 Then Exit Sub
+                If bRename Then
+                    If IO.File.Exists(sBackup & ".bak") Then IO.File.Delete(sBackup & ".bak")
+                    IO.File.Move(sBackup, sBackup & ".bak")
+                End If
+            End If
+            IO.File.Copy(gTemperatureDatabase, sBackup, True)
+            ' The copy takes the source's write time; the backup's own time dates the next one.
+            IO.File.SetLastWriteTime(sBackup, Now)
+        Catch ex As Exception
+            hsWritelogEx("dalraTo", "BackupDB " & gTemperatureDatabase, ex.Message)
+        End Try
     End Sub
 #End Region
     Public Sub SetDatabaseType(ByVal s As String)
