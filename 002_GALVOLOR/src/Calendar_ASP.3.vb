@@ -9,7 +9,7 @@ Partial Module Calendar_ASP
         ' current year.
         sStartYear = GlobalData.Pound & Now.Year + Val(sChartYear) & "-01-01" & GlobalData.Pound
         If GlobalData.UseMySQL Then
-            Return "FLOOR(DateDiff(" & sStartYear & ",SampleDate)/" & sDaySpan & ")"
+            Return "FLOOR(DateDiff(SampleDate," & sStartYear & ")/" & sDaySpan & ")"
         ElseIf GlobalData.UseSQL Then
             Return "CONVERT(INT,DATEDIFF(day," & sStartYear & ",[SampleDate])/" & sDaySpan & ")"
         ElseIf GlobalData.UseSQLite Then
