@@ -131,22 +131,23 @@ Public Class DatabaseTests
                 Assert.StartsWith("21|23|", Database.GetLastForecastReading("ForecastMax"))
             End Sub)
     End Sub
-    ''' <summary>The annual wind chart (/calendar<code>67_A) numbers the weeks from 1 January on each engine.</summary>
+
+    ''' <summary>The annual wind chart (/calendar, house code, 67_A) numbers this year's weeks from 1 January on each engine.</summary>
     <Theory>
     <InlineData("3")>
     <InlineData("2")>
     Public Sub AnnualChartShowsThisWeeksWind(ByVal sUseSQL As String)
-        Dim bFlash As Boolean = GlobalData.gUseFlash
-        Try
-            GlobalData.gUseFlash = False
-            OnNewDatabase(sUseSQL,
-                Sub(sLog As String)
-                    Database.UpdateSensorReading("Wind", "1500")
+        OnNewDatabase(sUseSQL,
+            Sub(sLog As String)
+                Dim bFlash As Boolean = GlobalData.gUseFlash
+                Try
+                    GlobalData.gUseFlash = False
+                    Run("INSERT INTO Sensors (SampleDate, Wind) VALUES (@p0, @p1)", Common.StdTime(New Date(Now.Year, 6, 15)), 1500)
                     Assert.Contains("tablecellmisc'>15<", oProgram.GetPage("/calendar" & RTData.rtsHouseCode & "67_A"))
-                End Sub)
-        Finally
-            GlobalData.gUseFlash = bFlash
-        End Try
+                Finally
+                    GlobalData.gUseFlash = bFlash
+                End Try
+            End Sub)
     End Sub
 
     ''' <summary>The start's BackupDB(True) copies the SQLite file into Backup once the copy is 3 days old, keeping the old copy as .bak.</summary>
