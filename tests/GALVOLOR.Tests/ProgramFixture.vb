@@ -25,6 +25,9 @@ Public Class ProgramFixture
         Port = FreePort()
         File.WriteAllText(Path.Combine(DataPath, "Config", "dalraTo.ini"),
                           "[Homeseer Devices]" & vbCrLf & "UseSQL=3" & vbCrLf & "Database=" & Path.Combine(DataPath, "Data", "dalraTo", "dalraTo.db") & vbCrLf & "ServerPort=" & Port & vbCrLf)
+        ' The licence file lives beside GALVOLOR.dll (StartupPath): a trial key left there by an
+        ' earlier run would not match the registry of this one, so each run starts unlicensed.
+        File.Delete(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Config", "dalraTo_License.ini"))
         Tray = New dalraTo.dalraToTraySetup()
         Tray.sMyPath = DataPath
         TrayMember("Form1_Load").Invoke(Tray, {Nothing, EventArgs.Empty})
