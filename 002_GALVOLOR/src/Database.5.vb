@@ -51,7 +51,7 @@ Partial Module Database
                                     iHourTotal += IntegerNotNull(rs, "ETHour", 0)
                                 Else
                                     If iHourTotal > iMax Then iMax = iHourTotal
-                                    iHourTotal = 0
+                                    iHourTotal = IntegerNotNull(rs, "ETHour", 0)
                                     iLastHour = iHour
                                 End If
                             Loop
@@ -73,7 +73,7 @@ Partial Module Database
                                     iHourTotal += IntegerNotNull(rs, "ETHour", 0)
                                 Else
                                     If iHourTotal > iMax Then iMax = iHourTotal
-                                    iHourTotal = 0
+                                    iHourTotal = IntegerNotNull(rs, "ETHour", 0)
                                     iLastHour = iHour
                                 End If
                             Loop
@@ -93,7 +93,7 @@ Partial Module Database
                                     iHourTotal += IntegerNotNull(rs, "ETHour", 0)
                                 Else
                                     If iHourTotal > iMax Then iMax = iHourTotal
-                                    iHourTotal = 0
+                                    iHourTotal = IntegerNotNull(rs, "ETHour", 0)
                                     iLastHour = iHour
                                 End If
                             Loop
@@ -113,7 +113,7 @@ Partial Module Database
                                     iHourTotal += IntegerNotNull(rs, "ETHour", 0)
                                 Else
                                     If iHourTotal > iMax Then iMax = iHourTotal
-                                    iHourTotal = 0
+                                    iHourTotal = IntegerNotNull(rs, "ETHour", 0)
                                     iLastHour = iHour
                                 End If
                             Loop

@@ -71,8 +71,8 @@ Module LocalWeather
             If WeatherSensorObjectCollection Is Nothing Then Return False
             istep = 30
             If Not rtsWeatherHawkIP = "" Then
-                ' Runs only when the collection holds exactly 13 sensors.
-                If WeatherSensorObjectCollection.Count = 13 Then
+                ' Runs only once every sensor is in the collection, as for the CSV file.
+                If WeatherSensorObjectCollection.Count = (rtiSensorLast + 1) Then
                     istep = 40
                     sReply = GetURL("http://" & rtsWeatherHawkIP & "/" & sGetIniEvents)
                     istep = 50

@@ -634,7 +634,7 @@ Module RTData
     Public rtoXapReportingDictionary As Dictionary(Of String, xAPReport)
     Public rtoPumpDictionary As Dictionary(Of String, List(Of Short))
     Public rtoFertDictionary As Dictionary(Of String, List(Of Short))
-    Public rtoStationDictionary As Dictionary(Of String, String)
+    Public rtoStationDictionary As New Dictionary(Of String, String)(StringComparer.CurrentCultureIgnoreCase)
     Public rtoRain8NetIndexDictionary As Dictionary(Of String, Short)
 
     Public rtbReportETStatus As Boolean

@@ -692,7 +692,7 @@ Module WeatherASP
                                 Dim nwstime As Date = Now
                                 hour = nwstime.Hour
 1281:
-                                rtsWeatherData(5, 6) = WUUVData(hour)
+                                rtsWeatherData(5, 6) = WUUVData(hour + 1)
                             End If
 
 1290:
