@@ -556,11 +556,11 @@ Module AccuWeather
                             If bTempF And rtbMetricTemp Then ' F=>C
                                 xmlForeHightemp(iNode) = CStr(Math.Round(CDbl(CStr(Val(CStr(xmlForeHightemp(iNode) - 32)) / 1.8))))
                                 xmlForeLowtemp(iNode) = CStr(Math.Round(CDbl(CStr(Val(CStr(xmlForeLowtemp(iNode) - 32)) / 1.8))))
-                                xmlForeprcip(iNode) = CStr(Math.Round(xmlCurrentRain * 25.4))
+                                xmlForeprcip(iNode) = CStr(Math.Round(xmlForeprcip(iNode) * 25.4))
                             ElseIf Not bTempF And Not rtbMetricTemp Then 'C=>F
                                 xmlForeHightemp(iNode) = CStr(Math.Round(CDbl(CStr(Val(xmlForeHightemp(iNode)) * 1.8 + 32))))
                                 xmlForeLowtemp(iNode) = CStr(Math.Round(CDbl(CStr(Val(xmlForeLowtemp(iNode)) * 1.8 + 32))))
-                                xmlForeprcip(iNode) = CStr(Math.Round(xmlCurrentRain / 25.4))
+                                xmlForeprcip(iNode) = CStr(Math.Round(xmlForeprcip(iNode) / 25.4))
                             End If
                         End If
                     End If

@@ -421,7 +421,8 @@ Public Class WebServicesServer
     Private Function ZipSetup(ByVal d As Dictionary(Of String, String), ByVal sZip As String) As String
         Dim sb As New StringBuilder("<HTML>")
         Dim i As Integer = 0
-        For Each sStation As String In Value(d, "Stations").Split(","c)
+        ' SetupStations, when given, replaces Stations here (empty: the setup names no station).
+        For Each sStation As String In If(d.ContainsKey("SetupStations"), Value(d, "SetupStations"), Value(d, "Stations")).Split(","c)
             If sStation.Contains(";") Then
                 i += 1
                 sb.Append("Station" & i & "=" & sStation.Trim & "|")

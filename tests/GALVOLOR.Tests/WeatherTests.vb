@@ -13,7 +13,6 @@ Public Class WebServicesStandIn
     Public ReadOnly Server As WebServices.WebServicesServer
     Public ReadOnly WeatherFile As String = Path.Combine(Path.GetTempPath(), "dalraTo-weather-" & Guid.NewGuid().ToString("N") & ".txt")
     Private ReadOnly oWeather As New Dictionary(Of String, String)
-    Private ReadOnly oPriorProxy As IWebProxy = WebRequest.DefaultWebProxy
 
     Public Sub New()
         SetWeather("TemperatureF", "72")
@@ -28,8 +27,11 @@ Public Class WebServicesStandIn
         File.WriteAllLines(WeatherFile, oWeather.Select(Function(kv) kv.Key & "=" & kv.Value))
     End Sub
 
+    ''' <summary>
+    ''' The proxy stays on this loopback port: the program runs on after these tests with the
+    ''' weather sources they chose, and its downloads must keep failing here, not go outside.
+    ''' </summary>
     Public Sub Dispose() Implements IDisposable.Dispose
-        WebRequest.DefaultWebProxy = oPriorProxy
         Server.Stop()
         File.Delete(WeatherFile)
     End Sub
@@ -110,6 +112,15 @@ Public Class WeatherTests
     End Sub
 
     <Fact>
+    Public Sub ZipSetupWithoutStationsAsksTheStationFinder()
+        oStandIn.SetWeather("Stations", "KFND;Finder Field")
+        oStandIn.SetWeather("SetupStations", "")
+        SaveSensorPage(New NameValueCollection From {{"zipCode", "30301"}})
+        Assert.Contains("KFND=FINDER FIELD", oProgram.Ini("dalraTo.ini").ToUpper)
+        Assert.Equal("KFND", GALVOLOR.RTData.rtoStationDictionary("Finder Field"))
+    End Sub
+
+    <Fact>
     Public Sub AwsStationFeedReachesSensors()
         oStandIn.SetWeather("Stations", "KAWS;Weather Station")
         SaveSensorPage(New NameValueCollection From {{"zipCode", "20010"}})
@@ -143,6 +154,8 @@ Public Class WeatherTests
         oStandIn.SetWeather("PopPercent", "5,15,25,35,45")
         Assert.True(Polled(Sub() GALVOLOR.WeatherNWSModule.GetNWS(), Function() GALVOLOR.RTData.rtoForecastMaxSensor.Current = "70|71|72|73|74"))
         Assert.Equal("5|15|25|35|45", GALVOLOR.RTData.rtoForecastRainSensor.Current)
+        ' The forecast inhibit reads the chance of rain back from the status device.
+        Assert.Equal(25.0F, GALVOLOR.Database.ForecastedRainProbability(0, 3))
     End Sub
 
     <Fact>
@@ -156,10 +169,13 @@ Public Class WeatherTests
 
     <Fact>
     Public Sub AccuWeatherForecastReachesForecastSensors()
-        SaveSensorPage(New NameValueCollection From {{"WeatherSource", "2"}, {"strCodeArea", "20001"}, {"WeatherSensorSource9", "1"}})
+        SaveSensorPage(New NameValueCollection From {{"WeatherSource", "2"}, {"strCodeArea", "20001"}, {"WeatherSensorSource9", "1"}, {"WeatherSensorSource11", "1"}})
         ' Whole Celsius values, so the feed's metric answer converts back exactly.
         oStandIn.SetWeather("HighF", "50,59,68,77,86")
+        ' The feed's forecast rain (a quarter inch for a 100% chance, in mm) comes back as inches x 100.
+        oStandIn.SetWeather("PopPercent", "0,20,40,80,40")
         Assert.True(Polled(Sub() GALVOLOR.AccuWeather.GetWeatherACCUWEATHER(), Function() GALVOLOR.RTData.rtoForecastMaxSensor.Current = "50|59|68|77|86"))
+        Assert.Equal("0|5|10|20|10", GALVOLOR.RTData.rtoForecastRainSensor.Current)
     End Sub
 
     <Fact>
