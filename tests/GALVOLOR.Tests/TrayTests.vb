@@ -26,6 +26,9 @@ Public Class TrayTests
 
     <Fact>
     Public Sub PollShowsNextZoneAndNoticeThenAcknowledges()
+        ' no acknowledgement pending from an earlier poll
+        Field("bAcknowledge").SetValue(oProgram.Tray, False)
+        Field("bAcknowledgeLocal").SetValue(oProgram.Tray, False)
         GALVOLOR.Common.TraceMessage("Rain inhibit", True, False)
         oProgram.Tray.GetTrayData()
         Assert.StartsWith("Next: ", Icon().Text)
