@@ -1896,15 +1896,15 @@ Imports System.IO
     End Function
     Private Sub ShellExecute(ByVal i As Integer, ByVal s As String, ByVal sBroswer As String, ByVal sCommand As String, ByVal s2 As String, ByVal iFocus As Integer)
 
-        LaunchBrowser(Replace(sCommand, "\", "/"))
+        LaunchBrowser(sBroswer, Replace(sCommand, "\", "/"))
 
     End Sub
     ' ==============================================================
     ' Launch a browser to run Homeseer
     ' ==============================================================
-    Private Sub LaunchBrowser(ByVal sCommand As String)
-        ' Process.Start on a URL hands it to the shell's default handler.
-        System.Diagnostics.Process.Start(sCommand)
+    Private Sub LaunchBrowser(ByVal sBrowser As String, ByVal sCommand As String)
+        ' The URL goes to the browser the caller names (Iexplore), as the tray opens its pages.
+        System.Diagnostics.Process.Start(sBrowser, sCommand)
     End Sub
     ''' <summary>
     ''' Keys are device names upper-cased with spaces turned into underscores, so "Front Lawn" is

@@ -78,6 +78,18 @@ Public Class ProgramFixture
         Catch
         End Try
     End Sub
+
+    ''' <summary>
+    ''' As the README's start command does, puts the browser stand-in (stubs/Iexplore) on PATH, so the
+    ''' registration page that an unlicensed start opens reaches it; BROWSER=true keeps the URL opener
+    ''' it hands on to (xdg-open) from starting a real browser during the tests.
+    ''' </summary>
+    Shared Sub New()
+        Dim sBin As String = AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c)
+        Dim sIexplore As String = Path.GetFullPath(Path.Combine(sBin, "..", "..", "..", "..", "..", "stubs", "Iexplore", "bin", Path.GetFileName(Path.GetDirectoryName(sBin)), Path.GetFileName(sBin)))
+        Environment.SetEnvironmentVariable("PATH", sIexplore & Path.PathSeparator & Environment.GetEnvironmentVariable("PATH"))
+        Environment.SetEnvironmentVariable("BROWSER", "true")
+    End Sub
 End Class
 
 <CollectionDefinition("Program")>
