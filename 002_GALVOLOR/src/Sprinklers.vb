@@ -789,11 +789,14 @@ Module Sprinklers
                 If gRain8Driver(xAter) = 1 Or gRain8Driver(xAter) = 2 Then
                     iSetupXAPFieldsUsed = 220
                     gXapMode = True
+                    ' As in InitXap, driver 1 (xAP BSC) needs BSC on for the module's replies.
+                    If gRain8Driver(xAter) = 1 Then rtbXapBSC = True
                     iSetupXAPFieldsUsed = 230
                 End If
                 iSetupXAPFieldsUsed = 240
             Next
             iSetupXAPFieldsUsed = 250
+            If gRain8UPBDriver = 1 Then rtbXapBSC = True
             ' Messaging is switched on if any single feature needs it. All of them must be off for
             ' gXapMode to stay False.
             gXapMode = gXapMode Or rtbXapBSC Or rtbXapWritelog Or gXapVoice Or rtbXapWeather Or rtiBackupMode <> 0 _

@@ -87,6 +87,8 @@ Module XapAppModule
                 ' An empty or unusable configured UID falls back to the primary or secondary
                 ' default.
                 gXapUID = ValidateUID(Replace(.Read("Homeseer Devices", "UID", sDefaultUID), """", ""), sDefaultUID)
+                ' The Other page saves these three in dalraTo.ini, where SetupXAP reads them too.
+                .Load(gDataPath & Slash & "Config" & Slash & "dalraTo.ini")
 260:
                 rtbXapBSC = (Replace(.Read("Homeseer Devices", "XAPBSC", ""), """", "") = "1")
 270:

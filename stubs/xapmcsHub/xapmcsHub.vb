@@ -16,7 +16,10 @@ Module xapmcsHub
     Function Main(ByVal args() As String) As Integer
         Dim oHub As UdpClient
         Try
-            oHub = New UdpClient(New IPEndPoint(IPAddress.Loopback, 3639))
+            ' No address reuse (Mono turns it on by default), so a second hub can't bind the port too.
+            oHub = New UdpClient(AddressFamily.InterNetwork)
+            oHub.Client.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, False)
+            oHub.Client.Bind(New IPEndPoint(IPAddress.Loopback, 3639))
         Catch ex As SocketException
             Console.Error.WriteLine("xapmcsHub: 127.0.0.1:3639 is taken (" & ex.Message & "), another hub is running")
             Return 1
