@@ -1,12 +1,12 @@
 Module ProcessLauncher
 
-    'Given a process name, return a PID
+    'Given a process name, return a PID (the name is looked up without its ".exe")
     Public Function GetPID(ByVal sProcessName As String) As Integer
         Dim processList As System.Diagnostics.Process() 'Get all running process
         Dim tempProcess As System.Diagnostics.Process 'Un-Named Memory Variable used in for/each Loop
         Dim ret As Integer
         Try
-            processList = System.Diagnostics.Process.GetProcessesByName(sProcessName)
+            processList = System.Diagnostics.Process.GetProcessesByName(System.IO.Path.GetFileNameWithoutExtension(sProcessName))
             'Go through all instances of the process
             For Each tempProcess In processList
                 'If we been here then there are at least one running
@@ -146,7 +146,7 @@ Module ProcessLauncher
     ''' </summary>
     Public Sub KillProcess(sProcessName As String)
 
-        Dim processList As System.Diagnostics.Process() = System.Diagnostics.Process.GetProcessesByName(sProcessName)
+        Dim processList As System.Diagnostics.Process() = System.Diagnostics.Process.GetProcessesByName(System.IO.Path.GetFileNameWithoutExtension(sProcessName))
 
         Dim tempProcess As System.Diagnostics.Process
         For Each tempProcess In processList

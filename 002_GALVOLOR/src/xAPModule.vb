@@ -925,7 +925,7 @@ Public Sub ReadMessage(ByVal sMessage As String)
                 iProfileItem = 4180
             End If
             iProfileItem = 4190
-            If sCommand = "any" Or sCommand = sTemp Then
+            If sCommand = "any" Or sCommand = sTemp.ToLower Then
                 iProfileItem = 4200
                 If gMaster Or rtiBackupMode = 2 Then
                     iProfileItem = 4210
@@ -1278,7 +1278,7 @@ Public Sub SendXapBSC(ByVal DeviceCode As String, ByVal bEvent As Boolean)
                             iProfileItem = 170
                             oBuffer.Add(hs.DeviceString(DeviceCode))
                             iProfileItem = 180
-                            If .FunctionType <> "Relay" And .FunctionType <> "Switch" Then
+                            If .FunctionType <> "relay" And .FunctionType <> "switch" Then
                                 iProfileItem = 190
                                 oBuffer.Add(Chr(0))
                                 iProfileItem = 200
@@ -1412,7 +1412,7 @@ Private Sub BSCQuery(ByVal sTarget As String)
                             iProfileItem = 460
                             .Add(hs.DeviceString(sDeviceCode))
                             iProfileItem = 470
-                            If oRPD.FunctionType <> "Relay" And oRPD.FunctionType <> "Switch" Then
+                            If oRPD.FunctionType <> "relay" And oRPD.FunctionType <> "switch" Then
                                 iProfileItem = 480
                                 .Add(Chr(0))
                                 iProfileItem = 490

@@ -16,7 +16,7 @@ Public Class XapTests
     Private ReadOnly oProgram As ProgramFixture
     Private ReadOnly oXap As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0))
     Private ReadOnly oHub As New IPEndPoint(IPAddress.Loopback, 3639)
-    Private sSavedIni As String = Nothing
+    Private asSaved() As String = Nothing
 
     Public Sub New(ByVal fixture As ProgramFixture, ByVal cleanup As HelperCleanup)
         oProgram = fixture
@@ -98,8 +98,159 @@ Public Class XapTests
         SendFrom("test.rain8." & sHost & ":valve.1", "FF.7778:01", "xAPBSC.event", "output.state.1", "State=off")
     End Sub
 
+    <Fact>
+    Public Sub WeatherReportBecomesTheTemperatureReading()
+        Keep()
+        Ini("dalraTo.ini", "Homeseer Devices", "XapWeather", "1")
+        Ini("dalraTo.ini", "Homeseer Devices", "WeatherSensorSource0", "2")
+        GALVOLOR.ASPInit.ASPIniSync()
+        Dim sExpected As String = If(GALVOLOR.RTData.rtbMetricTemp, "21.5", "70.7")
+
+        Send("weather.report", "", "weather.report", "Station=KTEST", "TempF=70.7", "TempC=21.5")
+        Dim dEnd As Date = Now.AddSeconds(5)
+        Do While GALVOLOR.RTData.rtoTemperatureSensor.Current <> sExpected AndAlso Now < dEnd
+            Threading.Thread.Sleep(50)
+        Loop
+        Assert.Equal(sExpected, GALVOLOR.RTData.rtoTemperatureSensor.Current)
+        Assert.Contains("KTEST", GALVOLOR.GlobalData.hs.DeviceString(GALVOLOR.RTData.rtsHouseCode & "69"))
+    End Sub
+
+    <Fact>
+    Public Sub LogAndVoiceGoOutOverXap()
+        Keep()
+        Ini("dalraTo.ini", "Homeseer Devices", "XapWritelog", "1")
+        Ini("dalraTo.ini", "Homeseer Devices", "XapVoice", "1")
+        GALVOLOR.ASPInit.ASPIniSync()
+
+        GALVOLOR.Common.hsWritelog("dalraTo", "xap log line " & sHost)
+        Dim sLog As String = WaitFor(Function(m) m.Contains("class=Homeseer.Event") AndAlso m.Contains("Data=xap log line " & sHost))
+        Assert.Contains("Event.Log" & vbLf, sLog)
+        Assert.Contains("Type=dalraTo" & vbLf, sLog)
+
+        ' Nothing in the program calls Speak; the host object's own call is all there is.
+        GALVOLOR.GlobalData.hs.Speak("zone one is on")
+        Assert.Contains("voice.speak" & vbLf & "{" & vbLf & "Say=zone one is on", WaitFor(Function(m) m.Contains("class=xap.voice")))
+    End Sub
+
+    <Fact>
+    Public Sub PartnerRoleMessagesDecideWhichInstanceIsActive()
+        Keep()
+        Ini("branelorXap.ini", "Homeseer Devices", "BackupMode", "1")
+        Ini("branelorXap.ini", "Homeseer Devices", "RedundancyTimeout", "15")
+        GALVOLOR.ASPInit.ASPIniSync()
+        Assert.True(GALVOLOR.GlobalData.gMaster)
+        Dim sPartner As String = "branelor.dalraTo.partner"
+
+        ' a role monitor asks for the role this instance holds, and is answered
+        SendFrom("branelor.MonitorRole." & sHost, "FF.7779:00", "Homeseer.Role", "Role.Query", "Role=Irrigation Active")
+        Assert.Contains("Role=Irrigation Active", WaitFor(Function(m) m.Contains("class=Homeseer.Role") AndAlso m.Contains("Role.Notification") AndAlso m.Contains("source=branelor.dalraTo." & sHost & vbLf)))
+
+        ' the partner reports Active too: this instance goes to standby
+        SendFrom(sPartner, "FF.0009:0000", "Homeseer.Role", "Role.Notification", "Role=Irrigation Active")
+        SendFrom(sPartner, "FF.0009:0000", "Homeseer.Role", "Role.Notification", "Role=Irrigation Active")
+        Dim dEnd As Date = Now.AddSeconds(5)
+        Do While GALVOLOR.GlobalData.gMaster AndAlso Now < dEnd
+            Threading.Thread.Sleep(50)
+        Loop
+        Assert.False(GALVOLOR.GlobalData.gMaster)
+        For i As Integer = 1 To 5
+            GALVOLOR.Sprinklers.NotifyBackup()
+        Next
+        Assert.Contains("Role=Irrigation Standby", WaitFor(Function(m) m.Contains("Role.Notification") AndAlso m.Contains("source=branelor.dalraTo." & sHost & vbLf) AndAlso m.Contains("Standby")))
+
+        ' the partner goes silent for longer than RedundancyTimeout: this instance takes over
+        GALVOLOR.GlobalData.gRoleTime = Now.AddMinutes(-20)
+        GetType(GALVOLOR.RealTime).GetMethod("ManageRedundancy", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(GALVOLOR.RTData.oRealTimeClass, Nothing)
+        Assert.True(GALVOLOR.GlobalData.gMaster)
+    End Sub
+
+    <Fact>
+    Public Sub StartupSettingsStartTheHelperPrograms()
+        Keep()
+        Ini("branelorXap.ini", "Homeseer Devices", "AWSStartup", "1")
+        Try
+            GALVOLOR.ProcessLauncher.StartupLaunch()
+            Dim sBeat As String = WaitFor(Function(m) m.StartsWith("xap-hbeat") AndAlso m.Contains("source=branelor.AWSWeather." & sHost & vbLf), 10)
+            Assert.Contains("port=", sBeat)
+
+            ' BackupMode 3 starts the role monitor
+            Ini("branelorXap.ini", "Homeseer Devices", "BackupMode", "3")
+            GALVOLOR.ASPInit.ASPIniSync()
+            WaitFor(Function(m) m.StartsWith("xap-hbeat") AndAlso m.Contains("source=branelor.MonitorRole." & sHost & vbLf), 10)
+        Finally
+            StopHelpers("AWSWeather")
+            StopHelpers("MonitorRole")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub StartupStopsARunningRoleMonitor()
+        Dim sMonitor As String = Path.Combine(Path.GetTempPath(), "dalraTo-" & Guid.NewGuid().ToString("N"), "xapmcsMonitorRole")
+        Directory.CreateDirectory(Path.GetDirectoryName(sMonitor))
+        File.Copy("/bin/sleep", sMonitor)
+        Dim oMonitor As Process = Process.Start(New ProcessStartInfo(sMonitor, "30") With {.UseShellExecute = False})
+        Try
+            GALVOLOR.ProcessLauncher.StartupLaunch()
+            Assert.True(oMonitor.WaitForExit(5000))
+        Finally
+            If Not oMonitor.HasExited Then oMonitor.Kill()
+            Directory.Delete(Path.GetDirectoryName(sMonitor), True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub BscInfoForARelayCarriesNoText()
+        UseXapZone()
+        oProgram.Post("/xap", New Specialized.NameValueCollection From {{"clientinput", "yes"}, {"complete", "1"}, {"BSC_R1", "1"}})
+        Send("xAPBSC.query", "branelor.dalraTo." & sHost & ":>", "request")
+        Dim sInfo As String = WaitFor(Function(m) m.ToLower.Contains("class=xapbsc.info") AndAlso m.Contains("sprinklers____r1.relay" & vbLf))
+        Assert.Contains("State=", sInfo)
+        Assert.DoesNotContain("Text=", sInfo.Replace("DisplayText=", ""))
+    End Sub
+
+    <Fact>
+    Public Sub CommandFusionPanelLogsInRunsAZoneAndAnAreaAndGetsStatus()
+        UseXapZone()
+        Dim oFree As New TcpListener(IPAddress.Loopback, 0)
+        oFree.Start()
+        Dim iPort As Integer = CType(oFree.LocalEndpoint, IPEndPoint).Port
+        oFree.Stop()
+        Ini("dalraTo.ini", "Homeseer Devices", "CFPort", CStr(iPort))
+        Ini("dalraTo.ini", "Homeseer Devices", "LoginPassword", GALVOLOR.Common.CryptVBS("secret", "Login"))
+        GALVOLOR.ASPInit.ASPIniSync()
+
+        Using oPanel As New System.Net.Sockets.TcpClient(GALVOLOR.GlobalData.gHostIP, iPort)
+            Dim oStream As NetworkStream = oPanel.GetStream()
+            oStream.ReadTimeout = 200
+            Panel(oStream, "p=secret")
+            Assert.Contains("p=ok", PanelReads(oStream, "p=ok"))
+            Panel(oStream, "i=")
+            Assert.Contains("s35=Pause", PanelReads(oStream, "s35="))
+
+            ' zone view: the run/stop join runs the zone
+            Panel(oStream, "d4=1")
+            Assert.Contains("s28=Run Zone R1", PanelReads(oStream, "s28="))
+            Panel(oStream, "d28=1")
+            PanelReads(oStream, "d28=1")
+            Assert.True(GALVOLOR.RTData.rtbZoneManualEnable(0))
+            ' stopped elsewhere, it shows on the panel with the next 5 s refresh
+            oProgram.Post("/status", New Specialized.NameValueCollection From {{"clientinput", "V" & Asc("R") & "1"}, {"clientvalue", "OFF"}, {"complete", "1"}})
+            PanelReads(oStream, "d28=0", 7)
+            ' area view: the same join runs the area
+            Panel(oStream, "d5=1")
+            Assert.Contains("s28=Run Area 1", PanelReads(oStream, "s28="))
+            Panel(oStream, "d28=1")
+            Dim dEnd As Date = Now.AddSeconds(5)
+            Do While Not GALVOLOR.RTData.rtbZoneManualEnable(0) AndAlso Now < dEnd
+                Threading.Thread.Sleep(50)
+            Loop
+            Assert.True(GALVOLOR.RTData.rtbZoneManualEnable(0))
+            oProgram.Post("/status", New Specialized.NameValueCollection From {{"clientinput", "V" & Asc("R") & "1"}, {"clientvalue", "OFF"}, {"complete", "1"}})
+        End Using
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
-        If sSavedIni IsNot Nothing Then RestoreIni()
+        If asSaved IsNot Nothing Then RestoreIni()
         oXap.Close()
     End Sub
 
@@ -139,6 +290,27 @@ Public Class XapTests
         Next
         Throw New Exception("no xAP hub relays on 127.0.0.1:3639")
     End Sub
+
+    Private Shared Sub Panel(ByVal oStream As NetworkStream, ByVal sMessage As String)
+        Dim abData() As Byte = Encoding.ASCII.GetBytes(sMessage & ChrW(3))
+        oStream.Write(abData, 0, abData.Length)
+    End Sub
+
+    ''' <summary>Reads what the panel gets until sWanted has come (or fails on time-out).</summary>
+    Private Shared Function PanelReads(ByVal oStream As NetworkStream, ByVal sWanted As String, Optional ByVal dSeconds As Double = 5) As String
+        Dim sRead As String = ""
+        Dim abData(4095) As Byte
+        Dim dEnd As Date = Now.AddSeconds(dSeconds)
+        Do While Now < dEnd
+            Try
+                sRead &= Encoding.ASCII.GetString(abData, 0, oStream.Read(abData, 0, abData.Length))
+                If (ChrW(3) & sRead).Contains(ChrW(3) & sWanted) Then Return sRead.Replace(ChrW(3), vbLf)
+            Catch ex As IOException
+            End Try
+        Loop
+        Assert.Fail("the panel did not get " & sWanted & ": " & sRead.Replace(ChrW(3), "|"))
+        Return sRead
+    End Function
 
     Private Sub SendRaw(ByVal sMessage As String)
         Dim abData() As Byte = Encoding.ASCII.GetBytes(sMessage)
@@ -182,9 +354,7 @@ Public Class XapTests
     ''' test.rain8.host, valve 1 (R1) as zone 0 of area 1; XAPBSC as given. The ini is put back after.
     ''' </summary>
     Private Sub UseXapZone(Optional ByVal sXapBsc As String = "1")
-        GALVOLOR.GlobalData.hs.FlushIniCache()
-        sSavedIni = Path.GetTempFileName()
-        File.Copy(Path.Combine(oProgram.DataPath, "Config", "dalraTo.ini"), sSavedIni, True)
+        Keep()
         Ini("dalraTo.ini", "Homeseer Devices", "XAPBSC", sXapBsc)
         Ini("dalraTo.ini", "RAIN8SETUP", "Rain8NetMasterModules", "1")
         Ini("dalraTo.ini", "RAIN8SETUP", "Rain8Driver", "1")
@@ -202,11 +372,22 @@ Public Class XapTests
         Assert.Equal("R1", GALVOLOR.RTData.rtsZoneDeviceCode(0))
     End Sub
 
+    ''' <summary>Keeps a copy of both ini files; Dispose puts them back and initialises again.</summary>
+    Private Sub Keep()
+        If asSaved IsNot Nothing Then Exit Sub
+        GALVOLOR.GlobalData.hs.FlushIniCache()
+        asSaved = {Path.GetTempFileName(), Path.GetTempFileName()}
+        File.Copy(Path.Combine(oProgram.DataPath, "Config", "dalraTo.ini"), asSaved(0), True)
+        File.Copy(Path.Combine(oProgram.DataPath, "Config", "branelorXap.ini"), asSaved(1), True)
+    End Sub
+
     Private Sub RestoreIni()
-        GALVOLOR.GlobalData.hs.ReplaceIniFile("dalraTo.ini", sSavedIni)
+        GALVOLOR.GlobalData.hs.ReplaceIniFile("dalraTo.ini", asSaved(0))
+        GALVOLOR.GlobalData.hs.ReplaceIniFile("branelorXap.ini", asSaved(1))
         GALVOLOR.GlobalData.hs.FlushIniCache()
         GALVOLOR.Common.InitHW2(0)
-        File.Delete(sSavedIni)
+        File.Delete(asSaved(0))
+        File.Delete(asSaved(1))
     End Sub
 
     ''' <summary>After this class's tests, ends the helper programs (the hub among them) they started.</summary>
