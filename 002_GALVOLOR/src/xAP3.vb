@@ -71,7 +71,7 @@ Public Class xAP3
     End Sub
 
     ''' <summary>
-    ''' Expects Init to have created both sockets. Otherwise the first Dispose throws, the exception
+    ''' Expects Init to have created both sockets. Otherwise the Stop call throws, the exception
     ''' is swallowed, and gXAPLoaded and the timer fields keep their values.
     ''' </summary>
     Sub ShutdownXAP()
@@ -84,7 +84,7 @@ Public Class xAP3
 
             ReceiveCollection = Nothing
 
-            UDP_Receive.Dispose()
+            UDP_Receive.Stop()
             UDP_Send.Dispose()
 
             lStep = 60

@@ -41,9 +41,15 @@ Public Class XapTests
 
     <Fact>
     Public Sub HeartbeatGoesOutInTheFormSetAndRelayedMessagesAreRead()
+        Dim iOldPort As Integer = PortOf(GALVOLOR.RTData.oxAP)
         Try
             Ini("branelorXap.ini", "Homeseer Devices", "XapV13", "0")
             RestartXap()
+            ' the receive port of the xAP object shut down is closed (a new socket can take it)
+            Using oOld As New UdpClient(AddressFamily.InterNetwork)
+                oOld.Client.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, False)
+                oOld.Client.Bind(New IPEndPoint(IPAddress.Loopback, iOldPort))
+            End Using
             Dim sBeat As String = WaitFor(Function(m) m.StartsWith("xap-hbeat") AndAlso m.Contains("source=branelor.dalraTo." & sHost & vbLf))
             Assert.Contains("v=12" & vbLf, sBeat)
             Assert.Contains("uid=FF000800" & vbLf, sBeat)
