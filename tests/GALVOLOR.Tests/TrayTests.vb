@@ -29,6 +29,7 @@ Public Class TrayTests
         ' no acknowledgement pending from an earlier poll
         Field("bAcknowledge").SetValue(oProgram.Tray, False)
         Field("bAcknowledgeLocal").SetValue(oProgram.Tray, False)
+        GALVOLOR.GlobalData.gClearNotifyMessage = False
         GALVOLOR.Common.TraceMessage("Rain inhibit", True, False)
         oProgram.Tray.GetTrayData()
         Assert.StartsWith("Next: ", Icon().Text)
