@@ -77,7 +77,7 @@ Partial Friend Class RealTime
         Dim oQueueEntry As X10Command
         Dim ex As Exception
         Try
-20:         If RTData.rtoX10Collection.Contains(sDC) Then
+20:         If RTData.rtoX10Collection.Count > 0 Then
 30:             oTemp = New Queue
 40:             oTemp = CType(RTData.rtoX10Collection.Clone(), Queue)
 50:             RTData.rtoX10Collection.Clear()
