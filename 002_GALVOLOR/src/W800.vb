@@ -428,8 +428,8 @@ Friend Class W800
 
     ''' <summary>
     ''' Waits up to about 2 s, polling every 100 ms. ConnectWorker stops the timer when the connect
-    ''' attempt completes either way, which ends the loop. Without a connection the function returns
-    ''' False.
+    ''' attempt completes either way, which ends the loop; the first poll is always made, since the
+    ''' connect may complete before the loop starts. Without a connection the function returns False.
     ''' </summary>
     Public Function OpenW800_Socket(ByVal sPort As String) As Boolean
         Try
@@ -452,7 +452,7 @@ Friend Class W800
                 W800ConnectTimer.Stop()
                 W800ConnectTimer.Interval = 2000
                 W800ConnectTimer.Start()
-                Do While W800ConnectTimer.Enabled
+                Do
                     System.Threading.Thread.Sleep(100)
                     If .Connected Then
                         W800ConnectTimer.Stop()
@@ -462,7 +462,7 @@ Friend Class W800
                         oStream.BeginRead(bBytes, 0, bBytes.Length, New System.AsyncCallback(AddressOf W800ReadWorker), oStream)
                         Return Not oStream Is Nothing
                     End If
-                Loop
+                Loop While W800ConnectTimer.Enabled
                 oStream = Nothing
                 hsWritelog("dalraTo", "Unable to connect to W800 via TCP " & sPort)
             End With
@@ -478,13 +478,18 @@ Friend Class W800
 
 
     ''' <summary>
-    ''' Copies exactly c bytes out of the shared buffer before BeginRead reuses it; c = 0 gives an
-    ''' empty array.
+    ''' Copies exactly c bytes out of the shared buffer before BeginRead reuses it. c = 0 means the
+    ''' W800 closed the connection: the socket is dropped and opened again, as CM11AReadWorker does.
     ''' </summary>
     Private Sub W800ReadWorker(ByVal ar As IAsyncResult)
         Try
             Dim ns As NetworkStream = DirectCast(ar.AsyncState, NetworkStream)
             Dim c As Integer = ns.EndRead(ar)
+            If c = 0 Then
+                ShutdownW800_Socket()
+                OpenW800_Socket(sW800Port)
+                Exit Sub
+            End If
             Dim bytes(c - 1) As Byte
             For i As Integer = 0 To c - 1
                 bytes(i) = bBytes(i)
