@@ -86,12 +86,14 @@ Partial Module ASPInit
                 ' The port is opened only when it is numeric, so an empty setting skips the W800
                 ' without logging.
                 If IsNumeric(gW800Port) Then
-                    If Not oW800Class.InitW800CommPort(gW800Port) Then
+                    gW800PortOpened = oW800Class.InitW800CommPort(gW800Port)
+                    If Not gW800PortOpened Then
                         hsWritelog(Plugin_Name, "Unable to Open Port " & gW800Port & " for W800.  No RF input available for Remote Operations")
                     End If
                 End If
 
-                If IsNumeric(gCrestronPort) AndAlso Not oCrestronClass.InitCrestronCommPort(gCrestronPort) Then
+                If IsNumeric(gCrestronPort) Then gCrestronPortOpened = oCrestronClass.InitCrestronCommPort(gCrestronPort)
+                If IsNumeric(gCrestronPort) AndAlso Not gCrestronPortOpened Then
                     hsWritelog(Plugin_Name, "Unable to Open Port " & gCrestronPort & " for Crestron.  No serial input available for Panel Operations")
                 End If
 

@@ -179,4 +179,11 @@ Public Class X10DevicesTests
             GALVOLOR.StatusASP.StartToday()
         End Try
     End Sub
+
+    ' Fault: the Remote settings opened the W800 but did not set the flag the Serial IO page (and the
+    ' programming port's check) reads, so it never showed as open.
+    <Fact>
+    Public Sub SerialIOPageListsTheOpenW800()
+        Assert.Contains("W800 RF Port opened on 127.0.0.1:" & oW800.Port, oProgram.GetPage("/iowindow"))
+    End Sub
 End Class
