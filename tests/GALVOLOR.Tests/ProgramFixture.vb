@@ -17,6 +17,7 @@ Public Class ProgramFixture
     Public ReadOnly Port As Integer
     Public ReadOnly Plugin As GALVOLOR.HSPI
     Public ReadOnly Tray As dalraTo.dalraToTraySetup
+    Public ReadOnly OutsideServers As WebServices.WebServicesServer
 
     Public Sub New()
         DataPath = Path.Combine(Path.GetTempPath(), "dalraTo-test-" & Guid.NewGuid().ToString("N"))
@@ -28,6 +29,11 @@ Public Class ProgramFixture
         ' The licence file lives beside GALVOLOR.dll (StartupPath): a trial key left there by an
         ' earlier run would not match the registry of this one, so each run starts unlicensed.
         File.Delete(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Config", "dalraTo_License.ini"))
+        ' As the README's start sets http_proxy: the program's downloads go to the stand-in for
+        ' the outside web servers on this machine, never outside.
+        OutsideServers = New WebServices.WebServicesServer(0, Path.Combine(DataPath, "weather.txt"))
+        OutsideServers.Start()
+        WebRequest.DefaultWebProxy = New WebProxy("http://127.0.0.1:" & OutsideServers.Port)
         Tray = New dalraTo.dalraToTraySetup()
         Tray.sMyPath = DataPath
         TrayMember("Form1_Load").Invoke(Tray, {Nothing, EventArgs.Empty})
