@@ -141,13 +141,15 @@ Partial Module SprinklerASP
                     rtiZoneManualDurationDefaultSeconds(lAreaNdx) = iDuration(1)
                     iError = 230
                     ' The ini keys for this group are "<lZone>_<n>", with n running from 0 to
-                    ' iZones(lZone)-1. Device codes are compared ignoring case, and blank entries
-                    ' never match. Only the first matching valve entry is rewritten. If none
-                    ' matches, or iZones is 0, nothing is saved for this slot.
+                    ' iZones(lZone)-1. A valve entry naming a unit key is read as that unit's
+                    ' device code, as the zone time page does. Device codes are compared ignoring
+                    ' case, and blank entries never match. Only the first matching valve entry is
+                    ' rewritten. If none matches, or iZones is 0, nothing is saved for this slot.
                     sKey = CStr(lZone) & "_"
                     iError = 240
                     For iStart = 0 To iZones(lZone) - 1
                         sValveIniString = hs.GetIniSetting("ZONES", "Valve" & sKey & iStart, "", "dalraTo.ini")
+                        If Rain8UnitDictionary.ContainsKey(sValveIniString) Then sValveIniString = Rain8UnitDictionary(sValveIniString).DC
                         iError = 250
                         If sValveIniString <> "" AndAlso sValveIniString.ToUpper = rtsZoneDeviceCode(lAreaNdx).ToUpper Then
                             iError = 260
@@ -186,7 +188,7 @@ Partial Module SprinklerASP
                             End Using
 
                             iError = 340
-                            hs.SaveIniSetting("ZONES", "ManualMins" & sKey & CStr(iStart), CStr(rtiZoneManualDurationDefault(lAreaNdx)) & ":" & CStr(rtiZoneManualDurationSeconds(lAreaNdx)), "dalraTo.ini")
+                            hs.SaveIniSetting("ZONES", "ManualMins" & sKey & CStr(iStart), CStr(rtiZoneManualDurationDefault(lAreaNdx)) & ":" & CStr(rtiZoneManualDurationDefaultSeconds(lAreaNdx)), "dalraTo.ini")
                             iError = 350
                             hs.SaveIniSetting("ZONES", "SyringMins" & sKey & CStr(iStart), CStr(rtiZoneSyringDuration(lAreaNdx)) & ":" & CStr(rtiZoneSyringDurationSeconds(lAreaNdx)), "dalraTo.ini")
 
@@ -206,7 +208,7 @@ Partial Module SprinklerASP
                     ' minutes-plus-seconds sum here is above zero; for example, 0 minutes and 30
                     ' seconds gives 30 and passes. The enable box enables the slot whatever the
                     ' duration.
-                    If bStartNow = True And (rtiZoneManualDurationDefault(lAreaNdx) + rtiZoneManualDurationSeconds(lAreaNdx)) > 0 Or (hsForm(oRequest, "enable" & lAreaNdx) <> "") Then
+                    If bStartNow = True And (rtiZoneManualDurationDefault(lAreaNdx) + rtiZoneManualDurationDefaultSeconds(lAreaNdx)) > 0 Or (hsForm(oRequest, "enable" & lAreaNdx) <> "") Then
                         iError = 430
                         rtbZoneManualEnable(lAreaNdx) = True
                         iError = 440
@@ -214,7 +216,7 @@ Partial Module SprinklerASP
                         iError = 450
                         ' Clearing rtbZoneManualFailed lets a new manual run go ahead with the
                         ' default just stored.
-                        rtiZoneManualDuration(lAreaNdx) = rtiZoneManualDurationDefault(lAreaNdx)
+                        rtiZoneManualDuration(lAreaNdx) = rtiZoneManualDurationDefault(lAreaNdx) : rtiZoneManualDurationSeconds(lAreaNdx) = rtiZoneManualDurationDefaultSeconds(lAreaNdx)
                         iError = 460
                     Else
                         iError = 470
@@ -224,7 +226,7 @@ Partial Module SprinklerASP
                         ' is instead of being reset to the default.
                         If rtiZoneSyringDone(lAreaNdx) <> 1 Then
                             iError = 490
-                            rtiZoneManualDuration(lAreaNdx) = rtiZoneManualDurationDefault(lAreaNdx)
+                            rtiZoneManualDuration(lAreaNdx) = rtiZoneManualDurationDefault(lAreaNdx) : rtiZoneManualDurationSeconds(lAreaNdx) = rtiZoneManualDurationDefaultSeconds(lAreaNdx)
                             iError = 500
                         End If
                         iError = 510

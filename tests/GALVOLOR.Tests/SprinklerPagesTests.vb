@@ -1,0 +1,230 @@
+Imports System.Collections.Specialized
+Imports Mono.Data.Sqlite
+
+''' <summary>
+''' Issue 4: the pages that show and operate the sprinklers. Each test runs on the shipped sample
+''' Scenario 1 (zones R1 and R2 in areas Front and Back), loaded through the host call
+''' LoadSettings as the program loads any alternate configuration, kept on this run's database and
+''' port and set to the Professional version the trial allows (the Hide/Touch columns, the
+''' handheld layout and the schedule exist only there). History rows come from the engine itself.
+''' </summary>
+<Collection("Program")>
+Public Class SprinklerPagesTests
+    Private Const CONFIG As String = "Issue4Pages"
+    Private ReadOnly oProgram As ProgramFixture
+
+    Public Sub New(ByVal fixture As ProgramFixture)
+        oProgram = fixture
+        oProgram.StartTrial()
+        UseSampleConfiguration()
+    End Sub
+
+    ' ---------------------------------------------------------------- helpers
+
+    Private Sub UseSampleConfiguration()
+        If GALVOLOR.RTData.rtiVersion = 2 AndAlso Setting("ConfigFolder").StartsWith(CONFIG) AndAlso GALVOLOR.RTData.rtiZoneUbound = 1 Then Exit Sub
+        WriteConfiguration(CONFIG, "")
+        Assert.True(oProgram.Plugin.LoadSettings(CONFIG))
+        Assert.Equal(2, CInt(GALVOLOR.RTData.rtiVersion))
+        ' The engine's minute tick sets each area's next start; this is that step.
+        GALVOLOR.RTData.oRealTimeClass.AdvanceToNextTimeSlot()
+    End Sub
+
+    Private Sub WriteConfiguration(ByVal sName As String, ByVal sExtra As String)
+        Dim sAlternate As String = Path.Combine(oProgram.DataPath, "Config", "Alternate")
+        Dim sIni As String = File.ReadAllText(Path.Combine(sAlternate, "Scenario1_OneZoneSetup.ini"))
+        sIni = sIni.Replace("Database=dalraTo", "Database=" & Setting("Database")).Replace("Version=1", "Version=2" & vbCrLf & "ServerPort=" & oProgram.Port & vbCrLf & "UseFlash=0" & sExtra)
+        File.WriteAllText(Path.Combine(sAlternate, sName & ".ini"), sIni)
+    End Sub
+
+    Private Shared Function Setting(ByVal sKey As String) As String
+        Return GALVOLOR.GlobalData.hs.GetIniSetting("Homeseer Devices", sKey, "", "dalraTo.ini")
+    End Function
+
+    Private Shared Function Zone(ByVal sDC As String) As Integer
+        Return Array.IndexOf(GALVOLOR.RTData.rtsZoneDeviceCode, sDC)
+    End Function
+
+    ''' <summary>Posts a form as a browser does (escapes in upper-case hex, which the program reads).</summary>
+    Private Function Send(ByVal sPage As String, ParamArray aFields() As String) As String
+        Dim sBody As New Text.StringBuilder
+        For i As Integer = 0 To aFields.Length - 2 Step 2
+            sBody.Append(If(i = 0, "", "&") & Uri.EscapeDataString(aFields(i)) & "=" & Uri.EscapeDataString(aFields(i + 1)))
+        Next
+        Using oClient As New Net.WebClient()
+            oClient.Headers.Add("Content-Type", "application/x-www-form-urlencoded")
+            Return oClient.UploadString("http://localhost:" & oProgram.Port & sPage, sBody.ToString())
+        End Using
+    End Function
+
+    Private Function LogRows() As Integer
+        Using oConnection As New SqliteConnection("Data Source=" & GALVOLOR.GlobalData.gTemperatureDatabase)
+            oConnection.Open()
+            Using oCommand As New SqliteCommand("SELECT COUNT(*) FROM Log", oConnection)
+                Return CInt(oCommand.ExecuteScalar())
+            End Using
+        End Using
+    End Function
+
+    ''' <summary>The status cell the General Status page shows for a device (its div).</summary>
+    Private Shared Function StatusCell(ByVal sPage As String, ByVal sDC As String) As String
+        Dim iAt As Integer = sPage.IndexOf("<div id='div" & Asc(sDC) & sDC.Substring(1) & "'>")
+        Return sPage.Substring(iAt, sPage.IndexOf("</div>", iAt) - iAt)
+    End Function
+
+    ' ---------------------------------------------------------------- jobs
+    ' Without a Rain8 module answering at the sample's 127.0.0.1:4001 the engine still switches
+    ' the zone's device on (and logs it), then marks the manual run failed; each switch waits for
+    ' the driver's connect attempts (about 8 s).
+
+    <Fact>
+    Public Sub StatusOnButtonRunsZoneAndOffStopsIt()
+        Dim sPage As String = Send("/status", "clientinput", "V821", "clientvalue", "ON", "complete", "1")
+        Assert.Contains("10 Minutes Left", StatusCell(sPage, "R1"))
+        Assert.True(GALVOLOR.GlobalData.hs.isOn("R1"))
+        Send("/status", "clientinput", "V821", "clientvalue", "OFF", "complete", "1")
+        Assert.False(GALVOLOR.GlobalData.hs.isOn("R1"))
+    End Sub
+
+    <Fact>
+    Public Sub StatusSavesHideAndTouchSelectionsAndViewsSelectedOnly()
+        Dim sHide As String = GALVOLOR.GlobalData.hs.GetIniSetting("HIDE", "Hide", "", "dalraTo.ini")
+        Dim sTouch As String = GALVOLOR.GlobalData.hs.GetIniSetting("HIDE", "Touch", "", "dalraTo.ini")
+        oProgram.GetPage("/status")
+        Send("/status", "clientinput", "yes", "save", "Save Selections", "H821", "on", "T822", "on", "complete", "1")
+        Dim sIni As String = oProgram.Ini("dalraTo.ini").ToUpper
+        Dim sView As String = Send("/status", "clientinput", "yes", "View", "Hide Selected", "complete", "1")
+        Send("/status", "clientinput", "yes", "View", "View All", "complete", "1")
+        GALVOLOR.GlobalData.hs.SaveIniSetting("HIDE", "Hide", sHide, "dalraTo.ini")
+        GALVOLOR.GlobalData.hs.SaveIniSetting("HIDE", "Touch", sTouch, "dalraTo.ini")
+        Assert.Contains("HIDE=,R1," & vbCrLf, sIni)
+        Assert.Contains("TOUCH=,R2," & vbCrLf, sIni)
+        Assert.DoesNotContain("div821", sView)
+        Assert.Contains("div822", sView)
+    End Sub
+
+    <Fact>
+    Public Sub StatusSortHeaderSortsTheDeviceTable()
+        Dim sPage As String = Send("/status", "clientinput", "yes", "Name", "Name", "complete", "1")
+        Dim sState As String = oProgram.Ini("dalraTo_State.ini").ToUpper
+        Send("/status", "clientinput", "yes", "ID", "ID", "complete", "1")
+        Assert.Contains("STATUSSORTKEY=""NAME""", sState)
+        Assert.True(sPage.IndexOf(">Actual Rain Prior 1 Day<") < sPage.IndexOf(">Back Lawn<"))
+    End Sub
+
+    <Fact>
+    Public Sub SprinklerSavesTheZonesManualDurationAndEnable()
+        Dim sPage As String = Send("/sprinkler", "clientinput", "yes", "manualduration0", "7", "enable0", "on", "manualduration1", "5", "complete", "1")
+        Dim sIni As String = oProgram.Ini("dalraTo.ini").ToUpper
+        Dim bEnabled As Boolean = GALVOLOR.RTData.rtbZoneManualEnable(0)
+        Send("/sprinkler", "clientinput", "yes", "manualduration0", "5", "manualduration1", "5", "complete", "1")
+        Assert.True(bEnabled)
+        Assert.Contains("name='manualduration0' value='7'", sPage)
+        Assert.Contains("MANUALMINS0_0=7:0" & vbCrLf, sIni)
+    End Sub
+
+    <Fact>
+    Public Sub RunListPredictsEachZonesNextWatering()
+        Dim sPage As String = oProgram.GetPage("/runlist")
+        File.WriteAllText("/tmp/i4-runlist.html", sPage & vbLf & GALVOLOR.GlobalData.dZoneAutoTime(0) & " " & GALVOLOR.GlobalData.dZoneAutoTime(1) & " nsd " & GALVOLOR.RTData.rtnAreaNextStartDuration(0) & "," & GALVOLOR.RTData.rtnAreaNextStartDuration(1) & " ts " & GALVOLOR.RTData.rtiAreaTimeSlot(0) & "," & GALVOLOR.RTData.rtiAreaTimeSlot(1) & " ns " & GALVOLOR.RTData.rtiAreaNextStartTime(0) & "," & GALVOLOR.RTData.rtiAreaNextStartTime(1) & " dt " & GALVOLOR.RTData.rtnAreaDurationTime(1, 0) & "," & GALVOLOR.RTData.rtnAreaDurationTime(1, 1) & " st " & GALVOLOR.RTData.rtiAreaStartTime(1, 0) & "," & GALVOLOR.RTData.rtiAreaStartTime(1, 1) & " zdm " & GALVOLOR.RTData.rtiZoneDurationMonth(0, 1) & " wt " & GALVOLOR.RTData.rtbZoneWateredToday(1) & " dis " & GALVOLOR.RTData.rtbZoneAutoDisable(1))
+        For Each sDC As String In {"R1", "R2"}
+            Dim iAt As Integer = sPage.IndexOf("&nbsp;&nbsp;" & sDC & " :")
+            Assert.True(iAt > 0, sDC)
+            Assert.Contains(GALVOLOR.GlobalData.dZoneAutoTime(Zone(sDC)).ToString(GALVOLOR.GlobalData.gTimeFormat) & "&nbsp;for 10&nbsp;mins", sPage.Substring(iAt))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub LogShowsTheEnginesRowsAndClearLogEmptiesIt()
+        Send("/status", "clientinput", "V822", "clientvalue", "ON", "complete", "1")
+        Send("/status", "clientinput", "V822", "clientvalue", "OFF", "complete", "1")
+        Assert.Contains(">Back Lawn<", oProgram.GetPage("/log"))
+        Assert.DoesNotContain(">Back Lawn<", Send("/log", "LogSince", "Log Since", "LogDate", Now.AddMinutes(1).ToString()))
+        Send("/log", "ClearLog", "Clear Log")
+        Assert.Equal(0, LogRows())
+    End Sub
+
+    <Fact>
+    Public Sub MessagesShowNoticesAndClearTheTrayNotice()
+        GALVOLOR.Common.TraceMessage("Issue4 notice", True, False)
+        Assert.Contains("Message=Issue4 notice", oProgram.GetPage("/tray?Acknowledge=False"))
+        Assert.Contains("Issue4 notice", oProgram.GetPage("/messages"))
+        Assert.EndsWith("Message=", oProgram.GetPage("/tray?Acknowledge=False"))
+    End Sub
+
+    <Fact>
+    Public Sub IOWindowShowsTheIOLogAndClearLogEmptiesIt()
+        GALVOLOR.Common.EchoText("Issue4 echo")
+        Assert.Contains("Issue4 echo", oProgram.GetPage("/iowindow"))
+        Assert.DoesNotContain("Issue4 echo", Send("/iowindow", "ClearLog", "Clear Log"))
+    End Sub
+
+    <Fact>
+    Public Sub ErrorAndHelpPagesShowTheirTexts()
+        Assert.Contains("Timeout when reading EPROM", oProgram.GetPage("/error?Number=3"))
+        Assert.Contains("Getting started", oProgram.GetPage("/help"))
+    End Sub
+
+    ''' <summary>
+    ''' The day's configuration loads at the engine's new-day step; that step also runs the daily
+    ''' version check, whose download slot waits out its 45 s timer unless the update server answers.
+    ''' </summary>
+    <Fact>
+    Public Sub ScheduledConfigurationLoadsOnItsDay()
+        Dim sDay As String = Now.ToString("MMdd")
+        WriteConfiguration(CONFIG & "Day", "")
+        Assert.Contains("window.close", Send("/config_" & sDay, "clientinput", "yes", "day", sDay, "LoadConfig", CONFIG & "Day", "complete", "1"))
+        Assert.Contains("/config_" & sDay & "'); return false;""><font color='white'>" & Now.Day & "</font><img width='8' alt=' ' src='/dalraTo/Images/Sensors/blank3.gif'><img width='16' alt=' ' src='/dalraTo/Images/Calendar", oProgram.GetPage("/schedule"))
+        GALVOLOR.RTData.rtiPriorDay = 0
+        GALVOLOR.RTData.oRealTimeClass.PeriodicSprinkler()
+        Send("/config_" & sDay, "clientinput", "yes", "day", sDay, "LoadConfig", "Remove From Schedule", "complete", "1")
+        Assert.Equal(CONFIG & "Day", Setting("ConfigFolder"))
+        Assert.Contains(sDay & "=""""", oProgram.Ini("dalraTo_Config.ini").ToUpper)
+    End Sub
+
+    <Fact>
+    Public Sub CalendarAndDetailShowTheZonesRunsOfTheDay()
+        Send("/status", "clientinput", "V821", "clientvalue", "ON", "complete", "1")
+        Send("/status", "clientinput", "V821", "clientvalue", "OFF", "complete", "1")
+        Dim sToday As String = Now.ToString("yyyy-MM-dd")
+        Dim sCalendar As String = Send("/calendarR1", "clientinput", "yes", "CalendarMode", "0", "ChartYear", "0")
+        Assert.Contains("popup('/detail0R1_" & sToday & "'); return false;""><img src=""/dalraTo/Images/SprinklerOff.gif""", sCalendar)
+        Dim sDetail As String = oProgram.GetPage("/detail0R1_" & sToday)
+        Assert.Contains("Front Lawn", sDetail)
+        Assert.Matches(">ON<[\s\S]*>OFF<", sDetail)
+        Assert.Contains("Annual Trend by Week", oProgram.GetPage("/CalendarR1_A"))
+    End Sub
+
+    <Fact>
+    Public Sub ZoneTimeSavesTheSlotDurationsAndPicturesShowsTheFile()
+        Send("/zonetime0_0", "clientinput", "yes", "AutoTime0_0_0", "12", "complete", "1")
+        Dim iDuration As Integer = GALVOLOR.RTData.rtiZoneDuration(0, Zone("R1"))
+        Dim sIni As String = oProgram.Ini("dalraTo.ini").ToUpper
+        Send("/zonetime0_0", "clientinput", "yes", "AutoTime0_0_0", "10", "complete", "1")
+        Assert.Equal(12, iDuration)
+        Assert.Contains("AUTOMINS0_0=12;12;", sIni)
+        Assert.Contains("src='/dalraTo/Pictures/Front_Lawn.jpg'", oProgram.GetPage("/picturesFront_Lawn^jpg"))
+    End Sub
+
+    <Fact>
+    Public Sub TouchCommandsRunAndStopZonesAndAreas()
+        oProgram.GetPage("/touch")
+        Assert.Contains("Stop_Zone_R1", Send("/touch?frame=hidden", "Frame", "hidden", "zone", CStr(Zone("R1")), "clientinput", "command", "clientvalue", "Run_Zone_R1"))
+        Assert.True(GALVOLOR.GlobalData.hs.isOn("R1"))
+        Send("/touch?frame=hidden", "Frame", "hidden", "zone", CStr(Zone("R1")), "clientinput", "command", "clientvalue", "Stop_Zone_R1")
+        GALVOLOR.RTData.oRealTimeClass.WaitForEvaluateWaterNow()
+        Assert.False(GALVOLOR.GlobalData.hs.isOn("R1"))
+        oProgram.GetPage("/kioskarea")
+        Assert.Contains("Stop_Area_2", Send("/kioskarea?frame=hidden", "Frame", "hidden", "area", "1", "clientinput", "command", "clientvalue", "Run_Area_2"))
+        Assert.True(GALVOLOR.GlobalData.hs.isOn("R2"))
+        Send("/kioskarea?frame=hidden", "Frame", "hidden", "area", "1", "clientinput", "command", "clientvalue", "Stop_Area_2")
+        Assert.False(GALVOLOR.GlobalData.hs.isOn("R2"))
+        Assert.Contains("font-size: small; color: #FFFFFF", oProgram.GetPage("/kioskarea?frame=touchcalendar"))
+    End Sub
+
+    <Fact>
+    Public Sub PollAndHeartbeatAnswer()
+        Assert.Contains("ACTION='\poll'", oProgram.GetPage("/poll"))
+        Assert.Equal("hbeat", oProgram.GetPage("/hbeat"))
+    End Sub
+End Class
