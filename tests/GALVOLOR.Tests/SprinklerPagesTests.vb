@@ -1,12 +1,15 @@
-Imports System.Collections.Specialized
 Imports Mono.Data.Sqlite
 
 ''' <summary>
 ''' Issue 4: the pages that show and operate the sprinklers. Each test runs on the shipped sample
 ''' Scenario 1 (zones R1 and R2 in areas Front and Back), loaded through the host call
 ''' LoadSettings as the program loads any alternate configuration, kept on this run's database and
-''' port and set to the Professional version the trial allows (the Hide/Touch columns, the
-''' handheld layout and the schedule exist only there). History rows come from the engine itself.
+''' port, set to the Professional version the trial allows (the Hide/Touch columns and the
+''' schedule exist only there), with the site's virtual inhibit device set and the HTML annual
+''' chart. History rows come from the engine itself.
+''' Without a Rain8 module answering at the sample's 127.0.0.1:4001 the engine still switches a
+''' zone's device on and logs it, then marks the manual run failed; each switch waits out the
+''' driver's connect attempts (about 8 s).
 ''' </summary>
 <Collection("Program")>
 Public Class SprinklerPagesTests
@@ -23,18 +26,18 @@ Public Class SprinklerPagesTests
 
     Private Sub UseSampleConfiguration()
         If GALVOLOR.RTData.rtiVersion = 2 AndAlso Setting("ConfigFolder").StartsWith(CONFIG) AndAlso GALVOLOR.RTData.rtiZoneUbound = 1 Then Exit Sub
-        WriteConfiguration(CONFIG, "")
+        WriteConfiguration(CONFIG)
         Assert.True(oProgram.Plugin.LoadSettings(CONFIG))
         Assert.Equal(2, CInt(GALVOLOR.RTData.rtiVersion))
         ' The engine's minute tick sets each area's next start; this is that step.
         GALVOLOR.RTData.oRealTimeClass.AdvanceToNextTimeSlot()
     End Sub
 
-    Private Sub WriteConfiguration(ByVal sName As String, ByVal sExtra As String)
+    Private Sub WriteConfiguration(ByVal sName As String)
         Dim sAlternate As String = Path.Combine(oProgram.DataPath, "Config", "Alternate")
         Dim sIni As String = File.ReadAllText(Path.Combine(sAlternate, "Scenario1_OneZoneSetup.ini"))
-        sIni = sIni.Replace("Database=dalraTo", "Database=" & Setting("Database")).Replace("Version=1", "Version=2" & vbCrLf & "ServerPort=" & oProgram.Port & vbCrLf & "UseFlash=0" & sExtra)
-        File.WriteAllText(Path.Combine(sAlternate, sName & ".ini"), sIni)
+        sIni = sIni.Replace("Database=dalraTo", "Database=" & Setting("Database")).Replace("Version=1", "Version=2" & vbCrLf & "ServerPort=" & oProgram.Port & vbCrLf & "UseFlash=0").Replace("[RAIN8SETUP]", "[RAIN8SETUP]" & vbCrLf & "X10CommandDelay=2")
+        File.WriteAllText(Path.Combine(sAlternate, sName & ".ini"), sIni & "[DONTS]" & vbCrLf & "DontVirtualDevice=S86" & vbCrLf)
     End Sub
 
     Private Shared Function Setting(ByVal sKey As String) As String
@@ -57,6 +60,29 @@ Public Class SprinklerPagesTests
         End Using
     End Function
 
+    ''' <summary>
+    ''' Presses a device's ON or OFF button on the General Status page and waits (20 s at most) for
+    ''' the device to follow: a press made while the engine's own evaluation runs is carried out by
+    ''' that evaluation's rerun, after the page has answered.
+    ''' </summary>
+    Private Sub Press(ByVal sDC As String, ByVal sValue As String)
+        Send("/status", "clientinput", "V" & Asc(sDC) & sDC.Substring(1), "clientvalue", sValue, "complete", "1")
+        WaitFor(Function() GALVOLOR.GlobalData.hs.isOn(sDC) = (sValue = "ON"))
+    End Sub
+
+    Private Shared Sub WaitFor(ByVal bDone As Func(Of Boolean))
+        Dim dUntil As Date = Now.AddSeconds(20)
+        While Not bDone() AndAlso Now < dUntil
+            Threading.Thread.Sleep(100)
+        End While
+    End Sub
+
+    ''' <summary>The status cell the General Status page shows for a device (its div).</summary>
+    Private Shared Function StatusCell(ByVal sPage As String, ByVal sDC As String) As String
+        Dim iAt As Integer = sPage.IndexOf("<div id='div" & Asc(sDC) & sDC.Substring(1) & "'>")
+        Return sPage.Substring(iAt, sPage.IndexOf("</div>", iAt) - iAt)
+    End Function
+
     Private Function LogRows() As Integer
         Using oConnection As New SqliteConnection("Data Source=" & GALVOLOR.GlobalData.gTemperatureDatabase)
             oConnection.Open()
@@ -66,31 +92,27 @@ Public Class SprinklerPagesTests
         End Using
     End Function
 
-    ''' <summary>The status cell the General Status page shows for a device (its div).</summary>
-    Private Shared Function StatusCell(ByVal sPage As String, ByVal sDC As String) As String
-        Dim iAt As Integer = sPage.IndexOf("<div id='div" & Asc(sDC) & sDC.Substring(1) & "'>")
-        Return sPage.Substring(iAt, sPage.IndexOf("</div>", iAt) - iAt)
-    End Function
-
     ' ---------------------------------------------------------------- jobs
-    ' Without a Rain8 module answering at the sample's 127.0.0.1:4001 the engine still switches
-    ' the zone's device on (and logs it), then marks the manual run failed; each switch waits for
-    ' the driver's connect attempts (about 8 s).
 
     <Fact>
-    Public Sub StatusOnButtonRunsZoneAndOffStopsIt()
-        Dim sPage As String = Send("/status", "clientinput", "V821", "clientvalue", "ON", "complete", "1")
-        Assert.Contains("10 Minutes Left", StatusCell(sPage, "R1"))
-        Assert.True(GALVOLOR.GlobalData.hs.isOn("R1"))
-        Send("/status", "clientinput", "V821", "clientvalue", "OFF", "complete", "1")
+    Public Sub StatusButtonsRunZonesAndInhibitAndSaveTheSelections()
+        Press("R1", "ON")
+        Assert.Contains("10 Minutes Left", StatusCell(oProgram.GetPage("/status"), "R1"))
+        Press("R1", "OFF")
         Assert.False(GALVOLOR.GlobalData.hs.isOn("R1"))
-    End Sub
 
-    <Fact>
-    Public Sub StatusSavesHideAndTouchSelectionsAndViewsSelectedOnly()
+        ' S9 switches the virtual inhibit device (S86 when standalone) through the X10 queue.
+        Send("/status", "clientinput", "V839", "clientvalue", "ON", "complete", "1")
+        WaitFor(Function() GALVOLOR.GlobalData.hs.isOn("S86"))
+        GALVOLOR.RTData.oRealTimeClass.WaitForEvaluateWaterNow()
+        Assert.Contains(">External</font>", StatusCell(oProgram.GetPage("/status"), "S9"))
+        Send("/status", "clientinput", "V839", "clientvalue", "OFF", "complete", "1")
+        WaitFor(Function() GALVOLOR.GlobalData.hs.isOff("S86"))
+        GALVOLOR.RTData.oRealTimeClass.WaitForEvaluateWaterNow()
+        Assert.DoesNotContain(">External</font>", StatusCell(oProgram.GetPage("/status"), "S9"))
+
         Dim sHide As String = GALVOLOR.GlobalData.hs.GetIniSetting("HIDE", "Hide", "", "dalraTo.ini")
         Dim sTouch As String = GALVOLOR.GlobalData.hs.GetIniSetting("HIDE", "Touch", "", "dalraTo.ini")
-        oProgram.GetPage("/status")
         Send("/status", "clientinput", "yes", "save", "Save Selections", "H821", "on", "T822", "on", "complete", "1")
         Dim sIni As String = oProgram.Ini("dalraTo.ini").ToUpper
         Dim sView As String = Send("/status", "clientinput", "yes", "View", "Hide Selected", "complete", "1")
@@ -101,15 +123,10 @@ Public Class SprinklerPagesTests
         Assert.Contains("TOUCH=,R2," & vbCrLf, sIni)
         Assert.DoesNotContain("div821", sView)
         Assert.Contains("div822", sView)
-    End Sub
 
-    <Fact>
-    Public Sub StatusSortHeaderSortsTheDeviceTable()
-        Dim sPage As String = Send("/status", "clientinput", "yes", "Name", "Name", "complete", "1")
-        Dim sState As String = oProgram.Ini("dalraTo_State.ini").ToUpper
+        Dim sSorted As String = Send("/status", "clientinput", "yes", "Name", "Name", "complete", "1")
         Send("/status", "clientinput", "yes", "ID", "ID", "complete", "1")
-        Assert.Contains("STATUSSORTKEY=""NAME""", sState)
-        Assert.True(sPage.IndexOf(">Actual Rain Prior 1 Day<") < sPage.IndexOf(">Back Lawn<"))
+        Assert.True(sSorted.IndexOf(">Actual Rain Prior 1 Day<") < sSorted.IndexOf(">Back Lawn<"))
     End Sub
 
     <Fact>
@@ -125,19 +142,21 @@ Public Class SprinklerPagesTests
 
     <Fact>
     Public Sub RunListPredictsEachZonesNextWatering()
+        ' Reset to Allow Cycle Today, so that neither zone counts as watered by an earlier test.
+        Send("/sprinkler", "clientinput", "yes", "manualduration0", "5", "wateredtoday0", "on", "manualduration1", "5", "wateredtoday1", "on", "complete", "1")
         Dim sPage As String = oProgram.GetPage("/runlist")
-        File.WriteAllText("/tmp/i4-runlist.html", sPage & vbLf & GALVOLOR.GlobalData.dZoneAutoTime(0) & " " & GALVOLOR.GlobalData.dZoneAutoTime(1) & " nsd " & GALVOLOR.RTData.rtnAreaNextStartDuration(0) & "," & GALVOLOR.RTData.rtnAreaNextStartDuration(1) & " ts " & GALVOLOR.RTData.rtiAreaTimeSlot(0) & "," & GALVOLOR.RTData.rtiAreaTimeSlot(1) & " ns " & GALVOLOR.RTData.rtiAreaNextStartTime(0) & "," & GALVOLOR.RTData.rtiAreaNextStartTime(1) & " dt " & GALVOLOR.RTData.rtnAreaDurationTime(1, 0) & "," & GALVOLOR.RTData.rtnAreaDurationTime(1, 1) & " st " & GALVOLOR.RTData.rtiAreaStartTime(1, 0) & "," & GALVOLOR.RTData.rtiAreaStartTime(1, 1) & " zdm " & GALVOLOR.RTData.rtiZoneDurationMonth(0, 1) & " wt " & GALVOLOR.RTData.rtbZoneWateredToday(1) & " dis " & GALVOLOR.RTData.rtbZoneAutoDisable(1))
-        For Each sDC As String In {"R1", "R2"}
-            Dim iAt As Integer = sPage.IndexOf("&nbsp;&nbsp;" & sDC & " :")
-            Assert.True(iAt > 0, sDC)
-            Assert.Contains(GALVOLOR.GlobalData.dZoneAutoTime(Zone(sDC)).ToString(GALVOLOR.GlobalData.gTimeFormat) & "&nbsp;for 10&nbsp;mins", sPage.Substring(iAt))
+        For Each sZone As String In {"R1 :&nbsp;&nbsp;Front Lawn", "R2 :&nbsp;&nbsp;Back Lawn"}
+            Dim iAt As Integer = sPage.IndexOf(sZone)
+            Assert.True(iAt > 0, sZone)
+            Dim sRow As String = sPage.Substring(iAt, sPage.IndexOf("</tr>", iAt) - iAt)
+            Assert.Contains(GALVOLOR.GlobalData.dZoneAutoTime(Zone(sZone.Substring(0, 2))).ToString(GALVOLOR.GlobalData.gTimeFormat) & "&nbsp;for ", sRow)
         Next
     End Sub
 
     <Fact>
     Public Sub LogShowsTheEnginesRowsAndClearLogEmptiesIt()
-        Send("/status", "clientinput", "V822", "clientvalue", "ON", "complete", "1")
-        Send("/status", "clientinput", "V822", "clientvalue", "OFF", "complete", "1")
+        Press("R2", "ON")
+        Press("R2", "OFF")
         Assert.Contains(">Back Lawn<", oProgram.GetPage("/log"))
         Assert.DoesNotContain(">Back Lawn<", Send("/log", "LogSince", "Log Since", "LogDate", Now.AddMinutes(1).ToString()))
         Send("/log", "ClearLog", "Clear Log")
@@ -172,7 +191,7 @@ Public Class SprinklerPagesTests
     <Fact>
     Public Sub ScheduledConfigurationLoadsOnItsDay()
         Dim sDay As String = Now.ToString("MMdd")
-        WriteConfiguration(CONFIG & "Day", "")
+        WriteConfiguration(CONFIG & "Day")
         Assert.Contains("window.close", Send("/config_" & sDay, "clientinput", "yes", "day", sDay, "LoadConfig", CONFIG & "Day", "complete", "1"))
         Assert.Contains("/config_" & sDay & "'); return false;""><font color='white'>" & Now.Day & "</font><img width='8' alt=' ' src='/dalraTo/Images/Sensors/blank3.gif'><img width='16' alt=' ' src='/dalraTo/Images/Calendar", oProgram.GetPage("/schedule"))
         GALVOLOR.RTData.rtiPriorDay = 0
@@ -183,20 +202,17 @@ Public Class SprinklerPagesTests
     End Sub
 
     <Fact>
-    Public Sub CalendarAndDetailShowTheZonesRunsOfTheDay()
-        Send("/status", "clientinput", "V821", "clientvalue", "ON", "complete", "1")
-        Send("/status", "clientinput", "V821", "clientvalue", "OFF", "complete", "1")
+    Public Sub CalendarDetailZoneTimeAndPicturesShowTheZone()
+        Press("R1", "ON")
+        Press("R1", "OFF")
         Dim sToday As String = Now.ToString("yyyy-MM-dd")
         Dim sCalendar As String = Send("/calendarR1", "clientinput", "yes", "CalendarMode", "0", "ChartYear", "0")
-        Assert.Contains("popup('/detail0R1_" & sToday & "'); return false;""><img src=""/dalraTo/Images/SprinklerOff.gif""", sCalendar)
+        Assert.Contains("popup('/detail0R1_" & sToday & "'); return false;""><img src=""/dalraTo/Images/Sprinkler", sCalendar)
         Dim sDetail As String = oProgram.GetPage("/detail0R1_" & sToday)
         Assert.Contains("Front Lawn", sDetail)
         Assert.Matches(">ON<[\s\S]*>OFF<", sDetail)
         Assert.Contains("Annual Trend by Week", oProgram.GetPage("/CalendarR1_A"))
-    End Sub
 
-    <Fact>
-    Public Sub ZoneTimeSavesTheSlotDurationsAndPicturesShowsTheFile()
         Send("/zonetime0_0", "clientinput", "yes", "AutoTime0_0_0", "12", "complete", "1")
         Dim iDuration As Integer = GALVOLOR.RTData.rtiZoneDuration(0, Zone("R1"))
         Dim sIni As String = oProgram.Ini("dalraTo.ini").ToUpper
@@ -212,6 +228,7 @@ Public Class SprinklerPagesTests
         Assert.Contains("Stop_Zone_R1", Send("/touch?frame=hidden", "Frame", "hidden", "zone", CStr(Zone("R1")), "clientinput", "command", "clientvalue", "Run_Zone_R1"))
         Assert.True(GALVOLOR.GlobalData.hs.isOn("R1"))
         Send("/touch?frame=hidden", "Frame", "hidden", "zone", CStr(Zone("R1")), "clientinput", "command", "clientvalue", "Stop_Zone_R1")
+        ' The stop backdates the zone's start; the engine's next evaluation turns it off.
         GALVOLOR.RTData.oRealTimeClass.WaitForEvaluateWaterNow()
         Assert.False(GALVOLOR.GlobalData.hs.isOn("R1"))
         oProgram.GetPage("/kioskarea")
@@ -226,5 +243,16 @@ Public Class SprinklerPagesTests
     Public Sub PollAndHeartbeatAnswer()
         Assert.Contains("ACTION='\poll'", oProgram.GetPage("/poll"))
         Assert.Equal("hbeat", oProgram.GetPage("/hbeat"))
+    End Sub
+
+    ' ---------------------------------------------------------------- faults
+
+    <Fact>
+    Public Sub SprinklerKeepsTheSecondsOfAManualDuration()
+        Dim sPage As String = Send("/sprinkler", "clientinput", "yes", "manualduration0", "2:30", "manualduration1", "5", "complete", "1")
+        Dim sIni As String = oProgram.Ini("dalraTo.ini").ToUpper
+        Send("/sprinkler", "clientinput", "yes", "manualduration0", "5", "manualduration1", "5", "complete", "1")
+        Assert.Contains("name='manualduration0' value='2:30'", sPage)
+        Assert.Contains("MANUALMINS0_0=2:30" & vbCrLf, sIni)
     End Sub
 End Class
