@@ -419,7 +419,7 @@ Public Class EtherRain
 
             sEtherIP = GlobalData.gHostIP
             lStep = 51
-            Dim EtherBroadcast As String = "255.255.255.255"
+            Dim EtherBroadcast As String = Trim(Replace(GlobalData.hs.GetIniSetting("RAIN8SETUP", "EtherBroadcast", "255.255.255.255", "dalraTo.ini"), Chr(34), ""))
 
             UDP_Receive = New TinyClient()
             UDP_Receive.Start(New IPEndPoint(IPAddress.Any, 0))
