@@ -210,7 +210,7 @@ Partial Module Common
 				For Each kvp In Rain8DeviceDictionary
 					Dim v As Rain8Device = kvp.Value
 					Dim vd As Rain8Device = v
-					If vd.Version = rtsModuleType(0) Then
+					If vd.Version = rtsModuleType(0) Or vd.Version = rtsModuleType(5) Or vd.Version = rtsModuleType(6) Then
 						parm1 = vd.DC
 						If hs.DeviceExists(parm1) = -1 Then
 							' The house code is created only once, before the first missing device

@@ -372,6 +372,8 @@ Public Class EtherIO
                             bEOF = True
                         End If
                     End While
+                    ' closing the response gives its connection back; unclosed ones use up the host's connection limit
+                    oResponse.Close()
 
                     If RTData.rtbDebugLog Then Common.hsWritelog("dalraTo Debug", "SendEtherCommand{" & iIndex.ToString & ") Response " & sResponseString)
 
@@ -524,7 +526,7 @@ Public Class EtherIO
 
             If sOperatingStatus = "WT" Then
                 iStep = 510
-            ElseIf sLastSend(0).Length <= 3 OrElse sLastSend(0).Substring(CInt(sLastSend(0).Length) - 2) <> "xs" Then
+            ElseIf sLastSend(0) <> "Status" Then
                 iStep = 510
             Else
                 Rain8Module.UpdateModuleStatus(CShort(iIndex + 1), iRowIndexOut, CShort(6))

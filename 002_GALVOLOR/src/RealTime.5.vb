@@ -103,7 +103,7 @@ Partial Friend Class RealTime
         If gEtherPort(0) = "" Then Exit Sub  'disabled
         If rtiEtherPollOption = 0 Then   'disabled
             Exit Sub
-        ElseIf rtiEtherRainPollOption = 2 Then  'send status of all
+        ElseIf rtiEtherPollOption = 2 Then  'send status of all
             ' Value 2 polls every master; other values poll only masters queued for status, once
             ' each.
             For jValve = 0 To rtiEtherRainMasterUbound
