@@ -1226,8 +1226,8 @@ Friend Class Rain8UPB
 
     Public Sub UPBSend(ByVal s As String)
         ' Offset 7 is the target ID because the framed message has one prefix character before the
-        ' body.
-        gLastSentDID = s.Substring(7, 2)
+        ' body. A PIM message (70 03) is shorter and has none, so Mid gives "" where Substring threw.
+        gLastSentDID = Mid(s, 8, 2)
 
 
         If GlobalData.gRain8UPBDriver = 2 Then
@@ -1450,16 +1450,16 @@ Friend Class Rain8UPB
 
                     bMeterDevice = False
                     If Not GlobalData.UPBMeterCollection Is Nothing Then
-                        If GlobalData.UPBMeterCollection.Count > 0 Then bMeterDevice = True
+                        If GlobalData.UPBMeterCollection.ContainsKey("M" & iModule) Then bMeterDevice = True
                     End If
 
                     bSwitchDevice = False
                     If Not GlobalData.UPBSwitchCollection Is Nothing Then
-                        If GlobalData.UPBSwitchCollection.Count > 0 Then bSwitchDevice = True
+                        If GlobalData.UPBSwitchCollection.ContainsKey("M" & iModule) Then bSwitchDevice = True
                     End If
 
-                    ' While any meter or switch sensors are configured, every "86" reply goes to
-                    ' them and returns "". In that case valve levels are not decoded or matched.
+                    ' An "86" reply from a module that is a meter or switch sensor goes to those
+                    ' sensors and returns "". Replies from valves are decoded and matched below.
                     If bMeterDevice Then
                         Dim oSensorCollection As List(Of Sensor)
                         Try
@@ -1475,10 +1475,12 @@ Friend Class Rain8UPB
                                 Try
                                     With oSensor
 
+                                        ' The count is the data: one byte, or two with the high byte first.
+                                        bCorrectdevice = True
                                         If iEnd = 14 Then
-                                            lReadValue = iSource * 256L + lReadValue
+                                            lReadValue = Sprinklers.FromHex(sKey)
                                         ElseIf iEnd = 16 Then
-                                            lReadValue = lReadValue * 256 + Sprinklers.FromHex(sData.Substring(14, 2))
+                                            lReadValue = Sprinklers.FromHex(sKey) * 256 + Sprinklers.FromHex(sData.Substring(14, 2))
                                         Else
                                             bCorrectdevice = False
                                         End If

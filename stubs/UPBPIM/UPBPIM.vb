@@ -14,7 +14,7 @@
 '   command 30 (report state) the device answers with a state report (command 86), which the PIM
 '                             passes on as PU <packet> CR: valves report their level (64 on, 00 off),
 '                             the meter input its pulse count in two bytes, the switch input
-'                             00 closed or 01 open
+'                             00 closed or 64 open
 ' Valve IDs are (unit - 1) * 8 + valve for the units given. The meter counts one pulse per open
 ' valve each second. Every packet received is kept in Packets and printed.
 '
@@ -191,7 +191,7 @@ Public Class UPBPIMModule
                     If iDest = iMeterID And iMeterID > 0 Then
                         sData = (iPulses >> 8).ToString("X2") & (iPulses And &HFF).ToString("X2")
                     ElseIf iDest = iSwitchID And iSwitchID > 0 Then
-                        sData = If(SwitchClosed, "00", "01")
+                        sData = If(SwitchClosed, "00", "64")
                     Else
                         sData = If(oValves(iDest), "64", "00")
                     End If
