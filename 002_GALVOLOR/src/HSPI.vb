@@ -2319,6 +2319,8 @@ Imports System.IO
                 arrDuration = Sprinklers.MinutesAndSeconds(sDuration)
                 RTData.rtiZoneManualDuration(iZone) = arrDuration(0)
                 RTData.rtiZoneManualDurationSeconds(iZone) = arrDuration(1)
+                ' Puts the zone under manual control, as the pages and host events do after arming a zone.
+                RTData.oRealTimeClass.CheckManualControl(iZone)
 
                 Exit For
             End If

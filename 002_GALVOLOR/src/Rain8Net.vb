@@ -894,6 +894,9 @@ Public Class Rain8Net
                 oNetStream.Close()
                 oNetStream = Nothing
             End If
+            ' Once its stream was taken, a closed TcpClient keeps its closed socket as Client, so
+            ' it is dropped and the next open makes a new one.
+            Rain8NetWinsock = Nothing
 
         End If
 

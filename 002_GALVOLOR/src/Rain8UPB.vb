@@ -1892,6 +1892,8 @@ Friend Class Rain8UPB
             oUPBStream.Close()
             oUPBStream = Nothing
         End If
+        ' As in Shutdown_Socket: the next open makes a new TcpClient, since a closed one cannot connect again.
+        Rain8UPBConnectTimer = Nothing
 
     End Sub
 
