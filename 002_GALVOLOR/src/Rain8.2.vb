@@ -224,9 +224,9 @@ End Module
     End Sub
 
     Public Sub IncrementCommTestResult(ByVal iResult As Short)
-        ' Only results 1 up to the array's upper bound (4) are counted. Zero, negative or larger
-        ' values are ignored, so slot 0 is never incremented here.
-        If iResult > 0 And iResult <= UBound(iCommTestResult) Then
+        ' Only results 0 (wrong off) up to the array's upper bound (4) are counted. Negative or
+        ' larger values are ignored.
+        If iResult >= 0 And iResult <= UBound(iCommTestResult) Then
             iCommTestResult(iResult) += 1
         Else
             Dim iNothing As Integer = 0

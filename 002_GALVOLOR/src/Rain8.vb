@@ -642,6 +642,9 @@ Class Rain8
                                     x = 580
                                     If gPollingForUnits Then
                                         x = 590
+                                        ' Cleared first, as below, so the next probe is sent
+                                        ' rather than left waiting in the queue.
+                                        bSendBusy = False
                                         FindNextRain8Module(gPollingIndex)
                                         x = 600
                                     End If

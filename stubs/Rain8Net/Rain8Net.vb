@@ -13,7 +13,8 @@
 '   50 uu EF  switch input of unit uu,  answered 50 EF ss (ss 0 = closed)
 '   50 uu E7  clear the pulse counter of unit uu (no answer)
 ' A unit that is not in the chain does not answer. The counter counts one pulse per open valve
-' of the unit each second. Every frame received is kept in Frames and printed.
+' of the unit each second. A broken valve (BrokenValve) acknowledges its commands but stays
+' closed. Every frame received is kept in Frames and printed.
 '
 ' Start: mono Rain8Net.exe <port> [units, e.g. 1,2]
 '*****************************************************************************************************
@@ -30,6 +31,10 @@ Public Class Rain8NetModule
 
     ''' <summary>Switch input of every unit: True while closed.</summary>
     Public Property SwitchClosed As Boolean
+
+    ''' <summary>A valve (1 to 8, 0 for none) whose solenoid is broken: every unit acknowledges
+    ''' the command for it, but it stays closed.</summary>
+    Public Property BrokenValve As Integer
 
     Public Sub New(ByVal iPort As Integer, ByVal aUnits() As Integer)
         For Each iUnit As Integer In aUnits
@@ -161,7 +166,7 @@ Public Class Rain8NetModule
                 Select Case aFrame(2) And &HF0
                     Case &H30
                         If iValve < 1 Or iValve > 8 Then Return Nothing
-                        oValves(iUnit) = oValves(iUnit) Or (1 << (iValve - 1))
+                        If iValve <> BrokenValve Then oValves(iUnit) = oValves(iUnit) Or (1 << (iValve - 1))
                         Return aFrame
                     Case &H40
                         If iValve < 1 Or iValve > 8 Then Return Nothing
