@@ -255,15 +255,10 @@ Public Class Rain8Net
             System.Threading.Thread.Sleep(100)
         End While
 
-        ' Also holds sends while failure recovery is running, so commands never reach a connection
-        ' that is being reopened.
-        While RTData.oRealTimeClass.FailRecoveryTimer.Enabled
-            ' Sends are paced by Rain8FlowTimer, which runs for half of gRain8NetDelay after each
-            ' send. For example, a delay of 500 gives 250 ms. A value of zero makes the Interval
-            ' invalid, so the delay must be positive. The timer is only created in
-            ' OpenRain8NetPort, so that must have run before any send.
-            System.Threading.Thread.Sleep(100)
-        End While
+        ' Sends are paced by Rain8FlowTimer, which runs for half of gRain8NetDelay after each
+        ' send. For example, a delay of 500 gives 250 ms. A value of zero makes the Interval
+        ' invalid, so the delay must be positive. The timer is only created in
+        ' OpenRain8NetPort, so that must have run before any send.
 
         If gTCPPortNet(iIndex) = True Then
             Rain8NetSendData_Socket(bBytes)
