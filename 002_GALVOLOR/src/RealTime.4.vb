@@ -661,7 +661,6 @@ Partial Class RealTime
             If rtiWaterTankLevelMax > 0 And Not hs.isOn(rtsHouseCode & CStr(62)) Then
                 If Not bOverride Then
                     sTrigger = sTrigger & Chr(44) & "Tank"
-                    bTurnOff = True
                     If Not hs.isOn(rtsHouseCode & CStr(27)) Then
 
                         FormatHTML(27, "", True)
@@ -679,6 +678,9 @@ Partial Class RealTime
                         End If
 
                     End If
+                    ' Set after the notice, as for every other restriction (set before it, the
+                    ' empty tank was never reported).
+                    bTurnOff = True
                 End If
 
             Else

@@ -148,12 +148,14 @@ Partial Friend Class RealTime
                     End If
 
 
+                    ' A change is needed only where the device did not follow the request.
+                    bChangeNeeded = False
                     If currentState Then
-                        If requestState = "on" Then
+                        If requestState = "off" Then
                             bChangeNeeded = True
                             ' *** 2.1.2.0 *** end
                         End If
-                    ElseIf requestState = "off" Then
+                    ElseIf requestState = "on" Then
                         bChangeNeeded = True
                     End If
 
