@@ -16,7 +16,8 @@ Public Class StartTests
 
     <Fact>
     Public Sub UnlicensedPagesShowRegistrationUntilTrial()
-        Assert.Contains("Trial", oProgram.GetPage("/runlist"))
+        ' Only while no earlier test has pressed Trial (the program is shared by all tests).
+        If Not GALVOLOR.RTData.rtbTrialButtonPressed Then Assert.Contains("Trial", oProgram.GetPage("/runlist"))
         oProgram.StartTrial()
         Assert.False(GALVOLOR.RTData.rtbInitializationActive)
         Assert.Contains("General Status", oProgram.GetPage("/status"))
