@@ -29,6 +29,22 @@ Public Class HostedTests
         End Using
     End Function
 
+    ''' <summary>
+    ''' The result the example printed for a host call ("call &lt;sCall&gt; returned &lt;result&gt;"),
+    ''' the first such line after sAfter when that is given.
+    ''' </summary>
+    Private Shared Function Result(ByVal sCall As String, Optional ByVal sAfter As String = "") As String
+        Dim sOut As String = oRun.Value
+        Dim i As Integer = sOut.IndexOf(sAfter, StringComparison.Ordinal)
+        Dim sLine As String = "call " & sCall & " returned "
+        If i >= 0 Then i = sOut.IndexOf(sLine, i, StringComparison.Ordinal)
+        If i < 0 Then Return "(not printed)"
+        i += sLine.Length
+        Dim j As Integer = sOut.IndexOf(vbLf, i, StringComparison.Ordinal)
+        If j < 0 Then j = sOut.Length
+        Return sOut.Substring(i, j - i).TrimEnd(ChrW(13))
+    End Function
+
     <Fact>
     Public Sub HostedStartRegistersMenusAndMakesStatusDevicesInTheHost()
         Dim sOut As String = oRun.Value
@@ -41,11 +57,11 @@ Public Class HostedTests
     <Fact>
     Public Sub HostApiAnswersFromTheZonesAndReportsToTheHost()
         Dim sOut As String = oRun.Value
-        Assert.Contains("call ScheduledMinutes J1 returned 10", sOut)
-        Assert.Contains("call OverallStatus returned J1 (Front Lawn)", sOut)
-        Assert.Contains("host got ValueChangeEvent", sOut.Substring(sOut.IndexOf("call HSEvent X10 J2 on", StringComparison.Ordinal)))
-        Assert.Contains("call VideoAsp status poll returned 3,", sOut)
-        Assert.Contains("call ShutdownIO returned (done)", sOut)
+        Assert.Equal("J1 (Front Lawn) with 3 Minutes Left", Result("OverallStatus"))
+        Assert.Equal("5", Result("RemainingMinutes J2", "call HSEvent J2 on"))
+        Assert.Contains("host got ValueChangeEvent", sOut.Substring(sOut.IndexOf("call HSEvent J2 on", StringComparison.Ordinal)))
+        Assert.StartsWith("3,", Result("VideoAsp status poll"))
+        Assert.Equal("(done)", Result("ShutdownIO"))
     End Sub
 
     <Fact>
@@ -62,5 +78,67 @@ Public Class HostedTests
         Assert.Contains("call plug-in list read again by the licence timer returned True", sOut)
         Assert.Contains("call web server /status (still unlicensed) returned    Registration", sOut)
         Assert.Contains("call web server /status (trial) returned    General Status", sOut)
+    End Sub
+
+    ''' <summary>With X10InterfaceOption=2 the area's first valve goes on through the host's ExecX10.</summary>
+    <Fact>
+    Public Sub ValveCommandsThroughTheHostReachItsExecX10()
+        Dim sOut As String = oRun.Value
+        Dim iRun As Integer = sOut.IndexOf("call SetIO A45 on", StringComparison.Ordinal)
+        Assert.True(iRun >= 0 AndAlso sOut.IndexOf("host got ExecX10 J1 ON", iRun, StringComparison.Ordinal) > 0, "ExecX10 J1 ON did not reach the host after the area run")
+        Assert.Equal("2", Result("host valve J1 status (2 on, 3 off)"))
+    End Sub
+
+    ''' <summary>
+    ''' The host's soil probe (area 1's HS soil source) and thermometer (HomeSeer temperature
+    ''' source) are read into the status devices, and the clean-up keeps the probe in the host.
+    ''' </summary>
+    <Fact>
+    Public Sub HostDevicesChosenAsSensorSourcesAreRead()
+        Assert.Equal("37 (HS), value 3700", Result("host soil sensor area 1 (from K1)"))
+        Assert.Equal("6400", Result("host temperature sensor value (from K2)"))
+        Assert.DoesNotContain("host got DeleteDevice 1" & vbLf, oRun.Value.Replace(vbCr, ""))
+    End Sub
+
+    <Fact>
+    Public Sub SetIOAreaOffSwitchesTheRunningValveOffAtTheHost()
+        Assert.Equal("3", Result("host valve J2 status after the area stops (2 on, 3 off)"))
+    End Sub
+
+    <Fact>
+    Public Sub SetManualControlSetsTheZonesManualMinutes()
+        Assert.Equal("3", Result("ScheduledMinutes J1", "call SetManualControl J1 3:00"))
+    End Sub
+
+    <Fact>
+    Public Sub CurrentSprinklerZoneIsTheValveTheAreaRuns()
+        Assert.Equal("J1", Result("CurrentSprinklerZone(0)", "call SetIO A45 on"))
+    End Sub
+
+    <Fact>
+    Public Sub NextSprinklerZoneIsTheAreasNextValveDue()
+        Assert.Equal("J2", Result("NextSprinklerZone(0)", "call SetIO A45 on"))
+    End Sub
+
+    <Fact>
+    Public Sub PreviousSprinklerZoneIsTheValveThatRanItsTime()
+        Assert.Equal("J2", Result("PreviousSprinklerZone(0)"))
+    End Sub
+
+    ''' <summary>J2 marked watered today on the Zone Status page is due again after ForceNewDay.</summary>
+    <Fact>
+    Public Sub ForceNewDayClearsWateredToday()
+        Assert.Equal("Reset to Allow Cycle Today > Skip Cycle Today", Result("Zone Status page, J2") & " > " & Result("Zone Status page, J2", "call ForceNewDay"))
+    End Sub
+
+    ''' <summary>The alternate configuration gives zone J2 12 minutes instead of 10.</summary>
+    <Fact>
+    Public Sub LoadSettingsSwitchesToTheAlternateConfiguration()
+        Assert.Equal("10 > 12", Result("ScheduledMinutes J2") & " > " & Result("ScheduledMinutes J2", "call LoadSettings HostExample"))
+    End Sub
+
+    <Fact>
+    Public Sub ListOfHSDevicesNamesTheZoneDevicesInTheHost()
+        Assert.Contains("FRONT_LAWN", Result("ListOfHSDevices").Split(","c))
     End Sub
 End Class
