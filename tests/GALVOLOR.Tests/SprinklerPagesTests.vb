@@ -36,7 +36,7 @@ Public Class SprinklerPagesTests
     Private Sub WriteConfiguration(ByVal sName As String)
         Dim sAlternate As String = Path.Combine(oProgram.DataPath, "Config", "Alternate")
         Dim sIni As String = File.ReadAllText(Path.Combine(sAlternate, "Scenario1_OneZoneSetup.ini"))
-        sIni = sIni.Replace("Database=dalraTo", "Database=" & Setting("Database")).Replace("Version=1", "Version=2" & vbCrLf & "ServerPort=" & oProgram.Port & vbCrLf & "UseFlash=0").Replace("[RAIN8SETUP]", "[RAIN8SETUP]" & vbCrLf & "X10CommandDelay=2")
+        sIni = sIni.Replace("Database=dalraTo.db", "Database=" & Setting("Database")).Replace("Version=1", "Version=2" & vbCrLf & "ServerPort=" & oProgram.Port & vbCrLf & "UseFlash=0").Replace("[RAIN8SETUP]", "[RAIN8SETUP]" & vbCrLf & "X10CommandDelay=2")
         File.WriteAllText(Path.Combine(sAlternate, sName & ".ini"), sIni & "[DONTS]" & vbCrLf & "DontVirtualDevice=S86" & vbCrLf)
     End Sub
 
