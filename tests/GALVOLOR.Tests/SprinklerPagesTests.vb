@@ -36,7 +36,9 @@ Public Class SprinklerPagesTests
     Private Sub WriteConfiguration(ByVal sName As String)
         Dim sAlternate As String = Path.Combine(oProgram.DataPath, "Config", "Alternate")
         Dim sIni As String = File.ReadAllText(Path.Combine(sAlternate, "Scenario1_OneZoneSetup.ini"))
-        sIni = sIni.Replace("Database=dalraTo", "Database=" & Setting("Database")).Replace("Version=1", "Version=2" & vbCrLf & "ServerPort=" & oProgram.Port & vbCrLf & "UseFlash=0").Replace("[RAIN8SETUP]", "[RAIN8SETUP]" & vbCrLf & "X10CommandDelay=2")
+        ' The sample names its SQLite file (Database=dalraTo.db): the whole line becomes this run's
+        ' database, so that every configuration written here keeps the fixture's file.
+        sIni = Text.RegularExpressions.Regex.Replace(sIni, "(?m)^Database=[^\r\n]*", "Database=" & Path.Combine(oProgram.DataPath, "Data", "dalraTo", "dalraTo.db")).Replace("Version=1", "Version=2" & vbCrLf & "ServerPort=" & oProgram.Port & vbCrLf & "UseFlash=0").Replace("[RAIN8SETUP]", "[RAIN8SETUP]" & vbCrLf & "X10CommandDelay=2")
         File.WriteAllText(Path.Combine(sAlternate, sName & ".ini"), sIni & "[DONTS]" & vbCrLf & "DontVirtualDevice=S86" & vbCrLf)
     End Sub
 
