@@ -72,6 +72,23 @@ Public Class SprinklerPagesTests
         WaitFor(Function() GALVOLOR.GlobalData.hs.isOn(sDC) = (sValue = "ON"))
     End Sub
 
+    ''' <summary>
+    ''' Waits for the engine's evaluation that carries the last command. The engine's minute tick
+    ''' evaluates while it holds gSetupSync; a WaitForEvaluateWaterNow (a page's or a test's) made
+    ''' meanwhile only flags a rerun and returns at once, and the tick runs that rerun before it
+    ''' lets the lock go.
+    ''' </summary>
+    Private Shared Sub Settle()
+        SyncLock GALVOLOR.GlobalData.gSetupSync.SyncRoot
+        End SyncLock
+    End Sub
+
+    ''' <summary>Runs the engine's evaluation as the program does and waits for it (see Settle).</summary>
+    Private Shared Sub Evaluate()
+        GALVOLOR.RTData.oRealTimeClass.WaitForEvaluateWaterNow()
+        Settle()
+    End Sub
+
     Private Shared Sub WaitFor(ByVal bDone As Func(Of Boolean))
         Dim dUntil As Date = Now.AddSeconds(20)
         While Not bDone() AndAlso Now < dUntil
@@ -106,11 +123,11 @@ Public Class SprinklerPagesTests
         ' S9 switches the virtual inhibit device (S86 when standalone) through the X10 queue.
         Send("/status", "clientinput", "V839", "clientvalue", "ON", "complete", "1")
         WaitFor(Function() GALVOLOR.GlobalData.hs.isOn("S86"))
-        GALVOLOR.RTData.oRealTimeClass.WaitForEvaluateWaterNow()
+        Evaluate()
         Assert.Contains(">External</font>", StatusCell(oProgram.GetPage("/status"), "S9"))
         Send("/status", "clientinput", "V839", "clientvalue", "OFF", "complete", "1")
         WaitFor(Function() GALVOLOR.GlobalData.hs.isOff("S86"))
-        GALVOLOR.RTData.oRealTimeClass.WaitForEvaluateWaterNow()
+        Evaluate()
         Assert.DoesNotContain(">External</font>", StatusCell(oProgram.GetPage("/status"), "S9"))
 
         Dim sHide As String = GALVOLOR.GlobalData.hs.GetIniSetting("HIDE", "Hide", "", "dalraTo.ini")
@@ -228,15 +245,19 @@ Public Class SprinklerPagesTests
     Public Sub TouchCommandsRunAndStopZonesAndAreas()
         oProgram.GetPage("/touch")
         Assert.Contains("Stop_Zone_R1", Send("/touch?frame=hidden", "Frame", "hidden", "zone", CStr(Zone("R1")), "clientinput", "command", "clientvalue", "Run_Zone_R1"))
+        ' As with Press: a command made while the engine's minute tick evaluates runs in its rerun.
+        WaitFor(Function() GALVOLOR.GlobalData.hs.isOn("R1"))
         Assert.True(GALVOLOR.GlobalData.hs.isOn("R1"))
         Send("/touch?frame=hidden", "Frame", "hidden", "zone", CStr(Zone("R1")), "clientinput", "command", "clientvalue", "Stop_Zone_R1")
         ' The stop backdates the zone's start; the engine's next evaluation turns it off.
-        GALVOLOR.RTData.oRealTimeClass.WaitForEvaluateWaterNow()
+        Evaluate()
         Assert.False(GALVOLOR.GlobalData.hs.isOn("R1"))
         oProgram.GetPage("/kioskarea")
         Assert.Contains("Stop_Area_2", Send("/kioskarea?frame=hidden", "Frame", "hidden", "area", "1", "clientinput", "command", "clientvalue", "Run_Area_2"))
+        WaitFor(Function() GALVOLOR.GlobalData.hs.isOn("R2"))
         Assert.True(GALVOLOR.GlobalData.hs.isOn("R2"))
         Send("/kioskarea?frame=hidden", "Frame", "hidden", "area", "1", "clientinput", "command", "clientvalue", "Stop_Area_2")
+        Settle()
         Assert.False(GALVOLOR.GlobalData.hs.isOn("R2"))
         Assert.Contains("font-size: small; color: #FFFFFF", oProgram.GetPage("/kioskarea?frame=touchcalendar"))
     End Sub
