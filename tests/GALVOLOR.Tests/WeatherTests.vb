@@ -13,6 +13,7 @@ Public Class WebServicesStandIn
     Public ReadOnly Server As WebServices.WebServicesServer
     Public ReadOnly WeatherFile As String = Path.Combine(Path.GetTempPath(), "dalraTo-weather-" & Guid.NewGuid().ToString("N") & ".txt")
     Private ReadOnly oWeather As New Dictionary(Of String, String)
+    Private ReadOnly oKeptProxy As IWebProxy = WebRequest.DefaultWebProxy
 
     Public Sub New()
         SetWeather("TemperatureF", "72")
@@ -28,10 +29,13 @@ Public Class WebServicesStandIn
     End Sub
 
     ''' <summary>
-    ''' The proxy stays on this loopback port: the program runs on after these tests with the
-    ''' weather sources they chose, and its downloads must keep failing here, not go outside.
+    ''' The proxy goes back to the one these tests found (the shared fixture's stand-in on this
+    ''' machine): the program runs on after these tests with the weather sources they chose, and
+    ''' its downloads (the daily update check too) must still reach a stand-in, not go outside nor
+    ''' wait out their timers on this stopped one.
     ''' </summary>
     Public Sub Dispose() Implements IDisposable.Dispose
+        WebRequest.DefaultWebProxy = oKeptProxy
         Server.Stop()
         File.Delete(WeatherFile)
     End Sub
