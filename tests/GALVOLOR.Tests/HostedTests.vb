@@ -8,8 +8,10 @@
 <Collection("Program")>
 Public Class HostedTests
     Private Shared ReadOnly oRun As New Lazy(Of String)(AddressOf RunExample)
+    Private Shared iOutsideServersPort As Integer
 
     Public Sub New(ByVal fixture As ProgramFixture)
+        iOutsideServersPort = fixture.OutsideServers.Port
     End Sub
 
     Private Shared Function RunExample() As String
@@ -22,6 +24,9 @@ Public Class HostedTests
         Next
         Dim oStart As New ProcessStartInfo("mono", """" & Path.Combine(sFolder, "HostExample.exe") & """") With {.UseShellExecute = False, .RedirectStandardOutput = True, .WorkingDirectory = sFolder}
         oStart.EnvironmentVariables("MONO_IOMAP") = "all"
+        ' As the README's start does: the example's downloads (the update check of its new day) go
+        ' to the fixture's outside-server stand-in instead of waiting out their 45 s timers.
+        oStart.EnvironmentVariables("http_proxy") = "http://127.0.0.1:" & iOutsideServersPort
         Using oExample As Process = Process.Start(oStart)
             Dim sOutput As String = oExample.StandardOutput.ReadToEnd()
             oExample.WaitForExit()
