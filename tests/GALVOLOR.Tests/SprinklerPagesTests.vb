@@ -36,7 +36,9 @@ Public Class SprinklerPagesTests
     Private Sub WriteConfiguration(ByVal sName As String)
         Dim sAlternate As String = Path.Combine(oProgram.DataPath, "Config", "Alternate")
         Dim sIni As String = File.ReadAllText(Path.Combine(sAlternate, "Scenario1_OneZoneSetup.ini"))
-        sIni = sIni.Replace("Database=dalraTo.db", "Database=" & Setting("Database")).Replace("Version=1", "Version=2" & vbCrLf & "ServerPort=" & oProgram.Port & vbCrLf & "UseFlash=0").Replace("[RAIN8SETUP]", "[RAIN8SETUP]" & vbCrLf & "X10CommandDelay=2")
+        ' The sample names its SQLite file (Database=dalraTo.db): the whole line becomes this run's
+        ' database, so that every configuration written here keeps the fixture's file.
+        sIni = Text.RegularExpressions.Regex.Replace(sIni, "(?m)^Database=[^\r\n]*", "Database=" & Path.Combine(oProgram.DataPath, "Data", "dalraTo", "dalraTo.db")).Replace("Version=1", "Version=2" & vbCrLf & "ServerPort=" & oProgram.Port & vbCrLf & "UseFlash=0").Replace("[RAIN8SETUP]", "[RAIN8SETUP]" & vbCrLf & "X10CommandDelay=2")
         File.WriteAllText(Path.Combine(sAlternate, sName & ".ini"), sIni & "[DONTS]" & vbCrLf & "DontVirtualDevice=S86" & vbCrLf)
     End Sub
 
@@ -68,6 +70,23 @@ Public Class SprinklerPagesTests
     Private Sub Press(ByVal sDC As String, ByVal sValue As String)
         Send("/status", "clientinput", "V" & Asc(sDC) & sDC.Substring(1), "clientvalue", sValue, "complete", "1")
         WaitFor(Function() GALVOLOR.GlobalData.hs.isOn(sDC) = (sValue = "ON"))
+    End Sub
+
+    ''' <summary>
+    ''' Waits for the engine's evaluation that carries the last command. The engine's minute tick
+    ''' evaluates while it holds gSetupSync; a WaitForEvaluateWaterNow (a page's or a test's) made
+    ''' meanwhile only flags a rerun and returns at once, and the tick runs that rerun before it
+    ''' lets the lock go.
+    ''' </summary>
+    Private Shared Sub Settle()
+        SyncLock GALVOLOR.GlobalData.gSetupSync.SyncRoot
+        End SyncLock
+    End Sub
+
+    ''' <summary>Runs the engine's evaluation as the program does and waits for it (see Settle).</summary>
+    Private Shared Sub Evaluate()
+        GALVOLOR.RTData.oRealTimeClass.WaitForEvaluateWaterNow()
+        Settle()
     End Sub
 
     Private Shared Sub WaitFor(ByVal bDone As Func(Of Boolean))
@@ -104,11 +123,11 @@ Public Class SprinklerPagesTests
         ' S9 switches the virtual inhibit device (S86 when standalone) through the X10 queue.
         Send("/status", "clientinput", "V839", "clientvalue", "ON", "complete", "1")
         WaitFor(Function() GALVOLOR.GlobalData.hs.isOn("S86"))
-        GALVOLOR.RTData.oRealTimeClass.WaitForEvaluateWaterNow()
+        Evaluate()
         Assert.Contains(">External</font>", StatusCell(oProgram.GetPage("/status"), "S9"))
         Send("/status", "clientinput", "V839", "clientvalue", "OFF", "complete", "1")
         WaitFor(Function() GALVOLOR.GlobalData.hs.isOff("S86"))
-        GALVOLOR.RTData.oRealTimeClass.WaitForEvaluateWaterNow()
+        Evaluate()
         Assert.DoesNotContain(">External</font>", StatusCell(oProgram.GetPage("/status"), "S9"))
 
         Dim sHide As String = GALVOLOR.GlobalData.hs.GetIniSetting("HIDE", "Hide", "", "dalraTo.ini")
@@ -226,15 +245,19 @@ Public Class SprinklerPagesTests
     Public Sub TouchCommandsRunAndStopZonesAndAreas()
         oProgram.GetPage("/touch")
         Assert.Contains("Stop_Zone_R1", Send("/touch?frame=hidden", "Frame", "hidden", "zone", CStr(Zone("R1")), "clientinput", "command", "clientvalue", "Run_Zone_R1"))
+        ' As with Press: a command made while the engine's minute tick evaluates runs in its rerun.
+        WaitFor(Function() GALVOLOR.GlobalData.hs.isOn("R1"))
         Assert.True(GALVOLOR.GlobalData.hs.isOn("R1"))
         Send("/touch?frame=hidden", "Frame", "hidden", "zone", CStr(Zone("R1")), "clientinput", "command", "clientvalue", "Stop_Zone_R1")
         ' The stop backdates the zone's start; the engine's next evaluation turns it off.
-        GALVOLOR.RTData.oRealTimeClass.WaitForEvaluateWaterNow()
+        Evaluate()
         Assert.False(GALVOLOR.GlobalData.hs.isOn("R1"))
         oProgram.GetPage("/kioskarea")
         Assert.Contains("Stop_Area_2", Send("/kioskarea?frame=hidden", "Frame", "hidden", "area", "1", "clientinput", "command", "clientvalue", "Run_Area_2"))
+        WaitFor(Function() GALVOLOR.GlobalData.hs.isOn("R2"))
         Assert.True(GALVOLOR.GlobalData.hs.isOn("R2"))
         Send("/kioskarea?frame=hidden", "Frame", "hidden", "area", "1", "clientinput", "command", "clientvalue", "Stop_Area_2")
+        Settle()
         Assert.False(GALVOLOR.GlobalData.hs.isOn("R2"))
         Assert.Contains("font-size: small; color: #FFFFFF", oProgram.GetPage("/kioskarea?frame=touchcalendar"))
     End Sub
