@@ -15,6 +15,8 @@ Imports Mono.Data.Sqlite
 Public Class SprinklerPagesTests
     Private Const CONFIG As String = "Issue4Pages"
     Private ReadOnly oProgram As ProgramFixture
+    ' The sample's Rain8Net module, answering on this machine (its unit 1 holds R1 and R2).
+    Private Shared oRain8 As Global.Rain8Net.Rain8NetModule
 
     Public Sub New(ByVal fixture As ProgramFixture)
         oProgram = fixture
@@ -26,6 +28,7 @@ Public Class SprinklerPagesTests
 
     Private Sub UseSampleConfiguration()
         If GALVOLOR.RTData.rtiVersion = 2 AndAlso Setting("ConfigFolder").StartsWith(CONFIG) AndAlso GALVOLOR.RTData.rtiZoneUbound = 1 Then Exit Sub
+        If oRain8 Is Nothing Then oRain8 = New Global.Rain8Net.Rain8NetModule(0, {1})
         WriteConfiguration(CONFIG)
         Assert.True(oProgram.Plugin.LoadSettings(CONFIG))
         Assert.Equal(2, CInt(GALVOLOR.RTData.rtiVersion))
@@ -38,7 +41,7 @@ Public Class SprinklerPagesTests
         Dim sIni As String = File.ReadAllText(Path.Combine(sAlternate, "Scenario1_OneZoneSetup.ini"))
         ' The sample names its SQLite file (Database=dalraTo.db): the whole line becomes this run's
         ' database, so that every configuration written here keeps the fixture's file.
-        sIni = Text.RegularExpressions.Regex.Replace(sIni, "(?m)^Database=[^\r\n]*", "Database=" & Path.Combine(oProgram.DataPath, "Data", "dalraTo", "dalraTo.db")).Replace("Version=1", "Version=2" & vbCrLf & "ServerPort=" & oProgram.Port & vbCrLf & "UseFlash=0").Replace("[RAIN8SETUP]", "[RAIN8SETUP]" & vbCrLf & "X10CommandDelay=2")
+        sIni = Text.RegularExpressions.Regex.Replace(sIni, "(?m)^Database=[^\r\n]*", "Database=" & Path.Combine(oProgram.DataPath, "Data", "dalraTo", "dalraTo.db")).Replace("Version=1", "Version=2" & vbCrLf & "ServerPort=" & oProgram.Port & vbCrLf & "UseFlash=0").Replace("[RAIN8SETUP]", "[RAIN8SETUP]" & vbCrLf & "X10CommandDelay=2").Replace("Rain8Port=4001", "Rain8Port=" & oRain8.Port)
         File.WriteAllText(Path.Combine(sAlternate, sName & ".ini"), sIni & "[DONTS]" & vbCrLf & "DontVirtualDevice=S86" & vbCrLf)
     End Sub
 
