@@ -310,6 +310,7 @@ Public Class WateringEngineTests
 
     Private Function WriteAlternate(ByVal sName As String, ByVal sVersion As String) As GALVOLOR.IniTool
         Dim sPath As String = Path.Combine(oProgram.DataPath, "Config", "Alternate", sName & ".ini")
+        Directory.CreateDirectory(Path.GetDirectoryName(sPath))
         File.WriteAllText(sPath, sOriginal)
         Dim oIni As New GALVOLOR.IniTool
         oIni.Load(sPath)
