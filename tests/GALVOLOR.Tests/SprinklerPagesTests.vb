@@ -143,8 +143,8 @@ Public Class SprinklerPagesTests
         GALVOLOR.GlobalData.hs.SaveIniSetting("HIDE", "Touch", sTouch, "dalraTo.ini")
         Assert.Contains("HIDE=,R1," & vbCrLf, sIni)
         Assert.Contains("TOUCH=,R2," & vbCrLf, sIni)
-        Assert.DoesNotContain("div821", sView)
-        Assert.Contains("div822", sView)
+        Assert.DoesNotContain("div821'", sView)
+        Assert.Contains("div822'", sView)
 
         Dim sSorted As String = Send("/status", "clientinput", "yes", "Name", "Name", "complete", "1")
         Send("/status", "clientinput", "yes", "ID", "ID", "complete", "1")
