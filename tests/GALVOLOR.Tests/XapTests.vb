@@ -31,6 +31,9 @@ Public Class XapTests
                 GALVOLOR.ProcessLauncher.StartupLaunch()
                 Announce()
                 RestartXap()
+                ' The hub learns the program's port from its heartbeat, which may come only after
+                ' its interval: wait until one has crossed the hub.
+                WaitFor(Function(m) m.StartsWith("xap-hbeat") AndAlso m.Contains("source=branelor.dalraTo." & sHost & vbLf), 70, False)
             End If
         End SyncLock
         Announce()
