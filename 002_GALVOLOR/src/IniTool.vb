@@ -184,9 +184,9 @@ Class IniTool
     '===========================================================
     Public Sub ReplaceIniFile(ByVal sFileContents As String)
 
-        ' StreamReader(String) opens its argument as a file path, so this loads the file at that
-        ' path. bChanged is forced so Save writes to gblPath even if nothing differs.
-        LoadFile(New IO.StreamReader(sFileContents).ReadToEnd)
+        ' The argument is a file path: this loads the file at that path (and closes it again).
+        ' bChanged is forced so Save writes to gblPath even if nothing differs.
+        LoadFile(IO.File.ReadAllText(sFileContents))
         bChanged = True
         Save()
 
