@@ -76,14 +76,15 @@ Public Class SprinklerPagesTests
     End Sub
 
     ''' <summary>
-    ''' Waits for the engine's evaluation that carries the last command. The engine's minute tick
-    ''' evaluates while it holds gSetupSync; a WaitForEvaluateWaterNow (a page's or a test's) made
-    ''' meanwhile only flags a rerun and returns at once, and the tick runs that rerun before it
-    ''' lets the lock go.
+    ''' Waits for the engine's evaluation that carries the last command. A WaitForEvaluateWaterNow
+    ''' (a page's or a test's) made while a pass runs (the minute tick's, or one under gSetupSync)
+    ''' only flags a rerun and returns at once, and the running pass does the rerun at its end: so
+    ''' this waits for the lock, then until no pass runs and none is flagged.
     ''' </summary>
     Private Shared Sub Settle()
         SyncLock GALVOLOR.GlobalData.gSetupSync.SyncRoot
         End SyncLock
+        WaitFor(Function() Not GALVOLOR.RTData.rtbEvaluateWaterNowActive AndAlso Not GALVOLOR.RTData.rtbReEvaluateWaterNow)
     End Sub
 
     ''' <summary>Runs the engine's evaluation as the program does and waits for it (see Settle).</summary>
@@ -119,6 +120,7 @@ Public Class SprinklerPagesTests
     <Fact>
     Public Sub StatusButtonsRunZonesAndInhibitAndSaveTheSelections()
         Press("R1", "ON")
+        WaitFor(Function() StatusCell(oProgram.GetPage("/status"), "R1").Contains("10 Minutes Left"))
         Assert.Contains("10 Minutes Left", StatusCell(oProgram.GetPage("/status"), "R1"))
         Press("R1", "OFF")
         Assert.False(GALVOLOR.GlobalData.hs.isOn("R1"))
@@ -254,6 +256,7 @@ Public Class SprinklerPagesTests
         Send("/touch?frame=hidden", "Frame", "hidden", "zone", CStr(Zone("R1")), "clientinput", "command", "clientvalue", "Stop_Zone_R1")
         ' The stop backdates the zone's start; the engine's next evaluation turns it off.
         Evaluate()
+        WaitFor(Function() Not GALVOLOR.GlobalData.hs.isOn("R1"))
         Assert.False(GALVOLOR.GlobalData.hs.isOn("R1"))
         oProgram.GetPage("/kioskarea")
         Assert.Contains("Stop_Area_2", Send("/kioskarea?frame=hidden", "Frame", "hidden", "area", "1", "clientinput", "command", "clientvalue", "Run_Area_2"))
@@ -261,6 +264,7 @@ Public Class SprinklerPagesTests
         Assert.True(GALVOLOR.GlobalData.hs.isOn("R2"))
         Send("/kioskarea?frame=hidden", "Frame", "hidden", "area", "1", "clientinput", "command", "clientvalue", "Stop_Area_2")
         Settle()
+        WaitFor(Function() Not GALVOLOR.GlobalData.hs.isOn("R2"))
         Assert.False(GALVOLOR.GlobalData.hs.isOn("R2"))
         Assert.Contains("font-size: small; color: #FFFFFF", oProgram.GetPage("/kioskarea?frame=touchcalendar"))
     End Sub
