@@ -143,7 +143,7 @@ Public Class WateringEngineTests
 
         WaitFor(Function() GALVOLOR.GlobalData.hs.DeviceStatus("R9") = 17)
         Assert.Equal(4, oModule.Frames().FindAll(Function(s) s = "40 02 31").Count)
-        Assert.NotEqual("", Notices("Zone R9 has been declared failed after multiple attempts"))
+        WaitFor(Function() Notices("Zone R9 has been declared failed after multiple attempts") <> "")
         WaitFor(Function() oModule.ValveOn(1, 1))
         WaitFor(Function() Not oModule.ValveOn(1, 1))
     End Sub
