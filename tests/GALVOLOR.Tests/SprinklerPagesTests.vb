@@ -32,6 +32,10 @@ Public Class SprinklerPagesTests
         WriteConfiguration(CONFIG)
         Assert.True(oProgram.Plugin.LoadSettings(CONFIG))
         Assert.Equal(2, CInt(GALVOLOR.RTData.rtiVersion))
+        ' The module's port is opened here, as the engine's first send would (as in the engine
+        ' tests): no send can meet the poll's background reopen half way.
+        GALVOLOR.RTData.oRain8Class.OpenRain8NetPort(0)
+        WaitFor(Function() GALVOLOR.RTData.oRain8Class.Rain8NetPortIsOpen(0))
         ' The engine's minute tick sets each area's next start; this is that step.
         GALVOLOR.RTData.oRealTimeClass.AdvanceToNextTimeSlot()
     End Sub
