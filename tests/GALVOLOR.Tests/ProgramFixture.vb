@@ -15,6 +15,8 @@ Public Class ProgramFixture
 
     Public ReadOnly DataPath As String
     Public ReadOnly Port As Integer
+    ''' <summary>The dalraTo.ini the program starts with.</summary>
+    Public ReadOnly StartIni As String
     Public ReadOnly Plugin As GALVOLOR.HSPI
     Public ReadOnly Tray As dalraTo.dalraToTraySetup
     Public ReadOnly OutsideServers As WebServices.WebServicesServer
@@ -24,8 +26,8 @@ Public Class ProgramFixture
         CopyTree(AppDomain.CurrentDomain.BaseDirectory, DataPath, {"Config", "HTML", "Bin"})
         Directory.CreateDirectory(Path.Combine(DataPath, "Config"))
         Port = FreePort()
-        File.WriteAllText(Path.Combine(DataPath, "Config", "dalraTo.ini"),
-                          "[Homeseer Devices]" & vbCrLf & "UseSQL=3" & vbCrLf & "Database=" & Path.Combine(DataPath, "Data", "dalraTo", "dalraTo.db") & vbCrLf & "ServerPort=" & Port & vbCrLf)
+        StartIni = "[Homeseer Devices]" & vbCrLf & "UseSQL=3" & vbCrLf & "Database=" & Path.Combine(DataPath, "Data", "dalraTo", "dalraTo.db") & vbCrLf & "ServerPort=" & Port & vbCrLf
+        File.WriteAllText(Path.Combine(DataPath, "Config", "dalraTo.ini"), StartIni)
         ' The licence file lives beside GALVOLOR.dll (StartupPath): a trial key left there by an
         ' earlier run would not match the registry of this one, so each run starts unlicensed.
         File.Delete(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Config", "dalraTo_License.ini"))

@@ -286,9 +286,10 @@ Public Class WateringEngineTests
     End Function
 
     ''' <summary>The fixture's settings plus these, as the Professional version, loaded with
-    ''' HSPI.LoadSettings; a new day is forced so that the start time is due.</summary>
+    ''' HSPI.LoadSettings; a new day is forced so that the start time is due. The fixture's start
+    ''' settings, not the current ones: no other class's weather set-up can hold the schedule back.</summary>
     Private Sub LoadConfiguration(ParamArray aGroups As List(Of String())())
-        Dim oIni As GALVOLOR.IniTool = WriteAlternate("issue7", "2")
+        Dim oIni As GALVOLOR.IniTool = WriteAlternate("issue7", "2", oProgram.StartIni)
         ' A finished set-up: no "Setup Incomplete" inhibit, and the drivers need no interview.
         oIni.WriteKey("Homeseer Devices", "ExpertMode", "1")
         For Each oGroup As List(Of String()) In aGroups
@@ -308,10 +309,10 @@ Public Class WateringEngineTests
         iLogStart = CInt(Query("SELECT IFNULL(MAX(ID), 0) FROM Log"))
     End Sub
 
-    Private Function WriteAlternate(ByVal sName As String, ByVal sVersion As String) As GALVOLOR.IniTool
+    Private Function WriteAlternate(ByVal sName As String, ByVal sVersion As String, ByVal sSettings As String) As GALVOLOR.IniTool
         Dim sPath As String = Path.Combine(oProgram.DataPath, "Config", "Alternate", sName & ".ini")
         Directory.CreateDirectory(Path.GetDirectoryName(sPath))
-        File.WriteAllText(sPath, sOriginal)
+        File.WriteAllText(sPath, sSettings)
         Dim oIni As New GALVOLOR.IniTool
         oIni.Load(sPath)
         oIni.WriteKey("Homeseer Devices", "Version", sVersion)
@@ -356,7 +357,7 @@ Public Class WateringEngineTests
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Try
-            Dim oIni As GALVOLOR.IniTool = WriteAlternate("issue7_restore", CStr(iOriginalVersion))
+            Dim oIni As GALVOLOR.IniTool = WriteAlternate("issue7_restore", CStr(iOriginalVersion), sOriginal)
             oIni.Save()
             oIni.Close()
             oProgram.Plugin.LoadSettings("issue7_restore")
