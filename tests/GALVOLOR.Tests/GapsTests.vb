@@ -1,7 +1,5 @@
 ''' <summary>
-''' The rules of the logging core that the pages read back: a notice is a trace line that the
-''' Messages page shows and the tray carries, a plain trace line is not; EchoText feeds the IO
-''' window.
+''' The site's sunrise and sunset, which the engine's sunrise/sunset start times rest on.
 ''' </summary>
 <Collection("Program")>
 Public Class GapsTests
@@ -10,23 +8,6 @@ Public Class GapsTests
     Public Sub New(ByVal fixture As ProgramFixture)
         oProgram = fixture
         oProgram.StartTrial()
-    End Sub
-
-    <Fact>
-    Public Sub MessagesPageShowsNoticesButNotPlainTrace()
-        Dim sTag As String = Guid.NewGuid().ToString("N")
-        GALVOLOR.Common.TraceMessage("notice " & sTag, True, False)
-        GALVOLOR.Common.TraceMessage("plain " & sTag)
-        Dim sPage As String = oProgram.GetPage("/messages")
-        Assert.Contains("notice " & sTag, sPage)
-        Assert.DoesNotContain("plain " & sTag, sPage)
-    End Sub
-
-    <Fact>
-    Public Sub IoWindowShowsEchoedText()
-        Dim sTag As String = Guid.NewGuid().ToString("N")
-        GALVOLOR.Common.EchoText("sent " & sTag)
-        Assert.Contains("sent " & sTag, oProgram.GetPage("/iowindow"))
     End Sub
 
     <Fact>

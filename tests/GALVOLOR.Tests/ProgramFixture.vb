@@ -20,6 +20,8 @@ Public Class ProgramFixture
     Public ReadOnly Plugin As GALVOLOR.HSPI
     Public ReadOnly Tray As dalraTo.dalraToTraySetup
     Public ReadOnly OutsideServers As WebServices.WebServicesServer
+    ''' <summary>/runlist as it answered right after the start, before any test could press Trial.</summary>
+    Public ReadOnly UnlicensedRunList As String
 
     Public Sub New()
         DataPath = Path.Combine(Path.GetTempPath(), "dalraTo-test-" & Guid.NewGuid().ToString("N"))
@@ -42,6 +44,7 @@ Public Class ProgramFixture
         CType(TrayField("_HeartbeatTimer").GetValue(Tray), Timers.Timer).Stop()
         TrayField("sPort").SetValue(Tray, CStr(Port))
         Plugin = CType(TrayField("obj").GetValue(Tray), GALVOLOR.HSPI)
+        UnlicensedRunList = GetPage("/runlist")
     End Sub
 
     ''' <summary>Presses the registration page's Trial button once (the program's own trial).</summary>

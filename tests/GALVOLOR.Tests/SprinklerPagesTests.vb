@@ -194,8 +194,11 @@ Public Class SprinklerPagesTests
     <Fact>
     Public Sub MessagesShowNoticesAndClearTheTrayNotice()
         GALVOLOR.Common.TraceMessage("Issue4 notice", True, False)
+        GALVOLOR.Common.TraceMessage("Issue4 plain trace")
         Assert.Contains("Message=Issue4 notice", oProgram.GetPage("/tray?Acknowledge=False"))
-        Assert.Contains("Issue4 notice", oProgram.GetPage("/messages"))
+        Dim sPage As String = oProgram.GetPage("/messages")
+        Assert.Contains("Issue4 notice", sPage)
+        Assert.DoesNotContain("Issue4 plain trace", sPage)
         Assert.EndsWith("Message=", oProgram.GetPage("/tray?Acknowledge=False"))
     End Sub
 

@@ -7,20 +7,21 @@ Public Class StartTests
     End Sub
 
     <Fact>
-    Public Sub StartMakesFoldersDatabaseAndWebServer()
+    Public Sub StartMakesFoldersAndDatabase()
         Assert.True(Directory.Exists(Path.Combine(oProgram.DataPath, "Config", "Alternate")))
         Assert.True(File.Exists(Path.Combine(oProgram.DataPath, "Data", "dalraTo", "dalraTo.db")))
         Assert.True(GALVOLOR.GlobalData.bDatabaseReady)
-        Assert.Contains("<html>", oProgram.GetPage("/hbeat").ToLower & "<html>")
     End Sub
 
     <Fact>
     Public Sub UnlicensedPagesShowRegistrationUntilTrial()
-        ' Only while no test has pressed Trial yet: the tests share one program.
-        If Not GALVOLOR.RTData.rtbTrialButtonPressed Then Assert.Contains("Trial", oProgram.GetPage("/runlist"))
+        ' The page the fixture fetched at the start, before any test could press Trial.
+        Assert.Contains("Registration or Trial required to proceed", oProgram.UnlicensedRunList)
+        Assert.Contains("name='Register'", oProgram.UnlicensedRunList)
+        Assert.DoesNotContain("Run List", oProgram.UnlicensedRunList)
         oProgram.StartTrial()
         Assert.False(GALVOLOR.RTData.rtbInitializationActive)
-        Assert.Contains("General Status", oProgram.GetPage("/status"))
+        Assert.Contains("Run List", oProgram.GetPage("/runlist"))
     End Sub
 
     <Fact>

@@ -322,15 +322,16 @@ Public Class WateringEngineTests
     ''' <summary>Device=Status of the Log rows the engine wrote since the configuration was
     ''' loaded, oldest first.</summary>
     Private Function LogRows() As String()
-        Return Query("SELECT Device || '=' || Status FROM Log WHERE ID > " & iLogStart & " ORDER BY ID").Split(","c)
+        Return Query("SELECT Device || '=' || Status FROM Log WHERE ID > @After ORDER BY ID", iLogStart).Split(","c)
     End Function
 
     ''' <summary>The program's database: the first column of every row, joined by commas.</summary>
-    Private Function Query(ByVal sSQL As String) As String
+    Private Function Query(ByVal sSQL As String, Optional ByVal oAfter As Object = Nothing) As String
         Dim oRows As New List(Of String)
         Using oConnection As New SqliteConnection("Data Source=" & Path.Combine(oProgram.DataPath, "Data", "dalraTo", "dalraTo.db"))
             oConnection.Open()
             Using oCommand As New SqliteCommand(sSQL, oConnection)
+                If oAfter IsNot Nothing Then oCommand.Parameters.AddWithValue("@After", oAfter)
                 Using oReader As SqliteDataReader = oCommand.ExecuteReader()
                     While oReader.Read()
                         oRows.Add(Convert.ToString(oReader.GetValue(0)))

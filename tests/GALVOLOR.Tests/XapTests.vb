@@ -125,20 +125,15 @@ Public Class XapTests
     End Sub
 
     <Fact>
-    Public Sub LogAndVoiceGoOutOverXap()
+    Public Sub LogGoesOutOverXap()
         Keep()
         Ini("dalraTo.ini", "Homeseer Devices", "XapWritelog", "1")
-        Ini("dalraTo.ini", "Homeseer Devices", "XapVoice", "1")
         GALVOLOR.ASPInit.ASPIniSync()
 
         GALVOLOR.Common.hsWritelog("dalraTo", "xap log line " & sHost)
         Dim sLog As String = WaitFor(Function(m) m.Contains("class=Homeseer.Event") AndAlso m.Contains("Data=xap log line " & sHost))
         Assert.Contains("Event.Log" & vbLf, sLog)
         Assert.Contains("Type=dalraTo" & vbLf, sLog)
-
-        ' Nothing in the program calls Speak; the host object's own call is all there is.
-        GALVOLOR.GlobalData.hs.Speak("zone one is on")
-        Assert.Contains("voice.speak" & vbLf & "{" & vbLf & "Say=zone one is on", WaitFor(Function(m) m.Contains("class=xap.voice")))
     End Sub
 
     <Fact>
