@@ -352,10 +352,10 @@ Partial Module InterviewASP
 
                     Dim sClientInput As String = hsForm(oRequest, "ClientInput")
                     If Not sClientInput = "" Then
-                        ' Any ClientInput other than "yes" moves progress to the Picture Entry
-                        ' step.
+                        ' Any ClientInput other than "yes" is a picture row's upload: it is handled
+                        ' by the Picture Entry step, and the progress flags are left as they were.
                         If Not sClientInput = "yes" Then
-                            GlobalData.iInterviewStep = SetInterviewProgress("Picture Entry", oRequest)
+                            GlobalData.iInterviewStep = Array.IndexOf(sInterviewTitle, "Picture Entry")
                             CurrentInterviewStep("", oRequest)
                         End If
                     End If

@@ -424,6 +424,38 @@ Public Class SetupPagesTests
     End Sub
 
     <Fact>
+    Public Sub InterviewPictureUploadKeepsTheProgressOfEarlierSteps()
+        Dim dKept = KeepIni()
+        Dim iVersion As Short = GALVOLOR.RTData.rtiVersion
+        Dim sDatabase As String = IniValue("Homeseer Devices", "Database")
+        Try
+            Dim sPage As String = Save("/interview", "interview", "start again")
+            For i As Integer = 0 To 10
+                If InterviewTitle(sPage) = "Picture Entry" Then Exit For
+                sPage = InterviewAdvance(sPage, "Version", "2", "Hardware_Rain8Net", "1", "Hardware_Rain8NetMasters", "1")
+            Next
+            Assert.Equal("Picture Entry", InterviewTitle(sPage))
+            DefineValves()
+            Save("/zone", "Valve0_0", "[NET 1 Valve 1] Front Lawn", "AutoMins0_0", "9")
+            Dim aDone = Enumerable.Range(0, 51).Select(Function(i) IniValue("Interview", "InterviewDone" & i, "dalraTo_Interview.ini")).ToArray()
+            Dim abJpeg() As Byte
+            Using oBitmap As New System.Drawing.Bitmap(40, 30), oStream As New MemoryStream()
+                oBitmap.Save(oStream, System.Drawing.Imaging.ImageFormat.Jpeg)
+                abJpeg = oStream.ToArray()
+            End Using
+            File.Delete(Path.Combine(oProgram.DataPath, "HTML", "dalraTo", "Pictures", "Front_Lawn.jpg"))
+            SaveMultipart("/interview", "tempfile", "lawn.jpg", abJpeg, "clientinput", "D" & GALVOLOR.Rain8Module.EncodeDevice(GALVOLOR.GlobalData.Rain8UnitDictionary("NET:1:1").DC), "page", "Interview")
+            Assert.True(File.Exists(Path.Combine(oProgram.DataPath, "HTML", "dalraTo", "Pictures", "Front_Lawn.jpg")))
+            Assert.Equal("1", aDone(1))
+            Assert.Equal(aDone, Enumerable.Range(0, 51).Select(Function(i) IniValue("Interview", "InterviewDone" & i, "dalraTo_Interview.ini")).ToArray())
+            Assert.Equal("Picture Entry", InterviewTitle(oProgram.GetPage("/interview")))
+        Finally
+            SaveMultipart("/other", "", "", Nothing, "Version", CStr(iVersion), "ServerPort", CStr(oProgram.Port), "UseSQL", "3", "Database", sDatabase)
+            RestoreIni(dKept)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub InterviewLoadsSampleScenario()
         Dim dKept = KeepIni()
         ' The sample has no ServerPort: keep clear of the engine's whole-minute check of the web
