@@ -208,8 +208,7 @@ Friend Class W800
                                 Else
                                     If (bData1 Xor bData2) <> 255 Then
                                         W800RawString = W800RawString & " | Discarding " & ToHex(bData1)
-                                        'Discard first byte and loop
-                                        W800ReceiveQueue.Dequeue()
+                                        'The frame's four bytes are already dequeued; loop to the next frame
                                     Else
                                         ' The parity is correct, let's process it
 

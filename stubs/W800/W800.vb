@@ -57,12 +57,15 @@ Public Class W800Receiver
         End SyncLock
     End Sub
 
-    ''' <summary>A remote sends "A3" ON or OFF; the frame goes to the PC. False when no PC is connected.</summary>
-    Public Function Receive(ByVal sAddress As String, ByVal bOn As Boolean) As Boolean
+    ''' <summary>A remote sends "A3" ON or OFF; the frame goes to the PC, in one write after aNoise (garbled
+    ''' RF bytes heard just before it). False when no PC is connected.</summary>
+    Public Function Receive(ByVal sAddress As String, ByVal bOn As Boolean, Optional ByVal aNoise() As Byte = Nothing) As Boolean
         Dim iUnit As Integer = CInt(sAddress.Substring(1)) - 1
         Dim bHouse As Byte = CByte(Houses(Asc(sAddress.ToUpper) - 65) * 16 + If(iUnit >= 8, &H4, 0))
         Dim bUnit As Byte = CByte(If((iUnit And 1) <> 0, &H10, 0) + If((iUnit And 2) <> 0, &H8, 0) + If((iUnit And 4) <> 0, &H40, 0) + If(bOn, 0, &H20))
-        Dim aFrame() As Byte = {bHouse, CByte(bHouse Xor &HFF), bUnit, CByte(bUnit Xor &HFF)}
+        Dim lBytes As New List(Of Byte)(If(aNoise, New Byte() {}))
+        lBytes.AddRange({bHouse, CByte(bHouse Xor &HFF), bUnit, CByte(bUnit Xor &HFF)})
+        Dim aFrame() As Byte = lBytes.ToArray()
         SyncLock oLock
             If oStream Is Nothing Then Return False
             Try

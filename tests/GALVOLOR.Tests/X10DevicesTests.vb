@@ -142,6 +142,18 @@ Public Class X10DevicesTests
         Assert.False(GALVOLOR.RTData.rtbZoneManualEnable(0))
     End Sub
 
+    ' A frame whose house byte fails its complement (B5 OFF, garbled) is dropped whole, and the good
+    ' B5 ON behind it in the same read still runs zone A1.
+    <Fact>
+    Public Sub W800BadFrameIsDroppedAndTheNextFrameActs()
+        Assert.True(WaitFor(Function() oW800.Connected))
+        Assert.True(oW800.Receive("B5", True, {&H70, &H8E, &H60, &H9F}))
+        Assert.True(oCM11A.WaitForTransmission("A1 ON", 60000))
+        Assert.Contains("| Discarding 70 | B5=ON", oProgram.GetPage("/iowindow"))
+        Assert.True(oW800.Receive("B5", False))
+        Assert.True(oCM11A.WaitForTransmission("A1 OFF", 60000))
+    End Sub
+
     ' The second command waits X10CommandDelay (2 s) behind the first.
     <Fact>
     Public Sub X10QueueSpacesCommands()
