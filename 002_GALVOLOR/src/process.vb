@@ -6,7 +6,7 @@ Module ProcessLauncher
         Dim tempProcess As System.Diagnostics.Process 'Un-Named Memory Variable used in for/each Loop
         Dim ret As Integer
         Try
-            processList = System.Diagnostics.Process.GetProcessesByName(System.IO.Path.GetFileNameWithoutExtension(sProcessName))
+            processList = ProcessesNamed(sProcessName)
             'Go through all instances of the process
             For Each tempProcess In processList
                 'If we been here then there are at least one running
@@ -19,6 +19,28 @@ Module ProcessLauncher
             ret = 0
         End Try
         Return ret
+    End Function
+
+    ''' <summary>
+    ''' The running processes of a program, looked up by name without its ".exe". Under Mono a
+    ''' managed program's process is named after the runtime (mono-sgen), so when the name finds
+    ''' none, the processes whose command line names the .exe are taken.
+    ''' </summary>
+    Private Function ProcessesNamed(ByVal sProcessName As String) As System.Diagnostics.Process()
+        Dim sName As String = System.IO.Path.GetFileNameWithoutExtension(sProcessName)
+        ProcessesNamed = System.Diagnostics.Process.GetProcessesByName(sName)
+        If ProcessesNamed.Length = 0 Then ProcessesNamed = Array.FindAll(System.Diagnostics.Process.GetProcesses(), Function(p) CommandLineNames(p.Id, sName & ".exe"))
+    End Function
+
+    Private Function CommandLineNames(ByVal iPID As Integer, ByVal sExe As String) As Boolean
+        Try
+            For Each sArg As String In System.IO.File.ReadAllText("/proc/" & iPID & "/cmdline").Split(ChrW(0))
+                If String.Equals(System.IO.Path.GetFileName(Replace(sArg, "\", "/")), sExe, StringComparison.OrdinalIgnoreCase) Then Return True
+            Next
+        Catch
+            ' no /proc here, or the process ended meanwhile
+        End Try
+        Return False
     End Function
 
     'Start the xAP processes that are marked for startup; running instances are not restarted
@@ -146,7 +168,7 @@ Module ProcessLauncher
     ''' </summary>
     Public Sub KillProcess(sProcessName As String)
 
-        Dim processList As System.Diagnostics.Process() = System.Diagnostics.Process.GetProcessesByName(System.IO.Path.GetFileNameWithoutExtension(sProcessName))
+        Dim processList As System.Diagnostics.Process() = ProcessesNamed(sProcessName)
 
         Dim tempProcess As System.Diagnostics.Process
         For Each tempProcess In processList

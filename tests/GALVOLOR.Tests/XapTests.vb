@@ -203,6 +203,23 @@ Public Class XapTests
     End Sub
 
     <Fact>
+    Public Sub SettingsSavesLeaveOneRoleMonitorRunning()
+        Keep()
+        Ini("branelorXap.ini", "Homeseer Devices", "BackupMode", "3")
+        Try
+            oProgram.Post("/xap", New Specialized.NameValueCollection From {{"clientinput", "yes"}, {"complete", "1"}})
+            WaitFor(Function(m) m.StartsWith("xap-hbeat") AndAlso m.Contains("source=branelor.MonitorRole." & sHost & vbLf), 10)
+            oProgram.Post("/xap", New Specialized.NameValueCollection From {{"clientinput", "yes"}, {"complete", "1"}})
+            Assert.Equal(1, StopHelpers("MonitorRole", False))
+            ' as the program's shutdown does
+            GALVOLOR.ProcessLauncher.StopRoleMonitor()
+            Assert.Equal(0, StopHelpers("MonitorRole", False))
+        Finally
+            StopHelpers("MonitorRole")
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub BscInfoForARelayCarriesNoText()
         UseXapZone()
         oProgram.Post("/xap", New Specialized.NameValueCollection From {{"clientinput", "yes"}, {"complete", "1"}, {"BSC_R1", "1"}})
@@ -402,18 +419,19 @@ Public Class XapTests
         End Sub
     End Class
 
-    ''' <summary>Ends the helper programs the program started from this run's data folder (by id).</summary>
-    Private Shared Sub StopHelpers(ByVal sName As String)
+    ''' <summary>Ends (or only counts) the helper programs the program started from this run's data folder (by id).</summary>
+    Private Shared Function StopHelpers(ByVal sName As String, Optional ByVal bKill As Boolean = True) As Integer
         For Each sProc As String In Directory.GetDirectories("/proc")
             Dim iPid As Integer
             If Not Integer.TryParse(Path.GetFileName(sProc), iPid) Then Continue For
             Try
                 Dim sCmd As String = File.ReadAllText(Path.Combine(sProc, "cmdline")).Replace(ChrW(0), " ")
                 If sCmd.Contains(Path.Combine("Bin", "dalraTo", "xapmcs" & sName)) AndAlso sCmd.Contains(sDataPath) Then
-                    Process.GetProcessById(iPid).Kill()
+                    StopHelpers += 1
+                    If bKill Then Process.GetProcessById(iPid).Kill()
                 End If
             Catch
             End Try
         Next
-    End Sub
+    End Function
 End Class
