@@ -169,13 +169,6 @@ Public Enum eZoneControlStrategy As Short
 End Enum
 
 ''' <summary>
-''' gSQL: 0 Access, 1 SQL Server, 2 MySQL, 3 SQLite.
-''' </summary>
-Public Enum eSQLType As Short
-    SQLITE = 3
-End Enum
-
-''' <summary>
 ''' Interview step numbers, as in the "InterviewDone" keys.
 ''' </summary>
 Public Enum eInterviewQuestions As Short

@@ -2298,9 +2298,7 @@ GotIt:
     Public Sub SendEmail(ByVal sTo As String, ByVal sFrom As String, ByVal sSubject As String, _
             ByVal sBody As String, Optional ByVal sAttachmentPath As String = "")
         If rtbParentIsStandAlone Then
-            Dim colAttachments As New Collection
-            If sAttachmentPath <> "" Then colAttachments.Add(sAttachmentPath)
-            Common.SendEmail(sTo, sFrom, sSubject, sBody, colAttachments)
+            'Not available in standalone mode
         Else
             If rtbDebugLog Then
                 hsWritelog("dalraTo Debug", "SendEmail via HS to " & sTo & ", From " & sFrom & _

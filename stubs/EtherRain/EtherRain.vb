@@ -65,12 +65,6 @@ Public Class EtherRainModule
         End SyncLock
     End Function
 
-    Public Sub ClearRequests()
-        SyncLock oRequests
-            oRequests.Clear()
-        End SyncLock
-    End Sub
-
     ''' <summary>0 when no valve is open, else the valve (1 to 8) running now.</summary>
     Public Function RunningValve() As Integer
         SyncLock oLock

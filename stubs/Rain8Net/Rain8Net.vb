@@ -10,7 +10,7 @@
 '   40 uu F0  status of unit uu,      answered 40 uu ss (bit v-1 of ss set while valve v is on)
 '   20 55 55  all valves of every unit off (a broadcast: no answer)
 '   50 uu E0  pulse counter of unit uu, answered 50 hh ll (count = hh * 256 + ll)
-'   50 uu EF  switch input of unit uu,  answered 50 EF ss (ss 0 = closed)
+'   50 uu EF  switch input of unit uu,  answered 50 EF 01 (open)
 '   50 uu E7  clear the pulse counter of unit uu (no answer)
 ' A unit that is not in the chain does not answer. The counter counts one pulse per open valve
 ' of the unit each second. A broken valve (BrokenValve) acknowledges its commands but stays
@@ -28,9 +28,6 @@ Public Class Rain8NetModule
     Private ReadOnly oClients As New List(Of TcpClient)
     Private ReadOnly oPulseTimer As Timer
     Private bStopped As Boolean
-
-    ''' <summary>Switch input of every unit: True while closed.</summary>
-    Public Property SwitchClosed As Boolean
 
     ''' <summary>A valve (1 to 8, 0 for none) whose solenoid is broken: every unit acknowledges
     ''' the command for it, but it stays closed.</summary>
@@ -62,29 +59,12 @@ Public Class Rain8NetModule
         End SyncLock
     End Function
 
-    Public Sub ClearFrames()
-        SyncLock oFrames
-            oFrames.Clear()
-        End SyncLock
-    End Sub
-
     ''' <summary>True while valve iValve (1 to 8) of unit iUnit is open.</summary>
     Public Function ValveOn(ByVal iUnit As Integer, ByVal iValve As Integer) As Boolean
         SyncLock oValves
             Return oValves.ContainsKey(iUnit) AndAlso (oValves(iUnit) And (1 << (iValve - 1))) <> 0
         End SyncLock
     End Function
-
-    ''' <summary>Turns a valve on or off at the module itself, as a person at the controller would.</summary>
-    Public Sub SetValve(ByVal iUnit As Integer, ByVal iValve As Integer, ByVal bOn As Boolean)
-        SyncLock oValves
-            If bOn Then
-                oValves(iUnit) = oValves(iUnit) Or (1 << (iValve - 1))
-            Else
-                oValves(iUnit) = oValves(iUnit) And Not (1 << (iValve - 1))
-            End If
-        End SyncLock
-    End Sub
 
     Private Sub CountPulses(ByVal state As Object)
         SyncLock oValves
@@ -180,7 +160,7 @@ Public Class Rain8NetModule
                     Case &HE0
                         Return New Byte() {&H50, CByte(oCounters(iUnit) >> 8), CByte(oCounters(iUnit) And &HFF)}
                     Case &HEF
-                        Return New Byte() {&H50, &HEF, If(SwitchClosed, CByte(0), CByte(1))}
+                        Return New Byte() {&H50, &HEF, CByte(1)}
                     Case &HE7
                         oCounters(iUnit) = 0
                 End Select

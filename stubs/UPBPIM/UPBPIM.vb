@@ -14,7 +14,7 @@
 '   command 30 (report state) the device answers with a state report (command 86), which the PIM
 '                             passes on as PU <packet> CR: valves report their level (64 on, 00 off),
 '                             the meter input its pulse count in two bytes, the switch input
-'                             00 closed or 64 open
+'                             64 (open)
 ' Valve IDs are (unit - 1) * 8 + valve for the units given. The meter counts one pulse per open
 ' valve each second. Every packet received is kept in Packets and printed.
 '
@@ -33,9 +33,6 @@ Public Class UPBPIMModule
     Private ReadOnly iSwitchID As Integer
     Private iPulses As Integer
     Private bStopped As Boolean
-
-    ''' <summary>Switch input: True while closed.</summary>
-    Public Property SwitchClosed As Boolean
 
     Public Sub New(ByVal iPort As Integer, ByVal aUnits() As Integer, Optional ByVal iNetworkID As Integer = 1, Optional ByVal iMeter As Integer = 0, Optional ByVal iSwitch As Integer = 0)
         For Each iUnit As Integer In aUnits
@@ -68,25 +65,11 @@ Public Class UPBPIMModule
         End SyncLock
     End Function
 
-    Public Sub ClearPackets()
-        SyncLock oPackets
-            oPackets.Clear()
-        End SyncLock
-    End Sub
-
     Public Function ValveOn(ByVal iID As Integer) As Boolean
         SyncLock oValves
             Return oValves.ContainsKey(iID) AndAlso oValves(iID)
         End SyncLock
     End Function
-
-    Public ReadOnly Property Pulses As Integer
-        Get
-            SyncLock oValves
-                Return iPulses
-            End SyncLock
-        End Get
-    End Property
 
     Private Sub CountPulses(ByVal state As Object)
         SyncLock oValves
@@ -191,7 +174,7 @@ Public Class UPBPIMModule
                     If iDest = iMeterID And iMeterID > 0 Then
                         sData = (iPulses >> 8).ToString("X2") & (iPulses And &HFF).ToString("X2")
                     ElseIf iDest = iSwitchID And iSwitchID > 0 Then
-                        sData = If(SwitchClosed, "00", "64")
+                        sData = "64"
                     Else
                         sData = If(oValves(iDest), "64", "00")
                     End If

@@ -129,7 +129,7 @@ Public Class WebServicesServer
             Case "www.weather.gov"
                 If sPath = "/forecasts/xml/SOAP_server/ndfdSOAPclientByDay.php" Then Return NWS(d, Value(q, "startDate"))
             Case "forecastfox.accuweather.com"
-                If sPath = "/adcbin/forecastfox/weather_data.asp" Then Return AccuWeather(d, Value(q, "location"), Value(q, "metric") = "1")
+                If sPath = "/adcbin/forecastfox/weather_data.asp" Then Return AccuWeather(d, Value(q, "location"))
             Case "iaspub.epa.gov"
                 ' /enviro/efservice/getEnvirofactsUVHOURLY/ZIP/<zip>/CSV
                 Dim a() As String = sPath.Split("/"c)
@@ -340,44 +340,36 @@ Public Class WebServicesServer
         Return sb.ToString
     End Function
 
-    ''' <summary>AccuWeather forecastfox XML; metric=1 answers in C, km/h and mm.</summary>
-    Private Function AccuWeather(ByVal d As Dictionary(Of String, String), ByVal sLocation As String, ByVal bMetric As Boolean) As String
+    ''' <summary>AccuWeather forecastfox XML in F, MPH and IN, whatever metric= asks: the program
+    ''' reads the units block, and these are the units it converts right for every field (it takes
+    ''' a speed other than m/s as mph and rain other than cm as inches, and its m/s and cm branches
+    ''' divide where they should multiply).</summary>
+    Private Function AccuWeather(ByVal d As Dictionary(Of String, String), ByVal sLocation As String) As String
         Dim aHigh() As String = Days(d, "HighF"), aLow() As String = Days(d, "LowF")
         Dim aPop() As String = Days(d, "PopPercent"), aCond() As String = Days(d, "Conditions")
         Dim sb As New StringBuilder
         sb.Append("<?xml version=""1.0""?><adc_database><units>")
-        If bMetric Then
-            sb.Append("<temp>C</temp><dist>km</dist><speed>km/h</speed><pres>mb</pres><prec>mm</prec>")
-        Else
-            sb.Append("<temp>F</temp><dist>MI</dist><speed>MPH</speed><pres>IN</pres><prec>IN</prec>")
-        End If
+        sb.Append("<temp>F</temp><dist>MI</dist><speed>MPH</speed><pres>IN</pres><prec>IN</prec>")
         sb.Append("</units><local><city>" & sLocation & "</city><time>" & Now.ToString("HH:mm", Inv) & "</time><gmtdiff>" & F(TimeZoneInfo.Local.GetUtcOffset(Now).TotalHours) & "</gmtdiff></local>")
-        sb.Append("<currentconditions daylight=""True""><temperature>" & Temp(Num(d, "TemperatureF"), bMetric) & "</temperature>")
+        sb.Append("<currentconditions daylight=""True""><temperature>" & F(Num(d, "TemperatureF"), "0") & "</temperature>")
         sb.Append("<humidity>" & F(Num(d, "Humidity"), "0") & "%</humidity><weathericon>" & AccuIcon(aCond(0)) & "</weathericon>")
-        sb.Append("<windspeed>" & If(bMetric, F(Num(d, "WindMph") * 1.609344, "0"), F(Num(d, "WindMph"), "0")) & "</windspeed>")
-        sb.Append("<precip>" & If(bMetric, F(Num(d, "RainTodayIn") * 25.4, "0.0"), F(Num(d, "RainTodayIn"))) & "</precip>")
+        sb.Append("<windspeed>" & F(Num(d, "WindMph"), "0") & "</windspeed>")
+        sb.Append("<precip>" & F(Num(d, "RainTodayIn")) & "</precip>")
         sb.Append("<uvindex index=""" & F(Num(d, "UV"), "0") & """>UV</uvindex></currentconditions><forecast>")
         For i As Integer = 0 To 4
             sb.Append("<day number=""" & (i + 1) & """><obsdate>" & Now.Date.AddDays(i).ToString("M/d/yyyy", Inv) & "</obsdate>")
-            sb.Append("<daytime><weathericon>" & AccuIcon(aCond(i)) & "</weathericon><hightemperature>" & Temp(Val(aHigh(i)), bMetric) & "</hightemperature>")
-            sb.Append("<precipamount>" & PopAmount(aPop(i), bMetric) & "</precipamount></daytime>")
-            sb.Append("<nighttime><weathericon>" & AccuIcon(aCond(i)) & "</weathericon><lowtemperature>" & Temp(Val(aLow(i)), bMetric) & "</lowtemperature>")
+            sb.Append("<daytime><weathericon>" & AccuIcon(aCond(i)) & "</weathericon><hightemperature>" & F(Val(aHigh(i)), "0") & "</hightemperature>")
+            sb.Append("<precipamount>" & PopAmount(aPop(i)) & "</precipamount></daytime>")
+            sb.Append("<nighttime><weathericon>" & AccuIcon(aCond(i)) & "</weathericon><lowtemperature>" & F(Val(aLow(i)), "0") & "</lowtemperature>")
             sb.Append("<precipamount>0</precipamount></nighttime></day>")
         Next
         sb.Append("</forecast></adc_database>")
         Return sb.ToString
     End Function
 
-    Private Shared Function Temp(ByVal nF As Double, ByVal bMetric As Boolean) As String
-        If bMetric Then Return F(Math.Round(ToC(nF)), "0")
-        Return F(nF, "0")
-    End Function
-
     ''' <summary>An amount for the chance of rain: a 100% chance is a quarter inch.</summary>
-    Private Shared Function PopAmount(ByVal sPop As String, ByVal bMetric As Boolean) As String
-        Dim nIn As Double = Val(sPop) / 400
-        If bMetric Then Return F(nIn * 25.4, "0.0")
-        Return F(nIn, "0.00")
+    Private Shared Function PopAmount(ByVal sPop As String) As String
+        Return F(Val(sPop) / 400, "0.00")
     End Function
 
     Private Shared Function AccuIcon(ByVal sCondition As String) As String

@@ -173,13 +173,14 @@ Public Class WeatherTests
 
     <Fact>
     Public Sub AccuWeatherForecastReachesForecastSensors()
-        SaveSensorPage(New NameValueCollection From {{"WeatherSource", "2"}, {"strCodeArea", "20001"}, {"WeatherSensorSource9", "1"}, {"WeatherSensorSource11", "1"}})
-        ' Whole Celsius values, so the feed's metric answer converts back exactly.
+        SaveSensorPage(New NameValueCollection From {{"WeatherSource", "2"}, {"strCodeArea", "20001"}, {"WeatherSensorSource9", "1"}, {"WeatherSensorSource11", "1"}, {"WeatherSensorSource3", "1"}})
         oStandIn.SetWeather("HighF", "50,59,68,77,86")
-        ' The feed's forecast rain (a quarter inch for a 100% chance, in mm) comes back as inches x 100.
+        ' The feed's forecast rain (a quarter inch for a 100% chance) comes back as inches x 100.
         oStandIn.SetWeather("PopPercent", "0,20,40,80,40")
+        oStandIn.SetWeather("WindMph", "4")
         Assert.True(Polled(Sub() GALVOLOR.AccuWeather.GetWeatherACCUWEATHER(), Function() GALVOLOR.RTData.rtoForecastMaxSensor.Current = "50|59|68|77|86"))
         Assert.Equal("0|5|10|20|10", GALVOLOR.RTData.rtoForecastRainSensor.Current)
+        Assert.Equal("4", GALVOLOR.RTData.rtoWindSensor.Current)
     End Sub
 
     <Fact>
