@@ -81,6 +81,16 @@ Public Class X10DevicesTests
         Return True
     End Function
 
+    ''' <summary>
+    ''' Waits until the program has finished handling the last X10 event. A cleanup made while its
+    ''' handler still runs writes the same device at the same time, and the state kept in memory and
+    ''' the one saved for the next configuration load can then differ.
+    ''' </summary>
+    Private Shared Sub WaitForEventHandled()
+        Dim oBusy As Reflection.FieldInfo = GetType(GALVOLOR.HomeseerApp).GetField("bHSEventBusy", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        WaitFor(Function() Not CBool(oBusy.GetValue(GALVOLOR.RTData.oCommAndTimer)))
+    End Sub
+
     ' The engine runs zone A1 from the Status page and stops it; both valve commands go out through
     ' the CM11A handshake (header, checksum, &H00, &H55), which the stand-in completes before it
     ' puts a code on the powerline.
@@ -109,6 +119,7 @@ Public Class X10DevicesTests
             oCM11A.Hear("P2", "ON")
             Assert.True(WaitFor(Function() GALVOLOR.GlobalData.hs.DeviceStatus("S92") = 2))
         Finally
+            WaitForEventHandled()
             GALVOLOR.RTData.oRealTimeClass.StartTomorrow()
         End Try
     End Sub
@@ -188,6 +199,7 @@ Public Class X10DevicesTests
             Assert.True(oW800.Receive("P3", True))
             Assert.True(WaitFor(Function() GALVOLOR.GlobalData.hs.DeviceStatus("S22") = 2))
         Finally
+            WaitForEventHandled()
             GALVOLOR.StatusASP.StartToday()
         End Try
     End Sub

@@ -213,6 +213,10 @@ Public Class XapTests
             Assert.Equal(1, StopHelpers("MonitorRole", False))
             ' as the program's shutdown does
             GALVOLOR.ProcessLauncher.StopRoleMonitor()
+            Dim dEnd As Date = Now.AddSeconds(5)
+            While StopHelpers("MonitorRole", False) > 0 AndAlso Now < dEnd
+                Threading.Thread.Sleep(100)
+            End While
             Assert.Equal(0, StopHelpers("MonitorRole", False))
         Finally
             StopHelpers("MonitorRole")
