@@ -425,6 +425,7 @@ Public Class XapTests
 
     ''' <summary>Ends (or only counts) the helper programs the program started from this run's data folder (by id).</summary>
     Private Shared Function StopHelpers(ByVal sName As String, Optional ByVal bKill As Boolean = True) As Integer
+        StopHelpers = 0
         For Each sProc As String In Directory.GetDirectories("/proc")
             Dim iPid As Integer
             If Not Integer.TryParse(Path.GetFileName(sProc), iPid) Then Continue For
