@@ -90,6 +90,14 @@ Public Class SetupPagesTests
         Return If(oMatch.Success, oMatch.Groups(1).Value, "(none)")
     End Function
 
+    ''' <summary>A small picture as a browser uploads it.</summary>
+    Private Shared Function Jpeg() As Byte()
+        Using oBitmap As New System.Drawing.Bitmap(40, 30), oStream As New MemoryStream()
+            oBitmap.Save(oStream, System.Drawing.Imaging.ImageFormat.Jpeg)
+            Return oStream.ToArray()
+        End Using
+    End Function
+
     ''' <summary>One Rain8Net master with unit 1 (valves R1..R8) wired to harness 0: the valves the zone pages offer.</summary>
     Private Sub DefineValves()
         Save("/rain8", "Rain8NetMasterModules", "1", "Rain8NetPollOption", "1", "Rain8IP", "127.0.0.1", "Rain8Port", "9", "Rain8NetUnits", "1")
@@ -326,12 +334,7 @@ Public Class SetupPagesTests
             oProgram.GetPage("/zone")
             Save("/zone", "Valve0_0", "[NET 1 Valve 1] Front Lawn", "AutoMins0_0", "9")
             Dim sDC As String = GALVOLOR.GlobalData.Rain8UnitDictionary("NET:1:1").DC
-            Dim abJpeg() As Byte
-            Using oBitmap As New System.Drawing.Bitmap(40, 30), oStream As New MemoryStream()
-                oBitmap.Save(oStream, System.Drawing.Imaging.ImageFormat.Jpeg)
-                abJpeg = oStream.ToArray()
-            End Using
-            SaveMultipart("/pictureentry", "tempfile", "lawn.jpg", abJpeg, "clientinput", "D" & GALVOLOR.Rain8Module.EncodeDevice(sDC))
+            SaveMultipart("/pictureentry", "tempfile", "lawn.jpg", Jpeg(), "clientinput", "D" & GALVOLOR.Rain8Module.EncodeDevice(sDC))
             Dim sPicture As String = Path.Combine(oProgram.DataPath, "HTML", "dalraTo", "Pictures", "Front_Lawn.jpg")
             Assert.True(File.Exists(sPicture))
             Assert.Equal(90, CInt(GALVOLOR.GlobalData.PictureDictionary("Front Lawn").WIDTH))
@@ -438,14 +441,10 @@ Public Class SetupPagesTests
             DefineValves()
             Save("/zone", "Valve0_0", "[NET 1 Valve 1] Front Lawn", "AutoMins0_0", "9")
             Dim aDone = Enumerable.Range(0, 51).Select(Function(i) IniValue("Interview", "InterviewDone" & i, "dalraTo_Interview.ini")).ToArray()
-            Dim abJpeg() As Byte
-            Using oBitmap As New System.Drawing.Bitmap(40, 30), oStream As New MemoryStream()
-                oBitmap.Save(oStream, System.Drawing.Imaging.ImageFormat.Jpeg)
-                abJpeg = oStream.ToArray()
-            End Using
-            File.Delete(Path.Combine(oProgram.DataPath, "HTML", "dalraTo", "Pictures", "Front_Lawn.jpg"))
-            SaveMultipart("/interview", "tempfile", "lawn.jpg", abJpeg, "clientinput", "D" & GALVOLOR.Rain8Module.EncodeDevice(GALVOLOR.GlobalData.Rain8UnitDictionary("NET:1:1").DC), "page", "Interview")
-            Assert.True(File.Exists(Path.Combine(oProgram.DataPath, "HTML", "dalraTo", "Pictures", "Front_Lawn.jpg")))
+            Dim sPicture As String = Path.Combine(oProgram.DataPath, "HTML", "dalraTo", "Pictures", "Front_Lawn.jpg")
+            File.Delete(sPicture)
+            SaveMultipart("/interview", "tempfile", "lawn.jpg", Jpeg(), "clientinput", "D" & GALVOLOR.Rain8Module.EncodeDevice(GALVOLOR.GlobalData.Rain8UnitDictionary("NET:1:1").DC), "page", "Interview")
+            Assert.True(File.Exists(sPicture))
             Assert.Equal("1", aDone(1))
             Assert.Equal(aDone, Enumerable.Range(0, 51).Select(Function(i) IniValue("Interview", "InterviewDone" & i, "dalraTo_Interview.ini")).ToArray())
             Assert.Equal("Picture Entry", InterviewTitle(oProgram.GetPage("/interview")))
