@@ -158,13 +158,13 @@ Public Class dalraToTraySetup
             IO = Nothing
             If iLaunch = LAUNCH_AUTO Then
                 aLaunchAuto.Checked = True
-                mnuLaunch.Enabled = True
+                mnuLaunch.Enabled = (obj Is Nothing OrElse bStartupFailure)
             ElseIf iLaunch = LAUNCH_INHIBIT Then
                 aLaunchInhibit.Checked = True
                 mnuLaunch.Enabled = False
             Else
                 aLaunchManual.Checked = True
-                mnuLaunch.Enabled = True
+                mnuLaunch.Enabled = (obj Is Nothing OrElse bStartupFailure)
             End If
             aIP.Text = sIP
             aPort.Text = sPort
@@ -401,10 +401,11 @@ Public Class dalraToTraySetup
 20:         sTrayData = ""
 
             ' Download the Web resource and save it into a data buffer.
-            Dim bytes As Byte() = webClient.DownloadData("http://" & sIP & ":" & sPort & "/tray?Acknowledge=" & (bAcknowledge Or bAcknowledgeLocal))
+            Dim bSentLocal As Boolean = bAcknowledgeLocal
+            Dim bytes As Byte() = webClient.DownloadData("http://" & sIP & ":" & sPort & "/tray?Acknowledge=" & (bAcknowledge Or bSentLocal))
             ' This is cleared only after DownloadData returned, so a failed request keeps the
             ' local acknowledgment for the next poll.
-            bAcknowledgeLocal = False
+            If bSentLocal Then bAcknowledgeLocal = False
             ' Convert the downloaded data buffer to a string and display it.
             sTrayData = System.Text.Encoding.ASCII.GetString(bytes)
             ' Stopping here cancels the 15 s staleness check for a poll that got an answer.
@@ -456,9 +457,9 @@ Public Class dalraToTraySetup
                     bChanged = False
                     For i = 0 To UBound(sLine)
                         If sLine(i) <> "" Then
-                            ' A line without "=" makes sSplit(1) throw, and the empty Catch below
-                            ' drops the rest of this response. Text after a second "=" is lost.
-                            sSplit = Split(sLine(i), "=")
+                            ' A line without "=" reads as an empty value. Text after a second "="
+                            ' is lost.
+                            sSplit = Split(sLine(i) & "=", "=")
                             sKey = LCase(sSplit(0))
                             If sKey = "zone" Then
                                 sZone = sSplit(1)
@@ -499,11 +500,10 @@ Public Class dalraToTraySetup
                     Next
                     NotifyIcon1.Icon = icoZone
                     If bOn Then
-                        ' NotifyIcon.Text accepts at most 63 characters. A longer value throws,
-                        ' and the balloon step below is skipped.
-                        NotifyIcon1.Text = "Now: " & sZone
+                        ' NotifyIcon.Text accepts at most 63 characters, so longer text is cut.
+                        NotifyIcon1.Text = Mid("Now: " & sZone, 1, 63)
                     Else
-                        NotifyIcon1.Text = "Next: " & sNext
+                        NotifyIcon1.Text = Mid("Next: " & sNext, 1, 63)
                     End If
                     If bChanged Then
                         NotifyIcon1.BalloonTipText = sError
@@ -606,12 +606,12 @@ Public Class dalraToTraySetup
 
     Private Sub aLaunchAuto_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles aLaunchAuto.CheckedChanged
         iLaunch = LAUNCH_AUTO
-        mnuLaunch.Enabled = True
+        mnuLaunch.Enabled = (obj Is Nothing OrElse bStartupFailure)
     End Sub
 
     Private Sub aLaunchManual_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles aLaunchManual.CheckedChanged
         iLaunch = LAUNCH_MANUAL
-        mnuLaunch.Enabled = True
+        mnuLaunch.Enabled = (obj Is Nothing OrElse bStartupFailure)
     End Sub
 
     Private Sub aLaunchInhibit_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles aLaunchInhibit.CheckedChanged
