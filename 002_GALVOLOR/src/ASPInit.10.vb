@@ -50,7 +50,7 @@ Partial Module ASPInit
                 If sRain8NetUnits <> "" Then
                     Settings = Split(sRain8NetUnits, ",")
                     For i = 0 To Settings.Length - 1
-                        If RTData.rtoRain8NetIndexDictionary.ContainsKey(Settings(i)) Then
+                        If RTData.rtoRain8NetIndexDictionary.ContainsKey(Trim(Settings(i))) Then
                             Common.hsWritelog("dalraTo", "BuildRain8Dictionary Rain8Net module " & Settings(i) & " is connected to more than one port")
                         Else
                             If RTData.rtbDebugLog Then Common.hsWritelog("dalraTo Debug", "BuildRain8Dictionary Adding Module " & Trim(Settings(i)) & " at index " & m & ", input=" & CStr(sRain8NetUnits))
@@ -288,7 +288,7 @@ Partial Module ASPInit
         Try
             sDQ = GlobalData.hs.GetINISection("ZONES", "dalraTo.ini")
             ' Any underscore in ZONES means the conversion has already run. Only ZONES is
-            ' checked, so WIRING is rewritten whenever ZONES has no underscore.
+            ' checked here; WIRING is checked the same way before it is rewritten.
             If InStr(sDQ, "_") > 0 Then Exit Sub 'only run once
             'remember to convert old dc codes to new
             GlobalData.hs.ClearINISection("ZONES", "dalraTo.ini")
@@ -329,7 +329,7 @@ Partial Module ASPInit
                 Next i
             End If
             sDQ = GlobalData.hs.GetINISection("WIRING", "dalraTo.ini")
-            GlobalData.hs.ClearINISection("WIRING", "dalraTo.ini")
+            If InStr(sDQ, "_") > 0 Then sDQ = "" Else GlobalData.hs.ClearINISection("WIRING", "dalraTo.ini")
             If sDQ <> "" And sDQ <> "=" Then
                 Settings = Split(sDQ, vbNullChar)
                 For i = 0 To Settings.Length - 1
@@ -337,8 +337,8 @@ Partial Module ASPInit
                     ltemp = InStr(Settings(i), "=")
                     m = 0
                     If ltemp > 0 Then
-                        If Left(lValue, 10).ToUpper = "WIRECOLOR" Then
-                            m = 11
+                        If Left(lValue, 9).ToUpper = "WIRECOLOR" Then
+                            m = 10
                         ElseIf Left(lValue, 8).ToUpper = "WIRENAME" Then
                             m = 9
                         ElseIf Left(lValue, 5).ToUpper = "VALVE" Then
