@@ -332,6 +332,7 @@ Partial Module ASPInit
             ' valveCol.
             Do While bValueChanged
                 bValueChanged = False
+                oRain8DevDict.Clear()
 
                 For Each oRain8Dev As KeyValuePair(Of String, Rain8Device) In GlobalData.Rain8DeviceDictionary
 
@@ -366,7 +367,8 @@ Partial Module ASPInit
                             GlobalData.Rain8DeviceDictionary.Remove(oRain8Dev.Key)
                             bValueChanged = True
                             Exit For
-
+                        Else
+                            oRain8DevDict.Add(rKey, oRain8Dev.Key)
                         End If
 
                     End If
@@ -501,6 +503,8 @@ Partial Module ASPInit
                             sDC = UseNextVirtualDevice(sDC.Substring(0, 1), "Rain8", rRain8Unit.Version & "_Unit_" & rRain8Unit.Unit & "_Valve " & rRain8Unit.Valve, Val(sDC.Substring(1)), 99, sRoot)
 
                         End If
+
+                        rRain8Unit.DC = sDC
 
                         If GlobalData.Rain8DeviceDictionary.ContainsKey(sDC) = False Then
                             'device was missing from the rain8 collection list
