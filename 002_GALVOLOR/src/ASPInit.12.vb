@@ -14,16 +14,16 @@ Partial Module ASPInit
                 If iType <> 4 Then
                     For i As Short = 1 To 8
                         keyname = RTData.rtsModuleType(iType) & ":" & Trim(u(ii)) & ":" & i
-                        ' A duplicate key makes Add throw, and the Catch logs it and skips all
-                        ' remaining units.
-                        col.Add(keyname, keyname)
+                        ' A key that is already present is kept once, and the remaining units
+                        ' are still added.
+                        col(keyname) = keyname
                     Next
                 Else
                     If u(ii) <> "" Then
                         ' The first character becomes the middle part and the rest the last, so
                         ' "A12" gives type:A:12.
                         keyname = RTData.rtsModuleType(iType) & ":" & u(ii).Substring(0, 1) & ":" & u(ii).Substring(1)
-                        col.Add(keyname, keyname)
+                        col(keyname) = keyname
                     End If
                 End If
             Next
