@@ -101,8 +101,8 @@ Partial Module ASPInit
                             If rtoPumpDictionary.ContainsKey(rtsAreaPumpDeviceCode(iAreaID)) = False Then
                                 rtoPumpDictionary.Add(rtsAreaPumpDeviceCode(iAreaID), New List(Of Short))
                             End If
+                            rtoPumpDictionary(rtsAreaPumpDeviceCode(iAreaID)).Add(iAreaID)
                         End If
-                        rtoPumpDictionary(rtsAreaPumpDeviceCode(iAreaID)).Add(iAreaID)
                     End If
 
                 Else
@@ -120,8 +120,8 @@ Partial Module ASPInit
                             If rtoFertDictionary.ContainsKey(rtsAreaFertDeviceCode(iAreaID)) = False Then
                                 rtoFertDictionary.Add(rtsAreaFertDeviceCode(iAreaID), New List(Of Short))
                             End If
+                            rtoFertDictionary(rtsAreaFertDeviceCode(iAreaID)).Add(iAreaID)
                         End If
-                        rtoFertDictionary(rtsAreaFertDeviceCode(iAreaID)).Add(iAreaID)
                     End If
                 Else
                     rtsAreaFertDeviceCode(iAreaID) = ""
