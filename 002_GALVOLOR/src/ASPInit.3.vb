@@ -169,7 +169,7 @@ Partial Module ASPInit
             bca = Replace(hs.GetIniSetting("Homeseer Devices", "Background", "#204060", "dalraTo.ini"), """", "")
             styleSheet = Replace(hs.GetIniSetting("Homeseer Devices", "StyleSheet", "dalraToStyleNoBody.css", "dalraTo.ini"), """", "")
             ' A name not ending in "css" gets ".css" appended. An empty name is left as is.
-            If styleSheet = "" OrElse styleSheet.Substring(styleSheet.Length - 3).ToLower = "css" Then
+            If styleSheet = "" OrElse styleSheet.ToLower.EndsWith("css", StringComparison.Ordinal) Then
             Else
                 styleSheet = styleSheet & ".css"
             End If
