@@ -99,7 +99,7 @@ Partial Module ASPInit
 
             End If
         Catch ex As Exception
-
+            hsWritelogEx(Plugin_Name, "RemoteIni", ex.Message)
         End Try
     End Sub
 
@@ -161,7 +161,7 @@ Partial Module ASPInit
 
             ZipCode_Change = sZip
         Catch ex As Exception
-            hsWritelog(Plugin_Name, "ZipCode_Change")
+            hsWritelogEx(Plugin_Name, "ZipCode_Change", ex.Message)
             ZipCode_Change = "?????"
 
         End Try
