@@ -71,10 +71,10 @@ Partial Module ASPInit
                     ' Soil sensors marked Source 2 go to the internal collection, not to the HS
                     ' meter lookup used for water sensors.
                     If objSensor.Source = 2 Then
-                        ' A second sensor with the same SourceDC, compared without case, throws
-                        ' here. The outer Catch then logs it and every sensor not yet processed is
-                        ' left out of all collections.
-                        InternalSensorCollection.Add(strDevNum, rtoAreaSoilSensor(intElemCtr))
+                        ' A second sensor with the same SourceDC, compared without case, is not
+                        ' added here; the first one keeps the entry and the remaining sensors are
+                        ' still processed.
+                        If Not InternalSensorCollection.ContainsKey(strDevNum) Then InternalSensorCollection.Add(strDevNum, rtoAreaSoilSensor(intElemCtr))
                     ElseIf objSensor.Source = 1 Then
                         strBSChub = objSensor.SourceDC
                         If InStr(strBSChub, ":") > 0 Then
@@ -94,8 +94,8 @@ Partial Module ASPInit
                     ElseIf objSensor.Source = 1 Then
                         If Not rtoBSCDeviceDictionary.ContainsKey(strDevNum) Then
                             rtoBSCDeviceDictionary.Add(strDevNum, New Microsoft.VisualBasic.Collection)
-                            rtoBSCDeviceDictionary.Item(strDevNum).Add(rtoAreaDiscreteSensor(intElemCtr))
                         End If
+                        rtoBSCDeviceDictionary.Item(strDevNum).Add(rtoAreaDiscreteSensor(intElemCtr))
                     ElseIf objSensor.Source = 4 Then
                         If (blnNetDefined) Then
                             ' This Try keeps a failure for this one network switch from reaching
@@ -142,8 +142,8 @@ Partial Module ASPInit
                 ElseIf objSensor.Source = 1 Then
                     If Not rtoBSCDeviceDictionary.ContainsKey(strDevNum) Then
                         rtoBSCDeviceDictionary.Add(strDevNum, New Microsoft.VisualBasic.Collection)
-                        rtoBSCDeviceDictionary.Item(strDevNum).Add(rtoDiscreteSensor)
                     End If
+                    rtoBSCDeviceDictionary.Item(strDevNum).Add(rtoDiscreteSensor)
                 ElseIf objSensor.Source = 4 Then
                     If (blnNetDefined) Then
                         Try
