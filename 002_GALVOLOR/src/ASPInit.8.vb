@@ -90,8 +90,10 @@ Partial Module ASPInit
                                 .WIDTH = CStr(oInfo.WIDTH + 50)
                             End With
                             ' Each device holds one picture; a second file for the same device
-                            ' throws here and ends the whole scan through the Catch below.
-                            PictureDictionary.Add(oDeviceDictionary.Item(sKey), oPI)
+                            ' is skipped and the first one found is kept.
+                            If Not PictureDictionary.ContainsKey(oDeviceDictionary.Item(sKey)) Then
+                                PictureDictionary.Add(oDeviceDictionary.Item(sKey), oPI)
+                            End If
 
                             oPI = Nothing
                             oInfo = Nothing
