@@ -114,8 +114,8 @@ Public Sub FindWeatherDevices()
                 .FunctionType = 11
 
                 ' check image
-                If StripHTML(hs.DeviceString(rtsHouseCode & 86)) <> .Current Then
-                    FormatHTML(86, .Current & " <small><font color='gray'>(Init)</font></small>", False)
+                If StripHTML(hs.DeviceString(.TargetDC)) <> .Current Then
+                    FormatHTML(.index, .Current & " <small><font color='gray'>(Init)</font></small>", False)
                 End If
             End With
 
