@@ -173,7 +173,7 @@ Public Class AnnualChart
                         i = 2090
                         If Not isum(j) = iChartMin Then
                             i = 2100
-                            If (Math.Abs(k - isum(j)) > iUpDown) Or (ix - j > 1) Then
+                            If (Math.Abs(k - isum(j)) > iUpDown) Or (j - ix > 1) Then
 
                                 Chart1.Series("Default").Points.Item(j).LabelForeColor = Color.WhiteSmoke
                                 Chart1.Series("Default").Points.Item(j).Font = New Font("Tahoma", 8)
@@ -181,6 +181,8 @@ Public Class AnnualChart
 
 
                                 i = 2110
+                                k = isum(j)
+                                ix = j
                                 i = 2120
                                 i = 2130
                                 i = 2140
