@@ -48,7 +48,7 @@ Partial Module AreaASP
                     If RTData.rtiVersion = 1 Then
                         fs.Add(FormatCell("&nbsp;", GlobalData.TABLEROWODD, "1", "Left"))
                     Else
-                        fs.Add(FormatCell("<input type='text' size='4' name='WaterMeterMax_" & iArea & "' value='" & System.Net.WebUtility.HtmlEncode(GlobalData.hs.GetIniSetting("AREA", "WaterMeterMax" & iArea, , "dalraTo.ini")) & "'", GlobalData.TABLEROWODD, "2", "Center") & "&nbsp;" & strUnits)
+                        fs.Add(FormatCell("<input type='text' size='4' name='WaterMeterMax_" & iArea & "' value='" & System.Net.WebUtility.HtmlEncode(GlobalData.hs.GetIniSetting("AREA", "WaterMeterMax" & iArea, , "dalraTo.ini")) & "'>&nbsp;" & strUnits, GlobalData.TABLEROWODD, "2", "Center"))
                         fs.Add("</tr><tr>")
                         fs.Add(FormatCell("Well or Water Storage Discharge and Recharge Times", GlobalData.gAreaHeader, "4", "Center"))
                         fs.Add("</tr><tr>")
@@ -62,7 +62,7 @@ Partial Module AreaASP
                         ' 0. A number outside the Short range makes CShort throw, and the Catch
                         ' below handles it.
                         fs.Add(FormatCell(AddInputControlOption("WaterMeter" & iArea, CShort(Val(Replace(GlobalData.hs.GetIniSetting("AREA", "WaterMeter" & iArea & "Source", , "dalraTo.ini"), Chr(34), ""))), Replace(GlobalData.hs.GetIniSetting("AREA", "WaterMeter" & iArea, , "dalraTo.ini"), Chr(34), "")) & "<br>" & strUnits & " per Count&nbsp;<input type='text' size='2' name='GallonsPerCount" & iArea & "' value='" & System.Net.WebUtility.HtmlEncode(GlobalData.hs.GetIniSetting("AREA", "GallonsPerCount" & iArea, , "dalraTo.ini")) & "'>", GlobalData.TABLEROWODD, "4", "Center"))
-                        fs.Add("</t><tr>")
+                        fs.Add("</tr><tr>")
                         fs.Add(FormatCell("Area " & iArea + 1 & " Water Leak Monitoring", GlobalData.gAreaHeader, "4", "Center"))
                         fs.Add("</tr><tr>")
                         ' When the setting is missing, 90 days and a 30 % overage are shown.
