@@ -139,7 +139,6 @@ Partial Module AreaASP
                                 sEndAdjChecked = ""
                                 sAdjAllDay = " checked"
                             End If
-                            fs.Add("<tr>")
 
                             .Add("<input type='radio' name='DontAreaTimeBias" & sIdx & "' value='" & 0 & "'" & sStartAdjChecked & ">" & sAdjAbsTime & "&nbsp;&nbsp;")
                             .Add("<input type='radio' name='DontAreaTimeBias" & sIdx & "' value='" & 1 & "'" & sEndAdjChecked & ">" & sAdjFromSunrise & "&nbsp;&nbsp;")
