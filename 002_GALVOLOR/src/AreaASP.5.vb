@@ -128,7 +128,7 @@ Partial Module AreaASP
                     .Add(FormatCell(AddInputControlOption("DontVirtualDevice" + sArea, iSource, Replace(hs.GetIniSetting("AREA", "DontVirtualDevice" + sArea, "", "dalraTo.ini"), """", "")) & _
                          "<br><input type='radio' value='0' name='VirtualDeviceEnableOption" & sArea & "'" & sCheckedOdd & ">&nbsp;" & sResult(0) & " = Inhibit&nbsp;&nbsp;&nbsp;&nbsp;" & _
                          "<input type='radio' value='1' name='VirtualDeviceEnableOption" & sArea & "'" & sCheckedEven & ">&nbsp;" & sResult(1) & " = Inhibit", TABLEROWODD, "2", "Center"))
-                    .Add("</tr>")
+                    .Add("</tr><tr>")
 
 
                     .Add(FormatCell("Don't with Precipitation Forecast and Actual", gAreaHeader, "2", "Center"))
