@@ -123,6 +123,7 @@ Partial Module AreaASP
 		Catch ex As Exception
 			ix = 440
 			hsWritelogEx("dalraTo", "Area AddPulldown", ex.Message)
+			If bLocalSorted Then SortedRain8InUseDictionary = Nothing
 			' On error the page gets an empty string instead of a dropdown.
 			Return ""
 		End Try
