@@ -118,7 +118,6 @@ Module BarHTML
                                             iMeasuredSaturation = 0
                                             iSatCapacity = CInt(RTData.rtnSaturationInches100Percent * 100)
                                         End If
-                                        iSatCapacity = CInt(iSatCapacity - iMeasuredSaturation)
                                         ' An empty column leaves the slot unchanged, -1 unless an
                                         ' earlier row in the same hour set it, and the graph fills
                                         ' it from neighbouring hours.
@@ -175,7 +174,7 @@ Module BarHTML
                                                 End If
                                             Else
                                                 iMeasuredSaturation = 0
-                                                iSatCapacity = 100 * CInt(RTData.rtnSaturationInches100Percent)
+                                                iSatCapacity = CInt(RTData.rtnSaturationInches100Percent * 100)
                                             End If
                                             If Not Database.IsDBEmpty(r, "Q" & CStr(iZone)) Then
                                                 iMeasuredTotal = CInt(r.Item("Q" & CStr(iZone)))
@@ -224,7 +223,7 @@ Module BarHTML
                                                     End If
                                                 Else
                                                     iMeasuredSaturation = 0
-                                                    iSatCapacity = 100 * CInt(RTData.rtnSaturationInches100Percent)
+                                                    iSatCapacity = CInt(RTData.rtnSaturationInches100Percent * 100)
                                                 End If
                                                 If Not Database.IsDBEmpty(r, "Q" & CStr(iZone)) Then
                                                     iMeasuredTotal = CInt(r.Item("Q" & CStr(iZone)))
@@ -272,7 +271,7 @@ Module BarHTML
                                                     End If
                                                 Else
                                                     iMeasuredSaturation = 0
-                                                    iSatCapacity = 100 * CInt(RTData.rtnSaturationInches100Percent)
+                                                    iSatCapacity = CInt(RTData.rtnSaturationInches100Percent * 100)
                                                 End If
                                                 If Not Database.IsDBEmpty(r, "Q" & CStr(iZone)) Then
                                                     iMeasuredTotal = CInt(r.Item("Q" & CStr(iZone)))
