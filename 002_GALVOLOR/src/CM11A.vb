@@ -128,6 +128,10 @@ Class CM11A
     Public Sub Shutdown_CM11A()
 
         ' Clearing the timers and queues makes the next OpenPortX10 create them again.
+        If Not CM11ATimer Is Nothing Then CM11ATimer.Dispose()
+        If Not X10Command_Timer Is Nothing Then X10Command_Timer.Dispose()
+        If Not Powerline_Dead_Time_Timer Is Nothing Then Powerline_Dead_Time_Timer.Dispose()
+        If Not CM11AStatusTimer Is Nothing Then CM11AStatusTimer.Dispose()
         CM11ATimer = Nothing
         X10Command_Timer = Nothing
         Powerline_Dead_Time_Timer = Nothing
@@ -539,7 +543,7 @@ Class CM11A
                                 SyncLock GlobalData.CM11ACollection.SyncRoot
 
                                     iStep = 80
-                                    If GlobalData.CM11ACollection.Count > 0 Then
+                                    If GlobalData.CM11ACollection.Count > 0 AndAlso GlobalData.CM11ACollection.Peek Is oX10private Then
                                         iStep = 90
                                         ' IF THE LOGGING OF SEND IS TURNED ON
                                         If RTData.rtbDebugLog Then
@@ -1229,6 +1233,7 @@ Class CM11A
                             Case X10_TRANSMIT_STATE_STATUS_REQUEST
                                 iStep = 830
                                 If b = &H55 Then
+                                    SyncLock GlobalData.CM11AStatusResponseCollection.SyncRoot
                                     SyncLock GlobalData.CM11ACollection.SyncRoot
                                         iStep = 870
                                         If RTData.rtbDebugLog = True Then
@@ -1244,7 +1249,7 @@ Class CM11A
                                         ' retries it.
                                         If oX10private.Status = True Then
                                             iStep = 850
-                                            Call UpdateCM11AStatusCollection(GlobalData.CM11ACollection.Peek)
+                                            Call UpdateCM11AStatusCollection(CopyX10Queue(oX10private))
                                             oX10private.Command_Renamed = CM11A_DUMMY_COMMAND
                                             oX10private.Retry = X10_RETRY_START
                                             oX10private.State = X10_TRANSMIT_STATE_IDLE
@@ -1258,6 +1263,7 @@ Class CM11A
                                             iStep = 900
                                             GlobalData.CM11ACollection.Dequeue()
                                         End If
+                                    End SyncLock
                                     End SyncLock
                                     iStep = 910
                                     X10Command_Timer.Stop()
@@ -1350,6 +1356,23 @@ Class CM11A
         End Try
 
     End Sub
+
+    Private Function CopyX10Queue(ByVal oSource As X10Queue) As X10Queue
+        Dim oCopy As New X10Queue
+        With oCopy
+            .Command_Renamed = oSource.Command_Renamed
+            .DC = oSource.DC
+            .Header = oSource.Header
+            .Retry = oSource.Retry
+            .RetryCommand = oSource.RetryCommand
+            .State = oSource.State
+            .Status = oSource.Status
+            .StatusRetry = oSource.StatusRetry
+            .Tag = oSource.Tag
+            .TimeSent = oSource.TimeSent
+        End With
+        Return oCopy
+    End Function
 
     Private Sub ProcessReceivedX10Command()
         Dim i As Short
@@ -1497,7 +1520,7 @@ Class CM11A
                                 End SyncLock
                                 iStep = 351
                                 'REMOVE OUR QUEUE ENTRY
-                                SyncLock GlobalData.CM11ACollection
+                                SyncLock GlobalData.CM11ACollection.SyncRoot
                                     If GlobalData.CM11ACollection.Count > 0 Then
                                         Dim oX10 As X10Queue = GlobalData.CM11ACollection.Peek
                                         ' Only the queue head is checked. It is dropped only when
@@ -2153,7 +2176,7 @@ Class CM11A
             End Try
 
             ' Zero bytes means the peer closed the stream or EndRead threw. The client is closed
-            ' and reopened, which restarts the read loop.
+            ' and, unless the port was closed on purpose, reopened, which restarts the read loop.
             If bRead > 0 Then
                 iStep = 91
                 ' Copied out first because the next BeginRead reuses bBytes.
@@ -2174,7 +2197,9 @@ Class CM11A
                 End Try
 
                 iStep = 121
-                OpenX10Socket(sCM11AIP & ":" & sCM11APort)
+                If GlobalData.gRain8X10PortOpened Then
+                    OpenX10Socket(sCM11AIP & ":" & sCM11APort)
+                End If
             End If
 
         Catch ex As Exception
@@ -2184,11 +2209,18 @@ Class CM11A
     End Sub
 
     ''' <summary>
-    ''' Runs when a BeginConnect attempt completes. It resets gConnectCountX10 so CM11AQueue accepts
-    ''' commands again, then pushes any queued command. The reestablished message is logged only
-    ''' after more than five opens counted without a connection.
+    ''' Runs when a BeginConnect attempt completes. If it succeeded, it resets gConnectCountX10 so
+    ''' CM11AQueue accepts commands again, then pushes any queued command once the stream exists.
+    ''' The reestablished message is logged only after more than five opens counted without a
+    ''' connection.
     ''' </summary>
     Private Sub CM11AConnectWorker(ByVal ar As System.IAsyncResult)
+
+        Try
+            CType(ar.AsyncState, Net.Sockets.TcpClient).EndConnect(ar)
+        Catch ex As Exception
+            Exit Sub
+        End Try
 
         GlobalData.gRain8X10PortOpened = True
 
@@ -2197,7 +2229,9 @@ Class CM11A
         End If
         GlobalData.gConnectCountX10 = 0
 
-        Call CM11AQueue("", 0, 0, False)
+        If Not oCM11AStream Is Nothing Then
+            Call CM11AQueue("", 0, 0, False)
+        End If
     End Sub
 
 End Class
