@@ -187,6 +187,8 @@ Friend Class CM17A
         Try
             If i <= 0 Then
                 Call hsWritelog("dalraTo", "CM17A port number " & i & " is not valid")
+                sErr = "CM17A OpenPort port number " & i & " is not valid"
+                iErr = -1
                 Exit Sub
             End If
             ' An already-open port keeps its existing settings and name.
