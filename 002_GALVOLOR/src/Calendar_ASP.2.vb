@@ -350,7 +350,13 @@ Partial Module Calendar_ASP
                                         End If
                                     Next
                                 Else
-                                    dDate2 = dZoneAutoTime(iI)
+                                    dDate2 = dZoneAutoTime(0)
+                                    For iI = 0 To RTData.rtiZoneUbound
+                                        If rtsZoneDeviceCode(iI) = sHouseCode Then
+                                            dDate2 = dZoneAutoTime(iI)
+                                            Exit For
+                                        End If
+                                    Next
                                 End If
 
                                 iMinSecondaryRow = CShort(DateDiff("d", dHSStart, dDate2) - iCalendarDays)
@@ -445,7 +451,13 @@ Partial Module Calendar_ASP
                                         End If
                                     Next
                                 Else
-                                    dDate2 = dZoneAutoTime(iI)
+                                    dDate2 = dZoneAutoTime(0)
+                                    For iI = 0 To RTData.rtiZoneUbound
+                                        If rtsZoneDeviceCode(iI) = sHouseCode Then
+                                            dDate2 = dZoneAutoTime(iI)
+                                            Exit For
+                                        End If
+                                    Next
                                 End If
 
                                 iMinSecondaryRow = CShort(DateDiff("d", dHSStart, dDate2) - iCalendarDays)
@@ -540,7 +552,13 @@ Partial Module Calendar_ASP
                                         End If
                                     Next
                                 Else
-                                    dDate2 = dZoneAutoTime(iI)
+                                    dDate2 = dZoneAutoTime(0)
+                                    For iI = 0 To RTData.rtiZoneUbound
+                                        If rtsZoneDeviceCode(iI) = sHouseCode Then
+                                            dDate2 = dZoneAutoTime(iI)
+                                            Exit For
+                                        End If
+                                    Next
                                 End If
 
                                 iMinSecondaryRow = CShort(DateDiff("d", dHSStart, dDate2) - iCalendarDays)
@@ -635,7 +653,13 @@ Partial Module Calendar_ASP
                                         End If
                                     Next
                                 Else
-                                    dDate2 = dZoneAutoTime(iI)
+                                    dDate2 = dZoneAutoTime(0)
+                                    For iI = 0 To RTData.rtiZoneUbound
+                                        If rtsZoneDeviceCode(iI) = sHouseCode Then
+                                            dDate2 = dZoneAutoTime(iI)
+                                            Exit For
+                                        End If
+                                    Next
                                 End If
 
                                 iMinSecondaryRow = CShort(DateDiff("d", dHSStart, dDate2) - iCalendarDays)
@@ -1017,7 +1041,7 @@ Partial Module Calendar_ASP
                             End If
                         Else
                             If (iCalendarMode = 2 Or iCalendarMode = 4) And (Not bRain8 Or bRain8Multi) Then
-                                sSQL = "SELECT SampleDate," & sZoneField & " from tblSprinklers Where (" & SQLDateWhereGT(dHSStart) & " AND (" & sNonNull & ")) ORDER BY " & gSQLSampleDate & ";"
+                                sSQL = "SELECT SampleDate," & sZoneField & " from " & sFlowDevice & " Where (" & SQLDateWhereGT(dHSStart) & " AND (" & sNonNull & ")) ORDER BY " & gSQLSampleDate & ";"
                             Else
                                 sSQL = "SELECT SampleDate," & sZoneField & " from Sensors Where (" & SQLDateWhereGT(dHSStart) & " AND (" & sNonNull & ")) ORDER BY " & gSQLSampleDate & ";"
                             End If
@@ -1118,6 +1142,14 @@ Partial Module Calendar_ASP
                                             End While
                                         End Using
                                     End Using
+
+                                    If iRow = 3 Then
+                                        If iTotal2 > iLastTotal Then
+                                            iTotal = iTotal2 - iLastTotal
+                                            iTotalMoisture(iCycleDateRec) = iTotal
+                                            iTotalHours(iLastMonth) += iTotal
+                                        End If
+                                    End If
 
                                     If iRow = 4 Then
                                         For i = 0 To iCount.Length - 1
@@ -1326,6 +1358,14 @@ Partial Module Calendar_ASP
                                             End While
                                         End Using
                                     End Using
+
+                                    If iRow = 3 Then
+                                        If iTotal2 > iLastTotal Then
+                                            iTotal = iTotal2 - iLastTotal
+                                            iTotalMoisture(iCycleDateRec) = iTotal
+                                            iTotalHours(iLastMonth) += iTotal
+                                        End If
+                                    End If
 
                                     If iRow = 4 Then
                                         For i = 0 To iCount.Length - 1
@@ -1537,6 +1577,14 @@ Partial Module Calendar_ASP
                                         End Using
                                     End Using
 
+                                    If iRow = 3 Then
+                                        If iTotal2 > iLastTotal Then
+                                            iTotal = iTotal2 - iLastTotal
+                                            iTotalMoisture(iCycleDateRec) = iTotal
+                                            iTotalHours(iLastMonth) += iTotal
+                                        End If
+                                    End If
+
                                     If iRow = 4 Then
                                         For i = 0 To iCount.Length - 1
                                             If iCount(i) <> 0 Then
@@ -1747,10 +1795,18 @@ Partial Module Calendar_ASP
                                         End Using
                                     End Using
 
+                                    If iRow = 3 Then
+                                        If iTotal2 > iLastTotal Then
+                                            iTotal = iTotal2 - iLastTotal
+                                            iTotalMoisture(iCycleDateRec) = iTotal
+                                            iTotalHours(iLastMonth) += iTotal
+                                        End If
+                                    End If
+
                                     If iRow = 4 Then
                                         For i = 0 To iCount.Length - 1
                                             If iCount(i) <> 0 Then
-                                                If iCalendarMode = 4 And sHouseLetter <> rtsHouseCode2 Then
+                                                If iCalendarMode = 4 Then
                                                     iTotalMoisture(i) = iTotalMoisture(i) * 100
                                                 End If
                                                 iTotalMoisture(i) = iTotalMoisture(i) / iCount(i)
