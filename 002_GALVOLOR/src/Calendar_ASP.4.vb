@@ -263,7 +263,7 @@ Partial Module Calendar_ASP
 									For iIndex = 0 To iWeeksPerYear - 1
 										'Caluclate the difference
 										iWeeklyWorking(iIndex) = iWeeklyWorking(iIndex + 1) - iWeeklyWorking(iIndex)
-										iWeekly(iIndex) = iWeekly(iIndex) + iWeeklyWorking(iIndex)
+										iWeekly(iIndex) = iWeekly(iIndex) + Math.Max(iWeeklyWorking(iIndex), 0)
 										If iWeeklyWorking(iIndex) < 0 Then
 											iWeeklyWorking(iIndex) = 0
 										End If
@@ -283,8 +283,8 @@ Partial Module Calendar_ASP
 										If iWeekOf = 0 And iWeeklyWorking(iWeekOf) <> 0 Then
 											iWeeklyWorking(iWeekOf) = 0
 										End If
-										For i = 1 To rdr.FieldCount
-											Value = IntegerNotNull(rdr, "S" & CStr(i - 1), 0)
+										For i = 1 To rdr.FieldCount - 1
+											Value = IntegerNotNull(rdr, rdr.GetName(i), 0)
 											iWeeklyWorking(iWeekOf) = Value + iWeeklyWorking(iWeekOf)
 											iWeeklyValueCount(iWeekOf) = iWeeklyValueCount(iWeekOf) + 1
 										Next i
@@ -367,7 +367,7 @@ Partial Module Calendar_ASP
 										For iIndex = 0 To iWeeksPerYear - 1
 											'Caluclate the difference
 											iWeeklyWorking(iIndex) = iWeeklyWorking(iIndex + 1) - iWeeklyWorking(iIndex)
-											iWeekly(iIndex) = iWeekly(iIndex) + iWeeklyWorking(iIndex)
+											iWeekly(iIndex) = iWeekly(iIndex) + Math.Max(iWeeklyWorking(iIndex), 0)
 											If iWeeklyWorking(iIndex) < 0 Then
 												iWeeklyWorking(iIndex) = 0
 											End If
@@ -383,8 +383,8 @@ Partial Module Calendar_ASP
 											If iWeekOf = 0 And iWeeklyWorking(iWeekOf) <> 0 Then
 												iWeeklyWorking(iWeekOf) = 0
 											End If
-											For i = 1 To rdr.FieldCount
-												Value = IntegerNotNull(rdr, "S" & CStr(i - 1), 0)
+											For i = 1 To rdr.FieldCount - 1
+												Value = IntegerNotNull(rdr, rdr.GetName(i), 0)
 												iWeeklyWorking(iWeekOf) = Value + iWeeklyWorking(iWeekOf)
 												iWeeklyValueCount(iWeekOf) = iWeeklyValueCount(iWeekOf) + 1
 											Next i
@@ -462,7 +462,7 @@ Partial Module Calendar_ASP
 										For iIndex = 0 To iWeeksPerYear - 1
 											'Caluclate the difference
 											iWeeklyWorking(iIndex) = iWeeklyWorking(iIndex + 1) - iWeeklyWorking(iIndex)
-											iWeekly(iIndex) = iWeekly(iIndex) + iWeeklyWorking(iIndex)
+											iWeekly(iIndex) = iWeekly(iIndex) + Math.Max(iWeeklyWorking(iIndex), 0)
 											If iWeeklyWorking(iIndex) < 0 Then
 												iWeeklyWorking(iIndex) = 0
 											End If
@@ -478,8 +478,8 @@ Partial Module Calendar_ASP
 											If iWeekOf = 0 And iWeeklyWorking(iWeekOf) <> 0 Then
 												iWeeklyWorking(iWeekOf) = 0
 											End If
-											For i = 1 To rdr.FieldCount
-												Value = IntegerNotNull(rdr, "S" & CStr(i - 1), 0)
+											For i = 1 To rdr.FieldCount - 1
+												Value = IntegerNotNull(rdr, rdr.GetName(i), 0)
 												iWeeklyWorking(iWeekOf) = Value + iWeeklyWorking(iWeekOf)
 												iWeeklyValueCount(iWeekOf) = iWeeklyValueCount(iWeekOf) + 1
 											Next i
@@ -557,7 +557,7 @@ Partial Module Calendar_ASP
 										For iIndex = 0 To iWeeksPerYear - 1
 											'Caluclate the difference
 											iWeeklyWorking(iIndex) = iWeeklyWorking(iIndex + 1) - iWeeklyWorking(iIndex)
-											iWeekly(iIndex) = iWeekly(iIndex) + iWeeklyWorking(iIndex)
+											iWeekly(iIndex) = iWeekly(iIndex) + Math.Max(iWeeklyWorking(iIndex), 0)
 											If iWeeklyWorking(iIndex) < 0 Then
 												iWeeklyWorking(iIndex) = 0
 											End If
@@ -573,8 +573,8 @@ Partial Module Calendar_ASP
 											If iWeekOf = 0 And iWeeklyWorking(iWeekOf) <> 0 Then
 												iWeeklyWorking(iWeekOf) = 0
 											End If
-											For i = 1 To rdr.FieldCount
-												Value = IntegerNotNull(rdr, "S" & CStr(i - 1), 0)
+											For i = 1 To rdr.FieldCount - 1
+												Value = IntegerNotNull(rdr, rdr.GetName(i), 0)
 												iWeeklyWorking(iWeekOf) = Value + iWeeklyWorking(iWeekOf)
 												iWeeklyValueCount(iWeekOf) = iWeeklyValueCount(iWeekOf) + 1
 											Next i
@@ -646,9 +646,8 @@ Partial Module Calendar_ASP
 			' When the lowest nonzero week is larger than the spread, the chart is drawn from iMin
 			' up. With min 700 and max 900, 700 > 200 and the offset is 700; with min 100 and max
 			' 900 it stays 0. Empty weeks are raised to iMin so they sit on the baseline. With no
-			' nonzero week at all iMin is still 999999, so this branch runs and every week becomes
-			' 999999.
-			If iMin > (iMax - iMin) Then
+			' nonzero week at all iMin is still 999999 and iMax is 0, so this branch is skipped.
+			If iMax > 0 And iMin > (iMax - iMin) Then
 				iOffset = iMin
 				For iIndex = 0 To iWeeksPerYear
 					If iWeekly(iIndex) = 0 Then iWeekly(iIndex) = iMin
@@ -682,8 +681,8 @@ Partial Module Calendar_ASP
 						oChart = Nothing
 					Else
 						.Add("<td align='center' valign='top' class='tablecellmisc'>")
-						' The top-of-scale label is iMax read as hundredths, so 1234 shows as 12.
-						.Add(Math.Round(iMax / 100))
+						' The top-of-scale label is iMax divided by iMultiplier, rounded to iPrecision places.
+						.Add(Math.Round(iMax / iMultiplier, iPrecision))
 						.Add("<br><br><br>")
 						.Add(sLabel)
 						.Add("</td><td valign='bottom' colspan='12' class='tableroweven'>")
@@ -692,7 +691,7 @@ Partial Module Calendar_ASP
 								.Add(sColor)
 								' Bars are scaled so the highest week is 256 pixels tall: 617
 								' against a maximum of 1234 gives 128.
-								.Add(Math.Round((iWeekly(iIndex) * 256) / iMax))
+								.Add(If(iMax > 0, Math.Round((iWeekly(iIndex) * 256) / iMax), 0))
 								If Err.Number <> 0 Then
 									.Add(256)
 									Err.Clear()
@@ -701,6 +700,7 @@ Partial Module Calendar_ASP
 								.Add("<img alt=' ' src='/dalraTo/Images/Sensors/blank1.gif'>")
 							Next iIndex
 						Catch ex As Exception
+							hsWritelogEx("dalraTo", "WeekGraph", ex.Message)
 						End Try
 						.Add("</td><tr>")
 						.Add("<td class='tablecellmisc'>Month</td>")
