@@ -151,8 +151,8 @@ Public Class CommandFusion
 
     Public Sub New(ByVal sIP As String, ByVal iPort As Integer, ByVal sDomain As String)
         dataHolder = New Hashtable
-        msgList = New Queue
-        sendList = New Queue
+        msgList = Queue.Synchronized(New Queue)
+        sendList = Queue.Synchronized(New Queue)
         delim = Chr(3)
 
         Try
@@ -202,7 +202,7 @@ Public Class CommandFusion
         ' always has two threads: one processing received messages and one sending queued messages.
 
         If Not msgThd Is Nothing Then
-            If msgThd.ThreadState = System.Threading.ThreadState.Running Then
+            If msgThd.IsAlive Then
                 msgThd.Abort()
                 msgThd = Nothing
             End If
@@ -212,7 +212,7 @@ Public Class CommandFusion
 
 
         If Not sendThd Is Nothing Then
-            If sendThd.ThreadState = System.Threading.ThreadState.Running Then
+            If sendThd.IsAlive Then
                 sendThd.Abort()
                 sendThd = Nothing
             End If
@@ -238,6 +238,7 @@ Public Class CommandFusion
                 Interlocked.Increment(connectId)
                 oClientData.structIP = CType(oClientData.structSocket.RemoteEndPoint, IPEndPoint).Address.ToString
                 oClientData.structThread = New Thread(AddressOf ReadSocket)
+                oClientData.structThread.Name = connectId.ToString
 
                 If Not UpdateTimer.Enabled Then
                     UpdateTimer.Start()
@@ -263,7 +264,7 @@ Public Class CommandFusion
         Dim lClientID As Long
 
         ' Arguments are placed in a hash for future expansion
-        lClientID = connectId
+        lClientID = CLng(Thread.CurrentThread.Name)
         oClientData = CType(dataHolder(lClientID), ClientData)
         Dim mySocket = oClientData.structSocket
         Dim length As Integer = 0
@@ -289,6 +290,7 @@ Public Class CommandFusion
         SyncLock Me
             dataHolder.Remove(lClientID)
         End SyncLock
+        If Not mySocket Is Nothing Then mySocket.Close()
 
     End Sub
 
@@ -473,7 +475,7 @@ Public Class CommandFusion
                                                             If rtbZoneAutoDisable(iShowingZone) = False Then
                                                                 NewLandscape()
                                                                 bContinue = False
-                                                                Exit For
+                                                                Exit Do
                                                             End If
                                                         End If
                                                     Loop
@@ -510,7 +512,7 @@ Public Class CommandFusion
                                                             If rtbZoneAutoDisable(iShowingZone) = False Then
                                                                 NewLandscape()
                                                                 bContinue = False
-                                                                Exit For
+                                                                Exit Do
                                                             End If
                                                         End If
                                                     Loop
@@ -555,7 +557,7 @@ Public Class CommandFusion
                             Next
                         Catch ex As Exception
 
-                            MsgBox(ex.ToString)
+                            DebugMessage("dalraTo", "CommandFusion ProcessMessages", ex.Message)
                         End Try
 
                     Catch ex As Exception
@@ -959,7 +961,7 @@ Public Class CommandFusion
                     sValue = Math.Round(nMoisture * 100) & " %"
                 End If
             End If
-            If sValue <> sShowingMoisture Then
+            If sValue <> sShowingMoisture Or bUnconditional = True Then
                 sendList.Enqueue("s" & VIEWER_SELECTED_MOISTURE & "=" & sValue)
                 sShowingMoisture = sValue
             End If
