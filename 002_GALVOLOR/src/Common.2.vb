@@ -305,7 +305,9 @@ Partial Module Common
                 ' From the first status device past 99 onward, hc stays rtsHouseCode2 for the rest
                 ' of the loop. The area handling below requires the main house code, so it no
                 ' longer runs for those devices.
-                HCCount1 = 1
+                ' Entry 99 is unused; entry 100 + j is zone j's moisture sensor, rtsHouseCode2 & (j + 1).
+                If i = 99 Then Continue For
+                HCCount1 = CShort(i - 99)
                 hc = RTData.rtsHouseCode2
             End If
 
