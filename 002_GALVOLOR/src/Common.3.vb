@@ -179,7 +179,7 @@ Partial Module Common
 
 					' Both versions are packed as two decimal digits per part. For example,
 					' "1.2.3" gives 10203, and application 1.2.4 gives 10000 + 200 + 4 = 10204.
-					FormatHTML(94, sSessionValue, iReading > (Val(CStr(My.Application.Info.Version.Major)) * 10000) + (Val(CStr(My.Application.Info.Version.Minor)) * 100) + Val(CStr(My.Application.Info.Version.Revision)))
+					FormatHTML(94, sSessionValue, iReading > (Val(CStr(My.Application.Info.Version.Major)) * 10000) + (Val(CStr(My.Application.Info.Version.Minor)) * 100) + Val(CStr(My.Application.Info.Version.Build)))
 				End If
 			End If
 		Catch ex As Exception
@@ -192,9 +192,10 @@ Partial Module Common
 	Private Sub CheckSequentialUpdate()
 		Dim iLoop As Int16
 
-		' Any stored value triggers the reset. Because "0" is written back rather than empty, the
-		' reset repeats on later calls.
-		If hs.GetIniSetting("Homeseer Devices", "OneZone", "", "dalraTo.ini") <> "" Then
+		' Any stored value other than "0" triggers the reset. "0" is written back, so the
+		' reset runs only once.
+		Dim sOneZone As String = hs.GetIniSetting("Homeseer Devices", "OneZone", "", "dalraTo.ini")
+		If sOneZone <> "" AndAlso sOneZone <> "0" Then
 			hs.SaveIniSetting("Homeseer Devices", "OneZone", "0", "dalraTo.ini")
 			For iLoop = 0 To 7
 				hs.SaveIniSetting("AREA", "Sequence" & iLoop, "0", "dalraTo.ini")
