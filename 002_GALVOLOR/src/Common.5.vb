@@ -377,7 +377,7 @@ Partial Module Common
                     ' add-on's house codes.
                     If sTemp = rtsHouseCode Or sTemp = rtsHouseCode2 Then
 
-                        bDeviceChanged = bEcho
+                        bDeviceChanged = bDeviceChanged Or bEcho
                     End If
                     hs.SetDeviceValue(sHousecode, iValue)
                 End If
