@@ -91,9 +91,9 @@ Partial Module Common
 
                     oNextDevice = hs.GetDevice(iHde_Count)
 
-                    If oNextDevice.interface <> "" AndAlso oNextDevice.iomisc <> "" AndAlso oNextDevice.hc <> "" Then
+                    If oNextDevice.interface <> "" AndAlso oNextDevice.hc <> "" Then
 
-                        If oNextDevice.Interface.length >= "dalraTo".Length AndAlso oNextDevice.Interface.Substring(0, "dalraTo".Length).tolower = "dalraTo".ToLower AndAlso oNextDevice.IOMIsc.tolower = sMisc Then
+                        If oNextDevice.Interface.length >= "dalraTo".Length AndAlso oNextDevice.Interface.Substring(0, "dalraTo".Length).tolower = "dalraTo".ToLower AndAlso LCase(oNextDevice.IOMIsc) = sMisc Then
 
                             If Not ((oNextDevice.HC).toUpper < "A" Or (oNextDevice.HC).ToUpper > "Z") Then
                                 Return oNextDevice.HC
