@@ -72,7 +72,7 @@ Partial Module Database
 				' is null, nothing is updated this hour.
 				Dim v As Object = ExecuteScalar(a)
 
-				If Not IsDBNull(v) Then
+				If v IsNot Nothing AndAlso Not IsDBNull(v) Then
 					l = CInt(v)
 				Else
 					If rtbDebugLog Then
