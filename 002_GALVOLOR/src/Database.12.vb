@@ -35,7 +35,7 @@ Partial Module Database
                     sDateFirst = gWaterSQL & "WHERE " & SQLDateWhereGE(DateAdd("d", -1 * (Weekday(Now) - 1), TodayDate))
                     sTitle = " this week"
                 Case 3
-                    sDateFirst = gWaterSQL & "WHERE " & SQLDateWhereGE(DateAdd("d", -1 * (Now.Month - 1), TodayDate))
+                    sDateFirst = gWaterSQL & "WHERE " & SQLDateWhereGE(DateAdd("d", -1 * (Now.Day - 1), TodayDate))
                     sTitle = " this month"
                 Case 4
                     sDateFirst = gWaterSQL & "WHERE " & SQLDateWhereGE(DateAdd("d", -1, Now))
