@@ -64,8 +64,14 @@ Partial Module Database
                 sSQLSel = sbSel.Value
                 sbSel.Dispose()
             End Using
-            ' This drops the trailing comma. It relies on at least one zone having a device code,
-            ' because otherwise the last character of "SELECT " is removed instead.
+            ' When no zone has a device code there is nothing to query, so every zone takes its
+            ' configured flow. Otherwise this drops the trailing comma.
+            If sSQLSel = "SELECT " Then
+                For z = 0 To rtiZoneUbound
+                    rtnZoneWaterRate(z) = rtiZoneFlow(z) 'flow / time
+                Next
+                Exit Sub
+            End If
             sSQLSel = sSQLSel.Substring(0, sSQLSel.Length - 1)
 
             Using sbTot As New FastString
