@@ -328,9 +328,8 @@ Partial Module Database
                 End Using
             End If
         Catch ex As Exception
-            ' The failure is logged only when debug logging is on. Otherwise the exception is
-            ' discarded silently.
-            If rtbDebugLog Then hsWritelogEx("dalraTo Debug", "GetLastMoistureAndMinutes " & fldName, ex.Message)
+            ' The failure is always logged, whether or not debug logging is on.
+            hsWritelogEx("dalraTo Debug", "GetLastMoistureAndMinutes " & fldName, ex.Message)
         End Try
     End Sub
 
