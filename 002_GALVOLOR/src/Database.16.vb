@@ -324,8 +324,9 @@ Partial Module Database
       Return iResults
 
     Catch ex As Exception
-      If rtbDebugLog Then hsWritelogEx("dalraTo", "GetLastAreaSensor", ex.Message)
-      ' On error the array comes back as filled so far, and none of it has been divided by 100.
+      hsWritelogEx("dalraTo", "GetLastAreaSensor", ex.Message)
+      ' On error every reading in the array comes back as zero.
+      ReDim iResults(iStart)
       Return iResults
     End Try
 
