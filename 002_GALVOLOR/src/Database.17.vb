@@ -68,7 +68,7 @@ Partial Module Database
                 dStartDate = CDate(sDate)
             End If
 
-            sSQL = "SELECT SampleDate,Device,Status FROM Log WHERE " + SQLDateWhereGT(dStartDate) + " ORDER BY " + sIndex + " " + sAD
+            sSQL = "SELECT SampleDate,Device,Status FROM Log WHERE " + SQLDateWhereGT(dStartDate) + " ORDER BY " + Replace(sIndex, ",", " " & sAD & ",") + " " + sAD
 
             ' Rendering is repeated in all four branches, so any change to columns, colours or
             ' names must be made in each one. The first flag that is True picks the provider.
