@@ -471,8 +471,8 @@ Partial Module Database
     Public Sub SaveState()
         Dim bTryAgain As Boolean = True
 
-        ' An exception from any zone is logged and the loop starts over at zone 0, so earlier
-        ' zones are saved again. The loop ends only after a full pass with no exception.
+        ' An exception from any zone is logged and the loop ends, so later zones are not saved
+        ' by this call.
         ' SaveStateToDB catches its own errors, so an exception here comes from reading the zone
         ' and area arrays.
         While bTryAgain
@@ -498,6 +498,7 @@ Partial Module Database
                 bTryAgain = False
             Catch ex As Exception
                 hsWritelogEx("dalraTo", "SaveState", ex.Message)
+                bTryAgain = False
             End Try
         End While
 
