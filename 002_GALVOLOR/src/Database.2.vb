@@ -307,7 +307,7 @@ Partial Module Database
                         If Not ColumnExists("tblState", sFieldName(i)) Then
                             If iFieldType(i) = 2 Then
                                 s = arrDATE(GlobalData.gSQL)
-                                s += " NOT NULL "
+                                s += " NULL "
                             ElseIf iFieldType(i) = 0 Then
                                 s = " VARCHAR(4) NULL"
                             ElseIf iFieldType(i) = 1 Then
