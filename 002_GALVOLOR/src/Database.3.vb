@@ -227,8 +227,7 @@ Partial Module Database
             ' Month 3 gives "103" and then "03", so the key sorts as year, month, day.
             sDatePartsGrp = "CAST(DATEPART(YYYY, SampleDate) AS Char(4))" & _
                   "  + RIGHT(CAST(100 + DATEPART(MM, SampleDate) AS Char(3)), 2)" & _
-                  "  + RIGHT(CAST(100 + DATEPART(DD, SampleDate) AS Char(3)), 2)" & _
-                  " AS E"
+                  "  + RIGHT(CAST(100 + DATEPART(DD, SampleDate) AS Char(3)), 2)"
 
             ' Without IF EXISTS this throws when the view is absent; the empty Catch lets the
             ' create go ahead.
