@@ -309,7 +309,7 @@ Partial Module Database
                                 ' A negative area skips the zone's columns and values together, so
                                 ' both lists stay aligned.
                                 If iArea >= 0 Then
-                                    sDevicecode = "a" & EncodeDevice(RTData.rtsZoneDeviceCode(iZone))
+                                    sDevicecode = RTData.rtsZoneDeviceCode(iZone)
                                     If sDevicecode <> "" Then
                                         For iField = 0 To GlobalData.SprinklerFields.Length - 1
                                             .Add(",")
