@@ -36,10 +36,10 @@ Partial Module Database
                             Do While reader.Read
                                 Dim iRain As Integer = IntegerNotNull(reader, GlobalData.sRainField, 0)
                                 Dim dCurrentDate As DateTime = DateNotNull(reader, "SampleDate", Now)
-                                ' The outer loop takes a newer row, and the inner loop reads on
-                                ' through older rows until one is at least 30 minutes older. Each
-                                ' outer pass overwrites iRainLastHour, so the figure returned
-                                ' comes from the last pair the reader reaches.
+                                ' The outer loop takes the newest row, and the inner loop reads on
+                                ' through older rows until one is at least 30 minutes older. The
+                                ' outer loop then ends, so the figure returned comes from the
+                                ' newest row and the first row at least 30 minutes older.
                                 iRainLastHour = iRain ' Every time we hit a newer date, assume the last hour is only what we slept through and check again
                                 Dim dLastHourDate As DateTime
                                 While reader.Read
@@ -67,6 +67,7 @@ Partial Module Database
                                         Exit While
                                     End If
                                 End While
+                                Exit Do
                             Loop
                         End Using
                     End Using
@@ -94,6 +95,7 @@ Partial Module Database
                                         Exit While
                                     End If
                                 End While
+                                Exit Do
                             Loop
                         End Using
                     End Using
@@ -121,6 +123,7 @@ Partial Module Database
                                         Exit While
                                     End If
                                 End While
+                                Exit Do
                             Loop
                         End Using
                     End Using
@@ -149,6 +152,7 @@ Partial Module Database
                                         Exit While
                                     End If
                                 End While
+                                Exit Do
                             Loop
                         End Using
                     End Using
@@ -289,8 +293,9 @@ Partial Module Database
 
     ''' <summary>
     ''' Sets RTData.rtnForecastInches to the largest non-zero rain total logged in the last 60 days,
-    ''' in hundredths divided by 100, and passes it to FormatHTML. bSuccess is False only when no
-    ''' rain field is set and the saved ini value is used instead; that path skips the 0.2 floor.
+    ''' in hundredths divided by 100, and passes it to FormatHTML. bSuccess is False when no
+    ''' rain field is set and the saved ini value is used instead, or when the query fails; the ini
+    ''' path skips the 0.2 floor.
     ''' </summary>
     Public Sub ExpectedRain()
 
@@ -324,8 +329,7 @@ Partial Module Database
                 Try
 
                     ' This is set before the query, so a failure before the read leaves 0.5. The
-                    ' empty Catch below swallows query errors without logging, and bSuccess stays
-                    ' True.
+                    ' Catch below logs query errors and sets bSuccess to False.
                     RTData.rtnForecastInches = 0.5
                     ' Each branch saves and floors the value the same way; a change to one must go
                     ' to all four.
@@ -385,8 +389,9 @@ Partial Module Database
                             End Using
                         End Using
                     End If
-                Catch
-
+                Catch ex As Exception
+                    hsWritelogEx("dalraTo", "ExpectedRain: " & sSQL, ex.Message)
+                    bSuccess = False
                 End Try
             End If
             FormatHTML(64, CStr(Math.Round(RTData.rtnForecastInches, 2)), bSuccess)
@@ -415,9 +420,9 @@ Partial Module Database
             Return -1
 
         Catch ex As Exception
-            ' After a logged exception no Return runs, so the caller gets Integer's default 0
-            ' rather than the -1 used for no data.
+            ' After a logged exception the caller gets the -1 used for no data.
             hsWritelogEx("dalraTo", "GetWeatherIcon: " & dStart.ToString & " | " & sSQL, ex.Message)
+            Return -1
         End Try
     End Function
 #End Region
