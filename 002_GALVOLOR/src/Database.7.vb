@@ -341,13 +341,12 @@ Partial Module Database
                         Using cmd2 As New SqliteCommand(SQL, cn)
                             Using reader2 As SqliteDataReader = cmd2.ExecuteReader()
                                 bPast = True
-                                While reader2.Read
+                                If reader2.Read Then
                                     bPast = False
                                     For i = 0 To rtiZoneUbound
                                         srel = "a" & (EncodeDevice(rtsZoneDeviceCode(i)) & SprinklerFields(1) & "_______________").Substring(0, 16) & "I"
-                                        ' Every row read overwrites the zone totals, and rows
-                                        ' arrive newest first, so the values kept come from the
-                                        ' last row read. A missing value falls back to
+                                        ' Rows arrive newest first, and only the first row read
+                                        ' sets the zone totals. A missing value falls back to
                                         ' baseMinutes(i), which gives 0. Example: 12345 against a
                                         ' baseline of 11095 is 1250, divided by 100 is 12.5, and
                                         ' CInt rounds to even, giving 12.
@@ -356,7 +355,7 @@ Partial Module Database
                                         ' total, so it is held at 0.
                                         If rtiZoneWeekMinutes(i) < 0 Then rtiZoneWeekMinutes(i) = 0
                                     Next
-                                End While
+                                End If
                             End Using
                         End Using
                     End Using
@@ -403,14 +402,14 @@ Partial Module Database
                         Using cmd2 As New SqlCommand(SQL, cn)
                             Using reader2 As SqlDataReader = cmd2.ExecuteReader()
                                 bPast = True
-                                While reader2.Read
+                                If reader2.Read Then
                                     bPast = False
                                     For i = 0 To rtiZoneUbound
                                         srel = "a" & (EncodeDevice(rtsZoneDeviceCode(i)) & SprinklerFields(1) & "_______________").Substring(0, 16) & "I"
                                         rtiZoneWeekMinutes(i) = CInt((IntegerNotNull(reader2, srel, baseMinutes(i)) - baseMinutes(i)) / 100)
                                         If rtiZoneWeekMinutes(i) < 0 Then rtiZoneWeekMinutes(i) = 0
                                     Next
-                                End While
+                                End If
                             End Using
                         End Using
                     End Using
@@ -453,14 +452,14 @@ Partial Module Database
                         Using cmd2 As New MySqlCommand(SQL, cn)
                             Using reader2 As MySqlDataReader = cmd2.ExecuteReader()
                                 bPast = True
-                                While reader2.Read
+                                If reader2.Read Then
                                     bPast = False
                                     For i = 0 To rtiZoneUbound
                                         srel = "a" & (EncodeDevice(rtsZoneDeviceCode(i)) & SprinklerFields(1) & "_______________").Substring(0, 16) & "I"
                                         rtiZoneWeekMinutes(i) = CInt((IntegerNotNull(reader2, srel, baseMinutes(i)) - baseMinutes(i)) / 100)
                                         If rtiZoneWeekMinutes(i) < 0 Then rtiZoneWeekMinutes(i) = 0
                                     Next
-                                End While
+                                End If
                             End Using
                         End Using
                     End Using
@@ -505,14 +504,14 @@ Partial Module Database
                         Using cmd2 As New OleDbCommand(SQL, cn)
                             Using reader2 As OleDbDataReader = cmd2.ExecuteReader()
                                 bPast = True
-                                While reader2.Read
+                                If reader2.Read Then
                                     bPast = False
                                     For i = 0 To rtiZoneUbound
                                         srel = "a" & (EncodeDevice(rtsZoneDeviceCode(i)) & SprinklerFields(1) & "_______________").Substring(0, 16) & "I"
                                         rtiZoneWeekMinutes(i) = CInt((IntegerNotNull(reader2, srel, baseMinutes(i)) - baseMinutes(i)) / 100)
                                         If rtiZoneWeekMinutes(i) < 0 Then rtiZoneWeekMinutes(i) = 0
                                     Next
-                                End While
+                                End If
                             End Using
                         End Using
                     End Using
