@@ -161,8 +161,8 @@ Partial Module Database
                 Catch ex2 As Exception
                     ' Opening with the database name failed, so connect to the server without one
                     ' and create it. Afterwards MySQLConn is Nothing, while sConnectionString
-                    ' already holds the database name for later use. Errors here are swallowed
-                    ' without logging.
+                    ' already holds the database name for later use. Errors here are rethrown to
+                    ' the outer catch, which logs them and skips table setup.
                     Try
                         If MySQLConn IsNot Nothing Then
                             MySQLConn.Close()
@@ -180,6 +180,7 @@ Partial Module Database
                         MySQLConn.Dispose()
                         MySQLConn = Nothing
                     Catch ex As Exception
+                        Throw
                     End Try
                 End Try
 
