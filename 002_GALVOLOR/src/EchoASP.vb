@@ -75,7 +75,7 @@ Module EchoASP
                 AllWhizbangHTML.Add("<form name='control' method='post'>")
 
                 AllWhizbangHTML.Add("<table><tr><td>")
-                AllWhizbangHTML.Add(HTMLIncludes.FormatCell("<input type='submit' value='Clear Log' name='ClearLog'", GlobalData.TABLEHEADER, "1", "Center"))
+                AllWhizbangHTML.Add(HTMLIncludes.FormatCell("<input type='submit' value='Clear Log' name='ClearLog'>", GlobalData.TABLEHEADER, "1", "Center"))
                 AllWhizbangHTML.Add("</td></tr><tr>")
 
                 ' This inner table sits inside the outer table's row opened above. Both tables and
