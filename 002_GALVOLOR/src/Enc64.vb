@@ -80,7 +80,7 @@ Module Enc64
         ' Four output characters per three input bytes, so 6 bytes give 8 characters.
         iLen_sString = (((abTwelve.Length - 1) + 1) \ 3) * 4 'this is the length of the resulting string
 
-        iCharCount = CByte(iLen_sString \ 72) 'how many newlines will be added?
+        iCharCount = iLen_sString \ 72 'how many newlines will be added?
         ' iLenOut is the last index of the output, counting 2 bytes for each CRLF.
         iLenOut = iCharCount * 2 + iLen_sString - 1 'adjust for newlines at every 72nd character
         ReDim bLast_n_Bytes(iLenOut)
@@ -115,7 +115,7 @@ Module Enc64
         ' When the output length is an exact multiple of 72, the last group wrote a CRLF. Stepping
         ' back 2 makes the "=" replacement land on data characters; the CRLF itself stays in the
         ' returned string.
-        If bLast_n_Bytes(iLenOut) = 10 Then 'fix ending
+        If iLenOut >= 0 AndAlso bLast_n_Bytes(iLenOut) = 10 Then 'fix ending
             iLenOut = iLenOut - 2
         End If
 
