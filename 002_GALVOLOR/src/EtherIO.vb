@@ -484,7 +484,7 @@ Public Class EtherIO
 
 
         Try
-            SyncLock (GlobalData.Rain8SendCollection.SyncRoot)
+            SyncLock (EtherSendCollection.SyncRoot)
                 ' Get the latest event
                 iStep = 80
                 If RTData.rtbDebugLog Then
@@ -643,7 +643,7 @@ Public Class EtherIO
     Private Sub EtherRainSendTimer_Tick(ByVal sender As Object, ByVal eventArgs As System.EventArgs) Handles EtherRainSendTimer.Elapsed
 
         SyncLock (oThreadBusy.SyncRoot)
-            oThreadBusy.Busy = False
+            If EtherThread Is Nothing OrElse Not EtherThread.IsAlive Then oThreadBusy.Busy = False
         End SyncLock
 
         EtherRainSendTimer.Stop()
@@ -717,7 +717,7 @@ Public Class EtherIO
 
                         ' this is the only point that removes from the collection once initiated 
                         ' we do allow a more meaningful log entry to be created if needed by the device routine
-                        SyncLock EtherSendCollection
+                        SyncLock EtherSendCollection.SyncRoot
                             If EtherSendCollection.Count > 0 Then
                                 EtherSendCollection.Dequeue()
                             End If
