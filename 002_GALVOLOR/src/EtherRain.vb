@@ -561,7 +561,7 @@ Public Class EtherRain
                     GlobalData.gEtherType(EtherRainName_modIn) = thisEtherRainName_Type
                     GlobalData.gEtherIP(EtherRainName_modIn) = thisEtherRainName_IP
 
-                    GlobalData.gEtherRainFound(RTData.rtiEtherRainMasterUbound) = 2
+                    GlobalData.gEtherRainFound(EtherRainName_modIn) = 2
 
                     lStep = 750
                     If RTData.rtbDebugLog Then
