@@ -97,13 +97,18 @@ Module Graphics
             NewFile = New FileStream(iPathwon & "Button.jpg", FileMode.Open, FileAccess.Read)
             Using NewFile
                 ' Button.jpg in the same folder is the background, scaled to 108 by 46.
-                NewBitmap = New Bitmap(System.Drawing.Image.FromStream(NewFile), NewSize)
+                NewImage = System.Drawing.Image.FromStream(NewFile)
+                Using NewImage
+                    NewBitmap = New Bitmap(NewImage, NewSize)
+                End Using
                 Using NewBitmap
                     NewGraphics = System.Drawing.Graphics.FromImage(NewBitmap)
                     With NewGraphics
                         .DrawRectangle(Pens.Transparent, NewRect)
-                        .FillRectangle(New SolidBrush(Color.FromArgb(0, Color.WhiteSmoke)), NewRect)
-                        .DrawString(sNameout, New Font("Veranda", 10, FontStyle.Bold), New SolidBrush(Color.Black), CType(NewRect, RectangleF), myStringFormat)
+                        Using FillBrush As New SolidBrush(Color.FromArgb(0, Color.WhiteSmoke)), TextFont As New Font("Veranda", 10, FontStyle.Bold), TextBrush As New SolidBrush(Color.Black)
+                            .FillRectangle(FillBrush, NewRect)
+                            .DrawString(sNameout, TextFont, TextBrush, CType(NewRect, RectangleF), myStringFormat)
+                        End Using
                     End With
                     SaveBitmap(NewBitmap, iPath)
 270:
@@ -140,7 +145,7 @@ Module Graphics
         Dim myStringFormat As New StringFormat
         Dim NewSize As Size
         Dim NewFile As FileStream
-        Dim NewImage As Image
+        Dim NewImage As Image = Nothing
         Dim NewBitmap As Bitmap
         Try
 170:
@@ -183,12 +188,14 @@ Module Graphics
                         .DrawImage(NewImage, New Rectangle(0, 0, 200, 150), New Rectangle(0, 0, NewImage.Width, NewImage.Height), GraphicsUnit.Pixel)
 39:
                         .DrawRectangle(Pens.Transparent, NewRect)
+                        Using FillBrush As New SolidBrush(Color.FromArgb(175, Color.WhiteSmoke)), TextFont As New Font("Veranda", 10, FontStyle.Bold), TextBrush As New SolidBrush(Color.Black)
 40:
-                        ' Alpha 175 of 255 lets the picture show faintly behind the caption while
-                        ' keeping the black text readable.
-                        .FillRectangle(New SolidBrush(Color.FromArgb(175, Color.WhiteSmoke)), NewRect)
+                            ' Alpha 175 of 255 lets the picture show faintly behind the caption while
+                            ' keeping the black text readable.
+                            .FillRectangle(FillBrush, NewRect)
 41:
-                        .DrawString(sLabel, New Font("Veranda", 10, FontStyle.Bold), New SolidBrush(Color.Black), CType(NewRect, RectangleF), myStringFormat)
+                            .DrawString(sLabel, TextFont, TextBrush, CType(NewRect, RectangleF), myStringFormat)
+                        End Using
                     End With
                     SaveBitmap(NewBitmap, sFileOut)
                     If NewGraphics IsNot Nothing Then
@@ -199,6 +206,7 @@ Module Graphics
                         NewBitmap.Dispose()
                     End If
                 End Using
+                NewImage.Dispose()
                 NewImage = Nothing
                 NewRect = Nothing
                 myStringFormat = Nothing
@@ -210,6 +218,10 @@ Module Graphics
         Catch ex As Exception
 240:
             hsWritelog("dalraTo", "MakeThumbnail " & sLabel & "," & sFileIn & "," & sFileOut & " : " & ex.Message.ToString)
+            If NewImage IsNot Nothing Then
+                NewImage.Dispose()
+                NewImage = Nothing
+            End If
             If NewGraphics IsNot Nothing Then
                 NewGraphics.Dispose()
                 NewGraphics = Nothing
@@ -280,19 +292,24 @@ Module Graphics
             NewFile = New FileStream(sFilenameIn, FileMode.Open, FileAccess.Read)
             Using NewFile
 190:
-                NewBitmap = New Bitmap(System.Drawing.Image.FromStream(NewFile), NewSize)
+                NewImage = System.Drawing.Image.FromStream(NewFile)
+                Using NewImage
+                    NewBitmap = New Bitmap(NewImage, NewSize)
+                End Using
                 Using NewBitmap
 191:
                     NewGraphics = System.Drawing.Graphics.FromImage(NewBitmap)
                     With NewGraphics
 192:
                         .DrawRectangle(Pens.Transparent, NewRect)
+                        Using FillBrush As New SolidBrush(Color.FromArgb(100, Color.Black)), TextFont As New Font("Courier New", 10, FontStyle.Bold), TextBrush As New SolidBrush(Color.White)
 193:
-                        ' Alpha 100 black darkens the blank background so the white text stands
-                        ' out.
-                        .FillRectangle(New SolidBrush(Color.FromArgb(100, Color.Black)), NewRect)
+                            ' Alpha 100 black darkens the blank background so the white text stands
+                            ' out.
+                            .FillRectangle(FillBrush, NewRect)
 194:
-                        .DrawString(sText, New Font("Courier New", 10, FontStyle.Bold), New SolidBrush(Color.White), CType(NewRect, RectangleF), myStringFormat)
+                            .DrawString(sText, TextFont, TextBrush, CType(NewRect, RectangleF), myStringFormat)
+                        End Using
                     End With
 201:
                     SaveBitmap(NewBitmap, sFileOutA)
@@ -404,14 +421,19 @@ Module Graphics
                 NewFile = New FileStream(sFilenameIn, FileMode.Open, FileAccess.Read)
                 Using NewFile
 171:
-                    NewBitmap = New Bitmap(System.Drawing.Image.FromStream(NewFile), NewSize)
+                    NewImage = System.Drawing.Image.FromStream(NewFile)
+                    Using NewImage
+                        NewBitmap = New Bitmap(NewImage, NewSize)
+                    End Using
                     Using NewBitmap
 172:
                         NewGraphics = System.Drawing.Graphics.FromImage(NewBitmap)
                         With NewGraphics
                             .DrawRectangle(Pens.Transparent, NewRect)
-                            .FillRectangle(New SolidBrush(Color.FromArgb(100, Color.Black)), NewRect)
-                            .DrawString(sText.Value, New Font("Veranda", 11, FontStyle.Bold), New SolidBrush(Color.White), CType(NewRect, RectangleF), myStringFormat)
+                            Using FillBrush As New SolidBrush(Color.FromArgb(100, Color.Black)), TextFont As New Font("Veranda", 11, FontStyle.Bold), TextBrush As New SolidBrush(Color.White)
+                                .FillRectangle(FillBrush, NewRect)
+                                .DrawString(sText.Value, TextFont, TextBrush, CType(NewRect, RectangleF), myStringFormat)
+                            End Using
                         End With
 320:
                         SaveBitmap(NewBitmap, sFileOutA)
@@ -452,10 +474,11 @@ Module Graphics
     ''' </summary>
     Public Function TwipsToPixels(ByVal iPixels As Integer) As Single
         Try
-            Dim gc As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(New System.Drawing.Bitmap(Image.FromFile(GlobalData.gDataPath & GlobalData.Slash & "HTML" & GlobalData.Slash & "dalraTo" & GlobalData.Slash & "clock.gif")))
-            Dim sngTwips As Single = iPixels * gc.DpiX / 1440
-            gc.Dispose()
-            Return sngTwips
+            Using SrcImage As Image = Image.FromFile(GlobalData.gDataPath & GlobalData.Slash & "HTML" & GlobalData.Slash & "dalraTo" & GlobalData.Slash & "clock.gif"), SrcBitmap As New System.Drawing.Bitmap(SrcImage), gc As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(SrcBitmap)
+                Dim sngTwips As Single = iPixels * gc.DpiX / 1440
+                gc.Dispose()
+                Return sngTwips
+            End Using
         Catch ex As Exception
             ' Any failure, such as clock.gif being missing, returns 15 instead of a computed
             ' value.
