@@ -48,7 +48,7 @@ Class HSLinkClass
             End Using
             RedirPage = Tmp
         Catch ex As Exception
-            Call Common.hsWritelog("dalraTo", "HSLink RedirPage")
+            Call Common.hsWritelogEx("dalraTo", "HSLink RedirPage", ex.Message)
             RedirPage = ""
         End Try
     End Function
