@@ -413,12 +413,11 @@ Imports System.IO
             Dim files() As FileInfo = dir.GetFiles("*.*")
             Dim TheFile As FileInfo
             ' Only files directly in the Pictures folder are renamed, with each space becoming an
-            ' underscore, so "Front Yard.jpg" becomes "Front_Yard.jpg". MoveTo throws if the new
-            ' name already exists, and that exception skips every later startup step through the
-            ' Catch below, RegisterCallback2 included.
+            ' underscore, so "Front Yard.jpg" becomes "Front_Yard.jpg". A file whose new name
+            ' already exists is left as it is.
             For Each TheFile In files
                 ' If file has a space rename to file with underline
-                If InStr(TheFile.Name, " ") > 0 Then
+                If InStr(TheFile.Name, " ") > 0 AndAlso Not File.Exists(sPictureDirectory & GlobalData.Slash & Replace(TheFile.Name, " ", "_")) Then
                     TheFile.MoveTo(sPictureDirectory & GlobalData.Slash & Replace(TheFile.Name, " ", "_"))
                 End If
             Next TheFile
@@ -1785,7 +1784,7 @@ Imports System.IO
                 Else
                     Me.ShellExecute(0, Nothing, IE, GlobalData.Server & "\dalraTo\dalraTo.asp?Page=pictureentry", Nothing, 1)
                 End If
-            Case "Sensor"
+            Case "Sensor", "Sensors"
                 If TCPServerModule.bTCPServer Then
                     Me.ShellExecute(0, Nothing, IE, "http://" & Replace(GlobalData.hs.GetIniSetting(GlobalData.SensorDatabaseGroup, "Server", "localhost", "dalraTo.ini"), Chr(34), "") & ":" & TCPServerModule.gServerPort & "\sensor", Nothing, 1)
                 Else
@@ -1923,7 +1922,7 @@ Imports System.IO
         Dim iLoop As Integer
         Dim oDevice As Object
         Dim oEnum As Object
-        If GlobalData.HS2 Or GlobalData.HS3 Then
+        If GlobalData.HS2 Then
             If GlobalData.HS2 Then
                 oEnum = GlobalData.hs.GetDeviceEnumerator
                 If IsReference(oEnum) Then
@@ -1945,6 +1944,7 @@ Imports System.IO
                                 End If
                             End If
                         End While
+                        If bRestart Then oEnum = GlobalData.hs.GetDeviceEnumerator
                     End While
                 End If
                 oEnum = Nothing
