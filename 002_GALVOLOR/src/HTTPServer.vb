@@ -39,7 +39,7 @@ Public Class HTTPServer
             End If
 
             ' Clean up unmanaged resources here.
-            listener.Close()
+            If listener IsNot Nothing Then listener.Close()
         End If
         disposed = True
     End Sub
@@ -164,7 +164,7 @@ Public Class HTTPServer
             If (rtbDebugLog = True) Then
                 hsWritelogEx("dalraTo Debug", "AuthenticationSchemesForClient", ex.Message)
             End If
-            Return AuthenticationSchemes.Anonymous
+            Return AuthenticationSchemes.Basic
         End Try
     End Function
 
