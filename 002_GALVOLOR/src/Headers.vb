@@ -517,7 +517,7 @@ exitFunction:
 
             iPos = 340
             ' if the file is empty the page fails
-            If strLinks <> "No File" Then
+            If strLinks <> "" Then
                 iPos = 350
                 ' When no host could be found, the links in the file stay relative.
                 If strServerIPPort(0) <> "" Then
@@ -588,7 +588,12 @@ exitFunction:
             varServerIO = oRequest.ServerVariables("Host")
             iPos = 30
             ' The Referer header is read only when the Host header is empty.
-            If varServerIO = "" Then iPos = 40 : varServerIO = oRequest.ServerVariables("Referer") : iPos = 50
+            If varServerIO = "" Then
+                iPos = 40 : varServerIO = oRequest.ServerVariables("Referer") : iPos = 50
+                ' A Referer is a full URL, so only the host and port part is kept.
+                If InStr(varServerIO, "://") > 0 Then varServerIO = varServerIO.Substring(InStr(varServerIO, "://") + 2)
+                If InStr(varServerIO, "/") > 0 Then varServerIO = varServerIO.Substring(0, InStr(varServerIO, "/") - 1)
+            End If
             iPos = 60
             If varServerIO <> "" Then
                 iPos = 70
