@@ -56,6 +56,7 @@ Module HelpASP
             w_error = 260
             fThis = New StreamReader(HelpFile)
             w_error = 270
+            Using fThis
 
             Do Until (fThis.EndOfStream)
                w_error = 280
@@ -89,6 +90,7 @@ Module HelpASP
                w_error = 390
 
             Loop
+            End Using
             w_error = 400
 
          Else
@@ -154,7 +156,9 @@ Module HelpASP
 
             w_error = 120
             sr = New StreamReader(FilePath, ASCII)
-            sBody = sr.ReadToEnd
+            Using sr
+               sBody = sr.ReadToEnd
+            End Using
             w_error = 130
             Const BodyKey As String = "<div class=Section1>"
             w_error = 140
