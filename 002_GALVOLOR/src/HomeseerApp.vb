@@ -89,7 +89,7 @@ Class HomeseerApp
         Try
             If GlobalData.bInitBusy Then
                 If parms.Length - 1 > 2 Then
-                    sEvent = parms(2).ToUpper & parms(1) & "=" & parms(2)
+                    sEvent = parms(2).ToUpper & parms(1) & "=" & parms(3)
                 ElseIf parms.Length - 1 > 1 Then
                     sEvent = parms(1) & " " & parms(2)
                 Else
@@ -546,10 +546,11 @@ Class HomeseerApp
             For i = 0 To RTData.rtiZoneUbound
                 ' A zone is enabled only when this sum is positive; others are cleared so an
                 ' earlier manual flag does not carry over.
-                If RTData.rtiZoneManualDurationDefault(i) + RTData.rtiZoneManualDurationSeconds(i) > 0 Then
+                If RTData.rtiZoneManualDurationDefault(i) + RTData.rtiZoneManualDurationDefaultSeconds(i) > 0 Then
                     RTData.rtbZoneManualEnable(i) = True
                     RTData.rtbZoneManualFailed(i) = False
                     RTData.rtiZoneManualDuration(i) = RTData.rtiZoneManualDurationDefault(i)
+                    RTData.rtiZoneManualDurationSeconds(i) = CShort(RTData.rtiZoneManualDurationDefaultSeconds(i))
                 Else
                     RTData.rtbZoneManualEnable(i) = False
                 End If
@@ -664,7 +665,7 @@ Class HomeseerApp
                         For iCount4 = 0 To 1
                             iLow = GlobalData.gRain8HcUc(iCount3 - Asc("A"), iCount4)
                             If iLow = 1 Or iLow = 2 Or iLow = 3 Then
-                                If (iLow = 1 And RTData.rtiX10InterfaceOption = 2) Or ((iLow = 2 Or iLow = 3) And RTData.rtiX10InterfaceOption = 2) Then
+                                If (iLow = 1 And RTData.rtiRFInterfaceOption = 2) Or ((iLow = 2 Or iLow = 3) And RTData.rtiX10InterfaceOption = 2) Then
                                     ' Each unit slot covers eight valves, numbered iCount4 * 8 +
                                     ' iNext. For house code A, slot 0 covers A1 to A8 and slot 1
                                     ' covers A9 to A16. Codes already served by the interface are
@@ -683,7 +684,7 @@ Class HomeseerApp
 
                 ' With an empty setting the string is two delimiters. This line leaves one
                 ' delimiter, the next line leaves an empty string, and no unit is added.
-                If sHouseCodes <> "" AndAlso sHouseCodes.Substring(0, 2) = GlobalData.gHSDelimiter & GlobalData.gHSDelimiter Then sHouseCodes = sHouseCodes.Substring(1)
+                If sHouseCodes <> "" AndAlso sHouseCodes.StartsWith(GlobalData.gHSDelimiter & GlobalData.gHSDelimiter, StringComparison.Ordinal) Then sHouseCodes = sHouseCodes.Substring(1)
                 If sHouseCodes <> "" Then sHouseCodes = sHouseCodes.Substring(0, sHouseCodes.Length - 1)
                 If sHouseCodes <> "" Then sHouseCodes = sHouseCodes.Substring(1)
 
