@@ -54,7 +54,7 @@ Public Class HttpWorker
 
         If TypeOf (context.User.Identity) Is HttpListenerBasicIdentity Then
             Dim identity As HttpListenerBasicIdentity = context.User.Identity
-            If LCase(identity.Name) = LCase(gLoginUserName) And LCase(identity.Password) = LCase(gLoginPassword) Then
+            If LCase(identity.Name) = LCase(gLoginUserName) And identity.Password = gLoginPassword Then
                 Return True
             End If
         End If
@@ -341,6 +341,10 @@ Public Class HttpWorker
             End If
         Catch ex As Exception
             If RTData.rtbDebugLog Then Common.hsWritelogEx("dalraTo Debug", "ProcessURI ", ex.Message)
+            Try
+                Context.Response.Close()
+            Catch
+            End Try
         End Try
     End Sub
 
