@@ -111,7 +111,7 @@ Imports System.IO
                         Stage = 160
                     Case 3 ' Paletted-Image
                         Stage = 170
-                        m_Depth = 8
+                        m_Depth = Buffer(24)
                         Stage = 180
                     Case 4 ' Grayscale + Alphachannel 
                         Stage = 190
