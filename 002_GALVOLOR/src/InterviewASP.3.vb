@@ -127,10 +127,10 @@ Partial Module InterviewASP
                 Case ""
 
                     ' Find EtherRain Modules is a submit button inside the count box label, so its
-                    ' click arrives as an ordinary post. On this path none of the posted
-                    ' checkboxes or counts are stored. Only a discovered EtherRain count and the
-                    ' EtherRain box are written, or InterviewDone3 is set to "0" when nothing is
-                    ' found.
+                    ' click arrives as an ordinary post. On this path none of the posted counts
+                    ' are stored. When modules are found, the discovered EtherRain count, the
+                    ' EtherRain box and the other posted checkboxes are written and the EtherRain
+                    ' arrays are resized, or InterviewDone3 is set to "0" when nothing is found.
                     If (hsForm(oRequest, "FindEtherModules") <> "") Then
                         oEtherClass.Init_Find("")
                         ' The fixed 5000 ms sleep blocks this request while discovery runs.
@@ -145,6 +145,16 @@ Partial Module InterviewASP
                             hs.SaveIniSetting("Interview", "Hardware_EtherRainMasters", m_EtherRainCount, "dalraTo_Interview.ini")
                             iStep = 144
                             hs.SaveIniSetting("Interview", "Hardware_EtherRain", "1", "dalraTo_Interview.ini")
+                            InterviewCheckboxOutput("Hardware_Rain8Net", oRequest)
+                            InterviewCheckboxOutput("Hardware_Rain8UPB", oRequest)
+                            InterviewCheckboxOutput("Hardware_Rain8Wireless", oRequest)
+                            InterviewCheckboxOutput("Hardware_Rain8WiFi", oRequest)
+                            InterviewCheckboxOutput("Hardware_Rain8X10", oRequest)
+                            InterviewCheckboxOutput("Hardware_Rain8X102", oRequest)
+                            InterviewCheckboxOutput("Hardware_xAP", oRequest)
+                            InterviewCheckboxOutput("Hardware_Homeseer", oRequest)
+                            rtiEtherRainMasterUbound = CShort(Val(m_EtherRainCount) - 1)
+                            ReDimEtherRain()
                             SprinklerValveControlHardware = ""
                             Exit Function
                         End If
