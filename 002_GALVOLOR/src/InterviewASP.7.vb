@@ -105,11 +105,11 @@ Partial Module InterviewASP
 70:                 ASPInit.ASPIniSync()                                            'recalculate values for other functions
                     ' Only the advance button gets here. A StayButton submit saves without calling
                     ' ASPIniSync and falls through to redraw this page. When that redraw follows a
-                    ' post with an empty title, the header and the text key are built from the
-                    ' empty title.
+                    ' post with an empty title, the current step's title is used instead.
                     Return ""
                 End If
 110:
+                If sTitle = "" Then sTitle = sInterviewTitle(GlobalData.iInterviewStep)
             End If
             ' Reached on a first display, or after a StayButton save.
             Using fs As New FastString
