@@ -41,7 +41,7 @@ Module MasterASP
             client_input = hsForm(oRequest, "clientinput")
             ' A non-empty "clientinput" marks a post-back from this page's own form. A first visit
             ' carries no fields and goes straight to rendering.
-            If client_input <> "" Then
+            If client_input <> "" AndAlso Not gGuest Then
                 ' "complete" is the last field written into the form, so it is only posted when
                 ' the whole form reached the browser. Without it, a save could write blanks for
                 ' every field that was never rendered.
