@@ -116,7 +116,7 @@ Module MessageASP
 
                                     'Parse and add to message string.
                                     'i.e. Remove boilerplate text from front of event line
-                                    .Add(Replace(eventArray(i).Substring(5), "| dalraTo |", "|"))
+                                    .Add(Replace(Mid(eventArray(i), 6), "| dalraTo |", "|"))
                                     .Add("<br>")
                                 End If
                             End If
