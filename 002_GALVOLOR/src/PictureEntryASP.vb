@@ -99,7 +99,7 @@ Module PictureEntryASP
 				Return sHTML
 			End Using
 		Catch ex As Exception
-			hsWritelog("dalraTo", "PictureEntryASP")
+			hsWritelogEx("dalraTo", _ThisFunctionName, ex.Message)
 			Return ""
 		End Try
 	End Function
