@@ -37,14 +37,14 @@ Module PicturesASP
 					.Add("dalraTo")
 					.Add("/Pictures/")
 					.Add(System.Net.WebUtility.HtmlEncode(sFile))
-					.Add("'></body></html")
+					.Add("'>")
 
 					.Add("<br>")
 					.Add("<img alt=' ' src='/dalraTo/Images/Sensors/blank3.gif'>")
 					.Add("<br>")
 
 					.Add("<form><input type='button' name='Close' value='Close' onclick='javascript:window.close();'>")
-					.Add("</form>")
+					.Add("</form></center></div></body></html>")
 
 					sHTML = .Value
 				End With
