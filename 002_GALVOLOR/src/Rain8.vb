@@ -18,6 +18,7 @@ Class Rain8
     Private WithEvents PollAbortTimer As System.Timers.Timer
     Private gSendTimerEventTime As Integer
     Private bSendBusy As Boolean = False
+    Private oSendBusyLock As New Object
     Private oSendList As SortedList = New SortedList
 #End Region
 
@@ -449,10 +450,23 @@ Class Rain8
             End If
             ' bSendBusy stops a nested or concurrent call from sending while a send is already in
             ' progress. Every exit from this block must clear it again.
-            If Not bSendBusy Then
-                bSendBusy = True
+            Dim bAcquired As Boolean = False
+            SyncLock oSendBusyLock
+                If Not bSendBusy Then
+                    bSendBusy = True
+                    bAcquired = True
+                End If
+            End SyncLock
+            If bAcquired Then
                 x = 150
-                If rtoRain8Net(iIndex).Rain8NetPortOpen() Then
+                Dim iPortIndex As Short = iIndex
+                SyncLock Rain8SendCollection.SyncRoot
+                    If Rain8SendCollection.Count > 0 Then
+                        Dim oHead As ByteQueue = Rain8SendCollection.Peek()
+                        iPortIndex = oHead.index
+                    End If
+                End SyncLock
+                If rtoRain8Net(iPortIndex).Rain8NetPortOpen() Then
                     x = 170
                     ' Only one command is outstanding at a time. While the send timer runs, new
                     ' calls just queue and the reply or timeout sends the next one.
@@ -627,8 +641,8 @@ Class Rain8
                                     x = 560
                                 End If
 
-                                If Not gTCPPortNet(iIndex) Then
-                                    rtoRain8Net(iIndex).CloseRain8Net_Port()
+                                If Not gTCPPortNet(iIndexLast) Then
+                                    rtoRain8Net(iIndexLast).CloseRain8Net_Port()
                                 End If
 
                                 SyncLock Rain8SendCollection.SyncRoot
@@ -895,7 +909,7 @@ Class Rain8
             End If
 
             x = 60
-            For Each kvp1 As KeyValuePair(Of String, Rain8Device) In Rain8DeviceDictionary
+            For Each kvp1 As KeyValuePair(Of String, Rain8Device) In Rain8UnitDictionary
                 x = 70
                 ' One status request goes out per unit. Only the valve-1 key of each unit ending
                 ' in ":1" is used, and the first three characters must equal rtsModuleType(0).
@@ -1066,6 +1080,8 @@ Class Rain8
         Try
 
             UpdateModuleStatus(iUnit, iStatus, 0)
+            Dim sUnitKey As String = rtsModuleType(0) & ":" & iUnit & ":1"
+            If Rain8UnitDictionary.ContainsKey(sUnitKey) Then index = Rain8UnitDictionary(sUnitKey).index
             x = 730
             ' &H20 marks an all-off command, whose status must come back as 0. Otherwise each
             ' valve's off command is resent with a status request, while gRain8Retry for the unit
