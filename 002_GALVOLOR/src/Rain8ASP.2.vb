@@ -318,7 +318,11 @@ Partial Module Rain8ASP
                             "<br><input type='radio' name='Rain8UPBDriver' value='1'" & _
                             rfxselected & ">External via XAP Address&nbsp;" & _
                             "<input type='text' size='45' name='Rain8UPBXapAddress' " & _
-                            "value='" & hs.GetINISetting("RAIN8SETUP", "Rain8UPBXapAddress", Dblank, "dalraTo.ini") & "'>" & upbOption
+                            "value='" & hs.GetINISetting("RAIN8SETUP", "Rain8UPBXapAddress", Dblank, "dalraTo.ini") & "'>" & _
+                            "<br><input type='radio' name='Rain8UPBDriver' value='2'" & _
+                            driverselected & ">External via XAP Serial&nbsp;&nbsp;&nbsp;&nbsp;" & _
+                            "<input type='text' size='45' name='NetiomAddressUPB' " & _
+                            "value='" & hs.GetINISetting("RAIN8SETUP", "NetiomAddressUPB", Dblank, "dalraTo.ini") & "'>" & upbOption
                         y = 1020
                     End If
 
