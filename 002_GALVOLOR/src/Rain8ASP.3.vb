@@ -356,7 +356,7 @@ Partial Module Rain8ASP
                         Else
                             .Add(FormatCell("IP:Port&nbsp;" & gEtherIP(j) & ":" & gEtherPort(j), TABLEROWODD, "1", "Left"))
                             nSub = 601
-                            .Add(FormatCell("<img src = ""/dalraTo/Images/led-" & sId & ".gif"">&nbsp;&nbsp;Module " & j + 1 & " Name&nbsp;<input type='text' size='12' name='" & Rain8Key("EtherName", j) & "' value='" & Replace(hs.GetIniSetting("RAIN8SETUP", Rain8Key("EtherName", j), "", "dalraTo.ini"), """", "") & "'>", TABLEROWODD, "2", "Left"))
+                            .Add(FormatCell("<img src = ""/dalraTo/Images/led-" & sId & ".gif"">&nbsp;&nbsp;Module " & j + 1 & " Name&nbsp;<input type='text' size='12' name='" & Rain8Key("EtherName", j) & "' value='" & Replace(Replace(hs.GetIniSetting("RAIN8SETUP", Rain8Key("EtherName", j), "", "dalraTo.ini"), """", ""), "'", "&#39;") & "'>", TABLEROWODD, "2", "Left"))
                         End If
                         .Add("</tr>")
                         nSub = 610
