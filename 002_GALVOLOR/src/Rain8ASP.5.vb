@@ -255,8 +255,9 @@ Partial Module Rain8ASP
 1760:               .Add("</tr>")
 1770:           End If
 1780:           If X10_2Installed Then
-1790:               .Add(FormatCell("Rain8-X10-2 Status Response", TABLEHEADER, ColSpan, "Center"))
-1800:               .Add("<tr>")
+1790:               .Add("<tr>")
+                    .Add(FormatCell("Rain8-X10-2 Status Response", TABLEHEADER, ColSpan, "Center"))
+1800:               .Add("</tr><tr>")
 1810:               If RainType <> 3 Then
 1820:                   RowClass = "tablerowgrayed"
 1830:               Else
@@ -317,7 +318,7 @@ Partial Module Rain8ASP
 150:            UPBInstalled = InterviewBoolean("Hardware_Rain8UPB")
 160:        End If
 170:        values = 0
-180:        If Rain8X10 And Val(hs.GetIniSetting("RAIN8SETUP", "Rain8ModuleType", "0", "dalraTo.ini")) = 0 Then
+180:        If Rain8X10 And Val(hs.GetIniSetting("RAIN8SETUP", "Rain8ModuleType", "0", "dalraTo.ini")) = 2 Then
 190:            values = 1
 200:        End If
 210:        If X10_2Installed And Val(hs.GetIniSetting("RAIN8SETUP", "Rain8ModuleType", "0", "dalraTo.ini")) = 3 Then
