@@ -77,9 +77,9 @@ Partial Module Rain8ASP
                 ' ",3,5,".
                 sDeviceId = "," & Replace(sTempvalue, " ", "") & ","
                 For iStart = 0 To sKeyValue.Length - 1
-                    ' InStr returns 0 when sDeviceId does not occur in this stored entry; that
+                    ' InStr returns 0 when this stored entry does not occur in sDeviceId; that
                     ' case drops all eight zones of the unit from memory.
-                    If InStr(sKeyValue(iStart), sDeviceId) = 0 Then
+                    If InStr(sDeviceId, "," & sKeyValue(iStart) & ",") = 0 Then
                         ' Each unit has zones 1 to 8, keyed as model:unit:zone.
                         For iStop = 1 To 8
                             sCom = New String() {sModel, ":", sKeyValue(iStart), ":", iStop} 'compose the key
@@ -337,6 +337,7 @@ Partial Module Rain8ASP
                 Next
             Else
                 GlobalData.hs.SaveIniSetting("HS3DEVICES", hsForm(oRequest, "HSDevice1"), hsForm(oRequest, "HSDeviceOff1") & "," & hsForm(oRequest, "HSDeviceOn1"), "dalraTo.ini")
+                sParseResult.Append(hsForm(oRequest, "HSDevice1"))
             End If
             GlobalData.hs.SaveIniSetting("RAIN8SETUP", "HomeseerDevices", sParseResult.ToString, "dalraTo.ini")
             sParseResult = Nothing
