@@ -220,6 +220,7 @@ Partial Module Rain8ASP
             ' The flag is raised only around the reinitialisation below, which runs under
             ' gSetupSync.
             rtbInitializationActive = True
+            Try
             SyncLock gSetupSync.SyncRoot
                 iLoop = 830
                 oRain8Class.InitRain8Net()
@@ -313,8 +314,9 @@ Partial Module Rain8ASP
                 iLoop = 1210
                 dUniqueAttachedUnits = Nothing
             End SyncLock
-
-            rtbInitializationActive = False
+            Finally
+                rtbInitializationActive = False
+            End Try
 
             iLoop = 1230
             sRequestButton = hsForm(oRequest, "clientinput")
