@@ -639,12 +639,10 @@ Public Class Rain8Net
     Private Sub Shutdown_Socket()
 
         If Not Rain8NetWinsock Is Nothing Then
-            If Not Rain8NetWinsock.Connected Then
 
-                Rain8NetWinsock.Close()
-                Rain8NetWinsock = Nothing
+            Rain8NetWinsock.Close()
+            Rain8NetWinsock = Nothing
 
-            End If
         End If
 
         If Not oNetStream Is Nothing Then
@@ -760,7 +758,7 @@ Public Class Rain8Net
                                 bSocketPortOpen = True
 
                                 ' Reading starts as soon as the stream exists. NetReadWorker
-                                ' re-arms itself after every completed read.
+                                ' re-arms itself after every read that returns data.
                                 oNetStream.BeginRead(bBytes, 0, bBytes.Length, AddressOf NetReadWorker, oNetStream)
                                 bConnected = Not oNetStream Is Nothing
                                 Exit While
@@ -954,7 +952,7 @@ Public Class Rain8Net
 
                 End If
 
-                stream.BeginRead(bBytes, 0, bBytes.Length, AddressOf NetReadWorker, stream)
+                If iCmdSize > 0 Then stream.BeginRead(bBytes, 0, bBytes.Length, AddressOf NetReadWorker, stream)
 
             Catch ex As Exception
                 If (RTData.rtbDebugLog) Then
