@@ -276,7 +276,9 @@ Friend Class Rain8RFX10
     ''' </summary>
     Public Sub ShutdownRFX10()
         Try
+            If Not Me.Rain8ProgrammingTimer Is Nothing Then Me.Rain8ProgrammingTimer.Dispose()
             Me.Rain8ProgrammingTimer = Nothing
+            If Not Me.ReadTimeoutTimer Is Nothing Then Me.ReadTimeoutTimer.Dispose()
             Me.ReadTimeoutTimer = Nothing
 
             'Rain8 programming cleanup
@@ -678,10 +680,10 @@ Friend Class Rain8RFX10
 
 #Region "Rain8 Programming"
     Public Sub SendProgrammingCommand(ByVal bCommand() As Byte)
-        ' Only the first byte of the command goes out, repeated three times (TIMER_READ gives &H23
-        ' &H23 &H23). The whole command is kept in gProgrammingCommand so the reply handler can
+        ' Non-UPB commands go out as their first byte repeated three times (TIMER_READ gives &H23
+        ' &H23 &H23), and UPB commands go out whole. The whole command is kept in gProgrammingCommand so the reply handler can
         ' match it.
-        Dim bWriteBytes() As Byte = {bCommand(0), bCommand(0), bCommand(0)}
+        Dim bWriteBytes() As Byte = If(gRain8ModuleType = 5, bCommand, New Byte() {bCommand(0), bCommand(0), bCommand(0)})
 
         Try
             If Not gRain8ProgrammingPortOpened Then
@@ -702,8 +704,8 @@ Friend Class Rain8RFX10
                     SendRain8Bytes(bWriteBytes, 0)
                 ElseIf gRain8ModuleType = 5 Then
                     ' For UPB the read command and the timer block from SendTimerValues both start
-                    ' with the same byte, so either one sets up a 32-byte reply.
-                    If bCommand(0) = TIMER_READ_UPB(0) Then
+                    ' with the same byte, so the second byte tells the read apart.
+                    If bCommand(0) = TIMER_READ_UPB(0) AndAlso bCommand.Length > 1 AndAlso bCommand(1) = TIMER_READ_UPB(1) Then
                         gRain8CharactersExpected = 32
                     Else
                         gRain8CharactersExpected = 1
@@ -759,12 +761,12 @@ Friend Class Rain8RFX10
                             bResponse(i) = ProgrammingReceiveQueue.Dequeue
                         Next i
 
-                        ' A full reply retires the pending send and stops the per-byte timeout, so
-                        ' Rain8ProgrammingTimeout does not resend it.
-                        If Rain8ProgrammingCollection.Count > 0 Then
-                            Rain8ProgrammingCollection.Dequeue()
-                        End If
+                        ' A full reply stops the per-byte timeout, and the next queued send, if
+                        ' any, goes out.
                         Rain8ProgrammingTimer.Stop()
+                        If Rain8ProgrammingCollection.Count > 0 Then
+                            SendRain8Bytes(Nothing, 0)
+                        End If
                         ProcessProgrammingResponse(bResponse)
                     Loop
 
@@ -820,6 +822,7 @@ Friend Class Rain8RFX10
                         EchoText("Programming IN |  Download ACK failed, No change made to EPROM")
                         gPopupIndex = 4
                     End If
+                    ReopenPorts()
                 ElseIf gRain8ModuleType = 5 Then
                     If bFirstByte = DOWNLOAD_ACK_FAIL Then
                         EchoText("Programming IN |  UPB EPROM write was reject by Rain8UPB, No change made to EPROM")
@@ -1189,7 +1192,7 @@ Friend Class Rain8RFX10
                         .Add(Chr(0))
                     End If
 
-                    bCommand = System.Text.Encoding.UTF8.GetBytes(.Value)
+                    bCommand = Array.ConvertAll(Of Char, Byte)(.Value.ToCharArray(), Function(c) CByte(Asc(c)))
                     .Dispose()
                 End With
             End Using
@@ -1297,9 +1300,9 @@ Friend Class Rain8RFX10
                 Return False
             End If
 
-            ' Only units 1 and 2 map to a row. "A1" gives Int(0.875) = 0, "A2" gives 1, "A9" gives
-            ' 8 and is rejected. A code with no digits gives Int(-0.125) = -1.
-            UnitCode = Int(Val(sDC.Substring(1)) - 0.125)         'v3.3.0.21 enhancement to extract non valve8
+            ' Units 1-8 map to row 0 and 9-16 to row 1. "A1" gives Int(0) = 0, "A9" gives 1, "A17"
+            ' gives 2 and is rejected. A code with no digits gives Int(-0.125) = -1.
+            UnitCode = Int(Val(sDC.Substring(1)) / 8 - 0.125)         'v3.3.0.21 enhancement to extract non valve8
             If UnitCode < 0 Or UnitCode > 1 Then
                 Return False
             End If
@@ -1357,8 +1360,8 @@ Friend Class Rain8RFX10
                     sDC = UseNextVirtualDevice(sUnit, "Rain8", "Rain8_Unit_" & sUnit & "_Valve " & iTimer, iTimer, DOWNLOAD_ACK_GOOD, "")
                 End If
 
-                ' This is reset on every pass, so a valve whose unit key already exists carries
-                ' Nothing into the device and X102 maps below.
+                ' This is reset on every pass, and a valve whose unit key already exists reuses
+                ' the stored device in the device and X102 maps below.
                 newRain8Device = Nothing
                 If Not Rain8UnitDictionary.ContainsKey(sDictionaryKey) Then            'v3.3.0.66
                     newRain8Device = New Rain8Device
@@ -1373,6 +1376,8 @@ Friend Class Rain8RFX10
                         .Pump = bPump And (iTimer = (iPort + 7))
                     End With
                     Rain8UnitDictionary.Add(sDictionaryKey, newRain8Device)
+                Else
+                    newRain8Device = Rain8UnitDictionary(sDictionaryKey)
                 End If
 
                 If Not Rain8DeviceDictionary.ContainsKey(sDC) Then
