@@ -219,9 +219,9 @@ Friend Partial Class RealTime
                             End If
                             iStep = 380 : dr("Duration") = CStr(Val(sDuration))
 
-                            ' iStartValue = -1  means that we are not watering
+                            ' iStartValue = -1  means that we are not watering, unless it came from a negative offset
                             iStep = 390
-                            If iStartValue = -1 Then
+                            If iStartValue = -1 AndAlso sOffset <> "-" Then
                                 ' 1500 is beyond the 1440 minutes in a day, so blank entries sort
                                 ' after every real start time and mark the slot as unused.
                                 iStep = 400 : dr("Value") = CShort(1500)
