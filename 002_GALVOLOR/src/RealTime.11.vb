@@ -478,8 +478,8 @@ Partial Friend Class RealTime
         kCount = 0
         For iZone = 0 To rtiZoneUbound
             iArea = rtiZoneArea(iZone)
-            ' Only zones in areas 1 to 7 are counted as sharing the meter.
-            If iArea > 0 And iArea < 8 Then
+            ' Only zones in areas 0 to 7 are counted as sharing the meter.
+            If iArea >= 0 And iArea < 8 Then
                 If rtoAreaWaterSensor(iArea).Source = sSource Then
                     If GlobalData.hs.isOff(rtsZoneDeviceCode(iZone)) Then
                         ' nop
