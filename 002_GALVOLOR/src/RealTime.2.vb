@@ -105,6 +105,7 @@ Partial Friend Class RealTime
 470:                            Retval = ComputeET(LightFactor, Temperature, RH, Wind)
 480:
                             End If
+                            If rtiUseETHistoryMode = 2 AndAlso rtsETSuffix.Contains("(limited)") Then SourceSuffix = "limited"
                         End If
                     End If
 490:
@@ -405,7 +406,7 @@ Partial Friend Class RealTime
 
 410:
 420:
-430:        nET = (0.408 * nDel * (nR - nG) + nGam * 37.0 / TempCheck * nu2 * nVPD) / (nDel + nGam * (1.0 + 0.34 * nu2))
+430:        nET = (0.408 * nDel * (nR - nG) + nGam * 37.0 / (nTC + 273.0) * nu2 * nVPD) / (nDel + nGam * (1.0 + 0.34 * nu2))
 440:
             'ETsz M/D mm/D conversion. Denom. conversion from KJ to inches/d
 450:
