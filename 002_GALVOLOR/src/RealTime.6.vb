@@ -112,7 +112,7 @@ Partial Friend Class RealTime
                                     'if so, then pump protection should not be activated
                                     For rtiOtherZone As Short = 0 To RTData.rtiZoneUbound
                                         Dim iAreaNumber As Short = RTData.rtiZoneArea(rtiOtherZone)
-                                        If iAreaNumber > 0 Then
+                                        If iAreaNumber >= 0 Then
                                             If RTData.rtsAreaPumpDeviceCode(iAreaNumber) = RTData.rtsAreaPumpDeviceCode(rtiArea) Then
                                                 If hs.isOn(RTData.rtsZoneDeviceCode(rtiOtherZone)) Then
                                                     rtbPumpProtect = False
@@ -226,9 +226,8 @@ Partial Friend Class RealTime
 
             For rtiArea As Short = 0 To RTData.rtiAreaUbound
                 If RTData.rtsAreaFertDeviceCode(rtiArea) <> "" Then
-                    ' Only areas whose fertilizer device currently reports on are processed in
-                    ' this pass.
-                    If hs.isOn(RTData.rtsAreaFertDeviceCode(rtiArea)) Then
+                    ' Every area with a fertilizer device is processed in this pass, so a valve
+                    ' that is off is turned on when a zone needs it.
                         Dim rtbAreaHasAction As Boolean = False
                         For rtiZone As Short = 0 To RTData.rtiZoneUbound
                             ' Unlike pump handling, only zones in this exact area count, not zones
@@ -256,12 +255,12 @@ Partial Friend Class RealTime
                         ' handled when the failure happened.
                         rtsFertName = RTData.rtsAreaFertDeviceCode(rtiArea)
                         If Rain8DeviceDictionary.ContainsKey(rtsFertName) Then
-                            ' Rain8 devices of the first module type are set directly on every
-                            ' pass and bypass the duplicate-command lists.
+                            ' Rain8 devices of the first module type are set on directly on every
+                            ' pass, and off while they are on; they bypass the duplicate-command lists.
                             If Rain8DeviceDictionary(rtsFertName).Version = RTData.rtsModuleType(0) Then
                                 If rtbAreaHasAction Then
                                     Rain8Module.SetRain8Zone(CShort(Val(rtsFertName.Substring(1))), True, True, 0, 4)
-                                Else
+                                ElseIf hs.isOn(rtsFertName) Then
                                     Rain8Module.SetRain8Zone(CShort(Val(rtsFertName.Substring(1))), False, True, 0, 5)
                                 End If
                             Else
@@ -286,7 +285,6 @@ Partial Friend Class RealTime
                                 End If
                             End If
                         End If
-                    End If
                 End If
             Next
 
