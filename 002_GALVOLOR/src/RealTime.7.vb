@@ -202,10 +202,6 @@ Partial Friend Class RealTime
 					iTest = 750
 				End If
 				iTest = 760
-				AdvanceToNextTimeSlot(False)
-				iTest = 770
-				StartTomorrow()
-				iTest = 780
 				For Z = 0 To rtiZoneUbound
 					iTest = 790
 					' Restoring the full cycle count makes rtiMaxCycles = rtiZoneMaxCycles true,
@@ -213,6 +209,10 @@ Partial Friend Class RealTime
 					rtiZoneMaxCycles(Z) = rtiMaxCycles
 					iTest = 800
 				Next Z
+				AdvanceToNextTimeSlot(True)
+				iTest = 770
+				StartTomorrow()
+				iTest = 780
 				iTest = 810
 				If rtbDailySafety Then
 					iTest = 820
