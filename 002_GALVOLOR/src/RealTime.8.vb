@@ -48,7 +48,7 @@ Partial Friend Class RealTime
 					' A zone gets the extra formatted OFF only when a Rain8 house code is set,
 					' the zone has a device code, and that code's first letter differs from
 					' the Rain8 house code.
-					If RTData.rtsRain8HouseCode = "" Or RTData.rtsZoneDeviceCode(iZone) = "" Or RTData.rtsRain8HouseCode.ToUpper = RTData.rtsZoneDeviceCode(iZone).Substring(0, 1).ToUpper Then
+					If RTData.rtsRain8HouseCode = "" OrElse RTData.rtsZoneDeviceCode(iZone) = "" OrElse RTData.rtsRain8HouseCode.ToUpper = RTData.rtsZoneDeviceCode(iZone).Substring(0, 1).ToUpper Then
 
 					Else
 						iStep = 140
