@@ -101,7 +101,7 @@ Partial Friend Class RealTime
                 ' for each device code.
                 For i = k To 0 Step -1
                     For j = i - 1 To 0 Step -1
-                        If RTData.rtsActionListDeviceCode(j) = RTData.rtsActionListDeviceCode(i) Then
+                        If RTData.rtsActionListDeviceCode(i) <> "" AndAlso RTData.rtsActionListDeviceCode(j) = RTData.rtsActionListDeviceCode(i) Then
                             RTData.rtsActionListDeviceCode(j) = ""
                             remove = remove + 1
                         End If
@@ -112,16 +112,17 @@ Partial Friend Class RealTime
 
             If remove > 0 Then
 
-                ' Each pass removes the first blank entry by shifting the later entries left and
-                ' shrinking the arrays by one.
+                ' Each pass removes the first blank entry after slot 0 by shifting the later entries
+                ' left and shrinking the arrays by one.
                 For i = 1 To remove
-                    For j = 0 To RTData.rtsActionListDeviceCode.Length - 1
+                    For j = 1 To RTData.rtsActionListDeviceCode.Length - 1
                         If RTData.rtsActionListDeviceCode(j) = "" Then
                             If j < RTData.rtsActionListDeviceCode.Length - 1 Then
                                 For m = j + 1 To RTData.rtsActionListDeviceCode.Length - 1
                                     RTData.rtsActionListDeviceCode(m - 1) = RTData.rtsActionListDeviceCode(m)
                                     RTData.rtsActionListAction(m - 1) = RTData.rtsActionListAction(m)
                                     RTData.rtdActionListTime(m - 1) = RTData.rtdActionListTime(m)
+                                    RTData.rtiActionDuration(m - 1) = RTData.rtiActionDuration(m)
                                 Next
                             End If
                             k = k - 1
@@ -129,6 +130,7 @@ Partial Friend Class RealTime
                             ReDim Preserve RTData.rtsActionListDeviceCode(k)
                             ReDim Preserve RTData.rtsActionListAction(k)
                             ReDim Preserve RTData.rtdActionListTime(k)
+                            ReDim Preserve RTData.rtiActionDuration(k)
                             Exit For
                         End If
                     Next
@@ -222,6 +224,7 @@ NextAction:
                                 RTData.rtsActionListDeviceCode(j - 1) = RTData.rtsActionListDeviceCode(j)
                                 RTData.rtsActionListAction(j - 1) = RTData.rtsActionListAction(j)
                                 RTData.rtdActionListTime(j - 1) = RTData.rtdActionListTime(j)
+                                RTData.rtiActionDuration(j - 1) = RTData.rtiActionDuration(j)
                             Next
                         End If
 
@@ -229,6 +232,7 @@ NextAction:
                         ReDim Preserve RTData.rtsActionListDeviceCode(k)
                         ReDim Preserve RTData.rtsActionListAction(k)
                         ReDim Preserve RTData.rtdActionListTime(k)
+                        ReDim Preserve RTData.rtiActionDuration(k)
                     Else
                         i = i + 1
                     End If
@@ -388,9 +392,9 @@ NextAction:
                 End If
             End If
 
-            ' The weekday comes from Now (Sunday = 0), but the even/odd test below uses the
-            ' candidate's day of month.
-            iStartWeekDay = Weekday(Now, vbSunday) - 1
+            ' The weekday comes from the candidate (Sunday = 0), and the even/odd test below uses
+            ' the candidate's day of month.
+            iStartWeekDay = Weekday(dCandidateTime, vbSunday) - 1
             If dCandidateTime.Day Mod 2 = 0 Then
                 If RTData.rtbAreaDontEvenDays(iArea) Then
                     ' A blocked day waits until midnight, e.g. 1440 - 390 = 1050.
@@ -420,7 +424,11 @@ NextAction:
                             If iCandidateTime < iInhibitStopTime Or iCandidateTime > iInhibitStartTime Then
                                 ' Window that wraps past midnight. With 22:00-06:00 (1320-360) and
                                 ' candidate 1380, this gives 360 + 1440 - 1380 = 420.
-                                iInhibitMinutes = iInhibitStopTime + 1440 - iCandidateTime
+                                If iCandidateTime < iInhibitStopTime Then
+                                    iInhibitMinutes = iInhibitStopTime - iCandidateTime
+                                Else
+                                    iInhibitMinutes = iInhibitStopTime + 1440 - iCandidateTime
+                                End If
                                 bInhibited = True
                             End If
                         ElseIf iInhibitStopTime > iInhibitStartTime Then
