@@ -264,6 +264,10 @@ Module RemoteASP
                         ' 45..52. Field and INI key names must match
                         ' AcceptRemoteMappingSelections.
                         Dim HSDevice As Int32 = hs.DeviceExists(rtsHouseCode & CStr(45 + i))
+                        If HSDevice = -1 Then
+                            hsWritelog("dalraTo", "AreaASP Device not defined for area " & i & " " & rtsHouseCode & CStr(45 + i))
+                            Continue For
+                        End If
                         Dim d As Object = hs.GetDevice(HSDevice)
                         If HS3 Then
                             Descrip = oHS.Device_Name(d)
@@ -351,10 +355,14 @@ Module RemoteASP
         AcceptRemoteMappingSelections(oRequest)
     End Sub
     Public Sub AcceptRemoteSelections(ByVal oRequest As Object)
-        hs.SaveIniSetting("REMOTE", "CrestronPort", hsForm(oRequest, "CrestronPort"), "dalraTo.ini")
-        hs.SaveIniSetting("REMOTE", "W800IP", hsForm(oRequest, "W800IP"), "dalraTo.ini")
-        hs.SaveIniSetting("REMOTE", "W800Port", hsForm(oRequest, "W800Port"), "dalraTo.ini")
-        hs.SaveIniSetting("REMOTE", "DebounceInterval", hsForm(oRequest, "DebounceInterval"), "dalraTo.ini")
+        If rtbParentIsStandAlone Then
+            If Not (rtiVersion = 0 Or rtiVersion = 1) Then
+                hs.SaveIniSetting("REMOTE", "CrestronPort", hsForm(oRequest, "CrestronPort"), "dalraTo.ini")
+            End If
+            hs.SaveIniSetting("REMOTE", "W800IP", hsForm(oRequest, "W800IP"), "dalraTo.ini")
+            hs.SaveIniSetting("REMOTE", "W800Port", hsForm(oRequest, "W800Port"), "dalraTo.ini")
+            hs.SaveIniSetting("REMOTE", "DebounceInterval", hsForm(oRequest, "DebounceInterval"), "dalraTo.ini")
+        End If
         hs.SaveIniSetting("REMOTE", "Voice", hsForm(oRequest, "Voice"), "dalraTo.ini")
         hs.FlushIniCache()
     End Sub
@@ -403,7 +411,7 @@ Module RemoteASP
                             If HS3 Then
                                 oHS.Device_Code(d) = Y
                                 oHS.Device_TypeString(d) = "Remote"
-                                oHS.Device_Location = "Rain8"
+                                oHS.Device_Location(d) = "Rain8"
                             Else
                                 With d
                                     ' Outside HS3 the code is split: the first character goes to
@@ -430,12 +438,12 @@ Module RemoteASP
                             ' rd still holds the last device visited by the loop above. Area
                             ' aliases are only created when that loop set it.
                             If rd IsNot Nothing Then
-                                Dim j As Int32 = hs.NewDevice("Remote Alias for " & rd.DC, Y)
+                                Dim j As Int32 = hs.NewDevice("Remote Alias for " & rtsHouseCode & CStr(45 + i), Y)
                                 Dim d As Object = hs.GetDevice(j)
                                 If HS3 Then
                                     oHS.Device_Code(d) = Y
                                     oHS.Device_TypeString(d) = "Remote"
-                                    oHS.Device_Location = "Rain8"
+                                    oHS.Device_Location(d) = "Rain8"
                                 Else
                                     With d
                                         .HC = Y.Substring(0, 1)
