@@ -128,10 +128,12 @@
 
                 For Each sKey As String In Request.QueryString.Keys
 
-                    Dim qskv As New branelorKeyValuePair
-                    qskv.Key = sKey
-                    qskv.Value = Request.QueryString.Item(sKey)
-                    QueryStringCollection.Add(sKey, qskv)
+                    If sKey IsNot Nothing Then
+                        Dim qskv As New branelorKeyValuePair
+                        qskv.Key = sKey
+                        qskv.Value = Request.QueryString.Item(sKey)
+                        QueryStringCollection.Add(sKey, qskv)
+                    End If
 
                 Next
 
@@ -229,14 +231,8 @@
                             Exit Property
                         End If
                     ElseIf sVarLower = "remote_addr" Then
-                        If VariablesCollection.ContainsKey("Host") Then
-                            sVarLower = VariablesCollection.Item("Host")
-                            p = CInt(InStr(sVarLower, ":"))
-                            If p > 0 Then
-                                ServerVariables = sVarLower.Substring(0, p - 1)
-                            Else
-                                ServerVariables = sVarLower
-                            End If
+                        If sRemoteIP IsNot Nothing Then
+                            ServerVariables = sRemoteIP
                         Else
                             ServerVariables = ""
                         End If
@@ -387,8 +383,8 @@
                 Exit Sub
             End If
             lErrNo = 60
-            ' The request line is decoded before the method, path and query are split out.
-            sQueryPrefix = Decode(sData.Substring(0, j - 1))
+            ' The request line is split into method, path and query before anything is decoded.
+            sQueryPrefix = sData.Substring(0, j - 1)
             lErrNo = 70
             i = CInt(InStr(sQueryPrefix, " "))
             lErrNo = 80
@@ -399,7 +395,7 @@
             lErrNo = 110
             sMethod = sQueryPrefix.Substring(0, i - 1)
             lErrNo = 120
-            j = CInt(InStr(i, sQueryPrefix, "HTTP/", CompareMethod.Text))
+            j = CInt(InStrRev(sQueryPrefix, "HTTP/", -1, CompareMethod.Binary))
             lErrNo = 130
             If j = 0 Then
                 lErrNo = 140
@@ -409,7 +405,7 @@
             ' InStr positions are 1-based while Substring is 0-based, so this drops the spaces on
             ' both sides of the path. For "GET /a?x=1 HTTP/1.1", i=4 and j=12 give Substring(4, 6)
             ' = "/a?x=1", which is later split into page "/a" and query "x=1".
-            sPage = Decode(sQueryPrefix.Substring(i, j - i - 2))
+            sPage = sQueryPrefix.Substring(i, j - i - 2)
             lErrNo = 170
             i = CInt(InStr(sPage, "?"))
             lErrNo = 180
@@ -427,11 +423,12 @@
                 ' and is stored only when FlushRequest runs.
                 sQueryOrphanTail = GetKeyValue(sQueryPrefix.Substring(1), QueryStringCollection)
                 lErrNo = 240
-                sPage = sPage.Substring(0, i - 1)
+                sPage = Decode(sPage.Substring(0, i - 1))
                 lErrNo = 250
             Else
                 lErrNo = 260
                 sQueryPrefix = ""
+                sPage = Decode(sPage)
                 lErrNo = 270
             End If
             lErrNo = 280
@@ -612,6 +609,7 @@
         Dim ichar_rep As Integer
         Dim trans As String
         Dim sTempBuf As String
+        Dim bytes As New List(Of Byte)
         Try
             If s = "" Then
                 Decode = ""
@@ -630,28 +628,33 @@
 
                 lErrNo = 90
                 Do While i > 0
-                    lErrNo = 100
-                    ' Each "%" must be followed by two characters; a truncated escape at the end
-                    ' throws and the whole result becomes "". Example: "a%41+b" becomes "aA b".
-                    ichar_rep = CInt(InStr(hexchars, sTempBuf.Substring(i, 1))) - 1
-                    lErrNo = 110
-                    ichar_rep = ichar_rep * 16 + CInt(InStr(hexchars, sTempBuf.Substring(i + 1, 1))) - 1
-                    lErrNo = 120
-                    ' Escaped control characters such as %0A turn into a space.
-                    If ichar_rep < 32 Then
-                        ichar_rep = 32
-                    End If
-                    lErrNo = 130
-                    trans = CStr(Chr(ichar_rep))
                     lErrNo = 140
                     .Append(sTempBuf.Substring(startreplace - 1, i - startreplace))
+                    ' Consecutive escapes are gathered as bytes and read together as UTF-8.
+                    bytes.Clear()
+                    Do
+                        lErrNo = 100
+                        ' Each "%" must be followed by two characters; a truncated escape at the end
+                        ' throws and the whole result becomes "". Example: "a%41+b" becomes "aA b".
+                        ichar_rep = CInt(InStr(hexchars, sTempBuf.Substring(i, 1).ToUpperInvariant())) - 1
+                        lErrNo = 110
+                        ichar_rep = ichar_rep * 16 + CInt(InStr(hexchars, sTempBuf.Substring(i + 1, 1).ToUpperInvariant())) - 1
+                        lErrNo = 120
+                        ' Escaped control characters such as %0A turn into a space.
+                        If ichar_rep < 32 Then
+                            ichar_rep = 32
+                        End If
+                        bytes.Add(CByte(ichar_rep))
+                        lErrNo = 160
+                        startreplace = i + 3
+                        lErrNo = 170
+                        i = CInt(InStr(startreplace, sTempBuf, "%"))
+                        lErrNo = 180
+                    Loop While i = startreplace
+                    lErrNo = 130
+                    trans = System.Text.Encoding.UTF8.GetString(bytes.ToArray())
                     lErrNo = 150
                     .Append(trans)
-                    lErrNo = 160
-                    startreplace = i + 3
-                    lErrNo = 170
-                    i = CInt(InStr(startreplace, sTempBuf, "%"))
-                    lErrNo = 180
                 Loop
 
                 lErrNo = 190
