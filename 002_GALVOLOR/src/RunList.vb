@@ -345,8 +345,8 @@ Module RunList
 1510:                   If bTouch Then
                             ' Right-aligns the rounded percent in three characters, e.g. 7 becomes
                             ' "  7%".
-                            sHTMLtemp = "   " & Math.Round((f))
-1520:                       .Add(LeftText(sHTMLtemp.Substring(sHTMLtemp.Length - 3) & "%", 5))
+                            sHTMLtemp = CStr(Math.Round((f))).PadLeft(3)
+1520:                       .Add(LeftText(sHTMLtemp & "%", 5))
 1530:
                         Else
 1540:                       If rtiAreaControlStrategy(AreaID) = 4 Then
@@ -364,7 +364,7 @@ Module RunList
 1630:                   If dZoneAutoTime(ZoneID).Date = DateAdd(DateInterval.Day, 1, Now.Date) Then
 1640:                       sDay = "Tomorrow"
 1650:
-                        ElseIf dZoneAutoTime(ZoneID).Day = Now.Day Then
+                        ElseIf dZoneAutoTime(ZoneID).Date = Now.Date Then
 1660:                       sDay = "Today"
 1670:                       bFirstZoneOfArea = True
 1680:                       iDuration = rtiZoneDurationMonth(ZoneStartTime, ZoneID) * rtnAreaNextStartDuration(AreaID) - CInt(rtnZoneRunTime(ZoneID) / 60) ' in mintutes to show
@@ -408,8 +408,8 @@ Module RunList
 1890:                   If bTouch Then
                             ' Right-aligns the minutes in three characters, e.g. "12" becomes "
                             ' 12", then pads the column to six.
-                            itt = "   " & sCalculated
-1900:                       .Add(LeftText(itt.Substring(itt.Length - 3), 6))
+                            itt = sCalculated.PadLeft(3)
+1900:                       .Add(LeftText(itt, 6))
 1910:                       sDay = Replace(sDay, "&nbsp;", " ")
 1920:                       iTemp = InStr(sDay, " for ")
 1930:                       If iTemp > 0 Then
