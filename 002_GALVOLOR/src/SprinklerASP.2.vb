@@ -165,7 +165,7 @@ Partial Module SprinklerASP
                     ' Start / Stop All
                     P = 660
 
-                    sb.Add("<table width " & gTableWidth & "><tr>")
+                    sb.Add("<table width='" & gTableWidth & "'><tr>")
                     P = 760
                     ' When the seasonal device is on, the button offers the opposite action.
                     If hs.isOn(RTData.rtsSeasonalDeviceCode) Then
@@ -1042,6 +1042,9 @@ Partial Module SprinklerASP
                                             ' 400 s, shown as "6". CShort throws above 32767, and
                                             ' the page comes back empty.
                                             nDuration = CShort(((RTData.rtiZoneDurationMonth(iMonth, k) * 60 + RTData.rtiZoneDurationMonthSeconds(iMonth, k)) * (RTData.rtnAreaNextStartDuration(j)) - CInt(RTData.rtnZoneRunTime(k))) * (duration2(j) / RTData.rtiAreaRoundRobinCount(j)))
+                                            If nDuration < 0 Then
+                                                nDuration = 0
+                                            End If
                                             iSecondsLeft = nDuration
                                             P = 3210
                                             sSeconds = Int(nDuration / 60)
@@ -1150,7 +1153,7 @@ Partial Module SprinklerASP
                                 ElseIf RTData.rtiAreaControlStrategy(j) = 3 Then
                                     'measured moisture
                                     P = 3890
-                                    sb.Add((HTMLIncludes.FormatCell("Reset to Allow Cycle Today:&nbsp;&nbsp;<input type='checkbox' name='measuredreset" & k & "' value='on'" & tmp2 & ">", TABLEROWEVEN, "2", "Left")))
+                                    sb.Add((HTMLIncludes.FormatCell("Reset to Allow Cycle Today:&nbsp;&nbsp;<input type='checkbox' name='measuredreset" & k & "' value='on'>", TABLEROWEVEN, "2", "Left")))
                                     P = 3900
                                 Else
                                     P = 3910
@@ -1218,7 +1221,7 @@ Partial Module SprinklerASP
                                         P = 3700
                                         sSeconds = RTData.rtiZoneManualDuration(k) & ":" & sTime.Substring(sTime.Length - 2)
                                         P = 3710
-                                        statcolor = "secs"
+                                        statcolor = " secs"
                                         P = 3720
                                     End If
                                     P = 3730
@@ -1250,7 +1253,7 @@ Partial Module SprinklerASP
                                         P = 3701
                                         sSeconds = RTData.rtiZoneManualDuration(k) & ":" & sTime.Substring(sTime.Length - 2)
                                         P = 3711
-                                        statcolor = "secs"
+                                        statcolor = " secs"
                                         P = 3721
                                     End If
                                     P = 3731
