@@ -757,6 +757,11 @@ Partial Module SprinklerASP
                                                     If RTData.oRealTimeClass.OtherConsideration(iZone, iArea) = 2 Then
 2880:
                                                         iDayCount = Val(RTData.rtsAreaMinDays(iArea)) - DaysBetween(RTData.rtdZoneDeviceLastChange(iZone), Now)
+                                                        If iDayCount = 0 Then
+                                                            startDate2 = todayStartTime(iArea)
+                                                        Else
+                                                            startDate2 = dNextDayStart(iArea)
+                                                        End If
 2890:
                                                         minuteCount = 0
 2900:
@@ -1284,7 +1289,11 @@ Partial Module SprinklerASP
 5150:
             ' The log records the duration and last change for the zone index in use when the
             ' failure happened.
-            Common.hsWritelogEx("dalraTo", "PredictNextWaterTime " & RTData.rtiZoneDurationMonth(iZone, 0) & "," & RTData.rtdZoneDeviceLastChange(iZone), ex.Message)
+            If iZone >= 0 And iZone <= RTData.rtiZoneUbound Then
+                Common.hsWritelogEx("dalraTo", "PredictNextWaterTime " & RTData.rtiZoneDurationMonth(iTSlot, iZone) & "," & RTData.rtdZoneDeviceLastChange(iZone), ex.Message)
+            Else
+                Common.hsWritelogEx("dalraTo", "PredictNextWaterTime", ex.Message)
+            End If
         End Try
     End Sub
 
