@@ -333,7 +333,7 @@ Partial Module SprinklerASP
 
         Catch ex As Exception
             hsWritelogEx("dalraTo", PROC, ex.Message)
-            Return 0
+            Return -1
 
         End Try
     End Function
