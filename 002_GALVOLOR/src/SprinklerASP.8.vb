@@ -265,8 +265,8 @@ Partial Module SprinklerASP
                                             bAddTimeSlot = False
 701:
 
-                                            Exit For
                                         End If
+                                        Exit For
                                     End If
                                 End If
                             End If
@@ -491,7 +491,7 @@ Partial Module SprinklerASP
 1140:
                                             .StartTime = oExistingTimes.StartTime
 1150:
-                                            .EndTime = iFinalShift
+                                            .EndTime = iTimeSpan
 1160:
                                             .OverbookCount = oExistingTimes.OverbookCount
                                             .Flow = oExistingTimes.Flow
@@ -500,6 +500,7 @@ Partial Module SprinklerASP
 1180:
                                         TimesCollection(iNewSequence, jDay).Add(oLastTimeSlot)
 1190:
+                                        oLastTimeSlot = New Times()
                                         With oLastTimeSlot
 1200:
                                             .StartTime = iFinalShift
@@ -511,10 +512,12 @@ Partial Module SprinklerASP
 1230:
                                         End With
 1240:
-                                        TimesCollection(iArea, jDay).Add(oLastTimeSlot)
+                                        TimesCollection(iNewSequence, jDay).Add(oLastTimeSlot)
 1250:
                                         oLastTimeSlot = Nothing
 1260:
+                                        oExistingTimes.StartTime = iTimeSpan
+                                        oExistingTimes.EndTime = iFinalShift
                                         oExistingTimes.OverbookCount = oExistingTimes.OverbookCount + 1
                                         oExistingTimes.Flow = oExistingTimes.Flow + rtiZoneFlow(iZone)
 1270:
@@ -532,7 +535,7 @@ Partial Module SprinklerASP
 1141:
                                             .StartTime = oExistingTimes.StartTime
 1151:
-                                            .EndTime = iFinalShift
+                                            .EndTime = iTimeSpan
 1161:
                                             .OverbookCount = oExistingTimes.OverbookCount
                                             .Flow = oExistingTimes.Flow
@@ -541,6 +544,7 @@ Partial Module SprinklerASP
 1181:
                                         TimesCollection(iNewSequence, jDay).Add(oLastTimeSlot)
 1191:
+                                        oLastTimeSlot = New Times()
                                         With oLastTimeSlot
 1201:
                                             .StartTime = iFinalShift
@@ -552,10 +556,12 @@ Partial Module SprinklerASP
 1231:
                                         End With
 1241:
-                                        TimesCollection(iArea, jDay).Add(oLastTimeSlot)
+                                        TimesCollection(iNewSequence, jDay).Add(oLastTimeSlot)
 1251:
                                         oLastTimeSlot = Nothing
 1261:
+                                        oExistingTimes.StartTime = iTimeSpan
+                                        oExistingTimes.EndTime = iFinalShift
                                         oExistingTimes.OverbookCount = oExistingTimes.OverbookCount + 1
                                         oExistingTimes.Flow = oExistingTimes.Flow + rtiZoneFlow(iZone)
 1271:
@@ -583,6 +589,7 @@ Partial Module SprinklerASP
                                             .EndTime = iTimeSpan
 1340:
                                             .OverbookCount = oExistingTimes.OverbookCount
+                                            .Flow = oExistingTimes.Flow
 1350:
                                         End With
 1360:
@@ -649,9 +656,7 @@ Partial Module SprinklerASP
                                             rtiAreaMaxFlow(iArea), _
                                             rtiZoneFlow(iZone))
                                         iFinalShift = iTimeSpan + iNewEndTime
-                                        oExistingTimes.Flow = oExistingTimes.Flow + rtiZoneFlow(iZone)
 8211:
-                                        oExistingTimes.OverbookCount = oExistingTimes.OverbookCount + 1
 1411:
                                         oLastTimeSlot = Nothing
 1421:
@@ -754,6 +759,18 @@ Partial Module SprinklerASP
                 ' Go back to the part before the swallowed slot, from the original start up to
                 ' that slot's start.
                 If iContinueTime <> -1 Then
+                    If Not bFindTimeSlot Then
+                        oLastTimeSlot = New Times()
+                        With oLastTimeSlot
+                            .StartTime = iTimeSpan
+                            .EndTime = iFinalShift
+                            .OverbookCount = 1
+                            .Flow = rtiZoneFlow(iZone)
+                        End With
+                        CheckPumpRecharge(iArea, oLastTimeSlot)
+                        TimesCollection(iNewSequence, jDay).Add(oLastTimeSlot)
+                        oLastTimeSlot = Nothing
+                    End If
 1770:
                     iTimeSpan = iContinueTime
 1780:
