@@ -126,7 +126,7 @@ Partial Module SprinklerASP
 
             'END WEATHER SECTION
 
-            If Now.Day + 1 = dNewStart.Day Then    '~~~~~~~~ Wait until news rain amount is known before looking at watering for tomorrow.
+            If Now.Date.AddDays(1) = dNewStart.Date Then    '~~~~~~~~ Wait until news rain amount is known before looking at watering for tomorrow.
                 If hs.isOn(RTData.rtsHouseCode & 92) Then
                     dNewStart = DateAdd(DateInterval.Day, 1, New Date(dNewStart.Year, dNewStart.Month, dNewStart.Day))
                 End If
