@@ -271,6 +271,8 @@ Module Sprinklers
                     ReDim Preserve rtsStatusDevices(100 + k)
 
                     iArea = UBound(arrWeatherSensorKey)
+                    i = Array.IndexOf(arrWeatherSensorKey, "ZoneSoilSensor1")
+                    If i > 0 Then iArea = i - 1
                     ReDim Preserve arrWeatherSensorKey(iArea + rtiZoneUbound + 1)
                     ReDim Preserve arrWeatherSensorType(iArea + rtiZoneUbound + 1)
                     For j = 0 To rtiZoneUbound
@@ -287,7 +289,7 @@ Module Sprinklers
                         End If
                         ' The device name is rewritten on every load, so it follows the zone
                         ' device code.
-                        If iIndex > 0 Then
+                        If iIndex > -1 Then
                             Dim hsDevice As Object
 
                             hsDevice = hs.GetDevice(iIndex)
@@ -842,8 +844,7 @@ Module Sprinklers
             xAPStartupFieldsUsed = 280
             If gXapMode And oxAP Is Nothing Then     ' only create an instance of the BRANELORXapControl3 object if not already instantiated
                 xAPStartupFieldsUsed = 290
-                ' oxAP stays assigned even when Init fails below. Later calls then skip this block
-                ' and return False without another Init.
+                ' oxAP is released again when Init fails below, so a later call retries Init.
                 oxAP = New xAP3
                 oxAP.SetupTimers()
                 iError = 0
@@ -856,7 +857,7 @@ Module Sprinklers
                 Dim sDefaultPrimaryPath As String
                 sDefaultPrimaryPath = SetPrimaryPath()
                 xAPStartupFieldsUsed = 330
-                oXapDevice.XapUID = sDefaultPrimaryPath
+                oXapDevice.XapUID = gXapUID
                 xAPStartupFieldsUsed = 340
                 oXapDevice.BroadcastAddress = gBroadcastAddress
                 xAPStartupFieldsUsed = 350
@@ -897,6 +898,7 @@ Module Sprinklers
                     End If
                     xAPStartupFieldsUsed = 520
                     gXAPStartupMessage = "xAP Init Error " & Str(iError) & " occurred"
+                    oxAP = Nothing
                     xAPStartupFieldsUsed = 530
                 End If
                 xAPStartupFieldsUsed = 540
