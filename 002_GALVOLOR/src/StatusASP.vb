@@ -71,9 +71,9 @@ Module StatusASP
             ' cannot apply. An unknown key falls back to the previous key if that is valid, and
             ' otherwise to DCSort.
             sSort = UCase(Replace(hs.GetINISetting("Sprinklers", "StatusSortKey", "DCSort", "dalraTo_State.ini"), Chr(34), ""))
-            If sSort <> "DCSORT" And sSort <> "STATUS" And sSort <> "LOCATION" And sSort <> "NAME" And sSort <> "CONTROL" And sSort <> "CHANGED" Then
+            If sSort <> "DCSORT" And sSort <> "STATUS" And sSort <> "LOCATION" And sSort <> "NAME" And sSort <> "CONTROL" And sSort <> "CHANGED" And sSort <> "HIDE" And sSort <> "TOUCH" Then
                 If rtbDebugLog = True Then Call hsWritelog("dalraTo Debug", "Status Sort=" & sSort)
-                If pSort <> "DCSORT" And pSort <> "STATUS" And pSort <> "LOCATION" And pSort <> "NAME" And pSort <> "CONTROL" And pSort <> "CHANGED" Then
+                If pSort <> "DCSORT" And pSort <> "STATUS" And pSort <> "LOCATION" And pSort <> "NAME" And pSort <> "CONTROL" And pSort <> "CHANGED" And pSort <> "HIDE" And pSort <> "TOUCH" Then
                     sSort = "DCSort"
                     pSort = sSort
                 Else
@@ -297,11 +297,11 @@ Module StatusASP
                 End If
 
                 Call oFastString.Add("<html><head>")
-                ' The handheld layout omits the calendar and picture popup scripts.
+                ' The handheld layout omits the calendar popup script.
                 If Not bHandheld Then
                     Call oFastString.Add(CalendarPopup(oRequest))
-                    Call oFastString.Add(PicturePopup(oRequest))
                 End If
+                Call oFastString.Add(PicturePopup(oRequest))
 
                 Call oFastString.Add("<SCRIPT LANGUAGE=" & Chr(34) & "JavaScript" & Chr(34) & ">" & vbCrLf)
                 Call oFastString.Add("function SubmitSort(){document.sort.submit();}")
