@@ -106,64 +106,64 @@ Friend Class TCPClient
                 ' its result.
                 thread0 = Nothing
                 thread0 = New Thread(AddressOf DownloadURL0)
-                thread0.Start()
                 rtoINET_Timer(0).Start()
+                thread0.Start()
             Case 1
                 rtoINET_Timer(1).Stop()
                 URL1 = sURL
                 thread1 = Nothing
                 thread1 = New Thread(AddressOf DownloadURL1)
-                thread1.Start()
                 rtoINET_Timer(1).Start()
+                thread1.Start()
             Case 2
                 rtoINET_Timer(2).Stop()
                 URL2 = sURL
                 thread2 = Nothing
                 thread2 = New Thread(AddressOf DownloadURL2)
-                thread2.Start()
                 rtoINET_Timer(2).Start()
+                thread2.Start()
             Case 3
                 rtoINET_Timer(3).Stop()
                 URL3 = sURL
                 thread3 = Nothing
                 thread3 = New Thread(AddressOf DownloadURL3)
-                thread3.Start()
                 rtoINET_Timer(3).Start()
+                thread3.Start()
             Case 4
                 rtoINET_Timer(4).Stop()
                 URL4 = sURL
                 thread4 = Nothing
                 thread4 = New Thread(AddressOf DownloadURL4)
-                thread4.Start()
                 rtoINET_Timer(4).Start()
+                thread4.Start()
             Case 5
                 rtoINET_Timer(5).Stop()
                 URL5 = sURL
                 thread5 = Nothing
                 thread5 = New Thread(AddressOf DownloadURL5)
-                thread5.Start()
                 rtoINET_Timer(5).Start()
+                thread5.Start()
             Case 6
                 rtoINET_Timer(6).Stop()
                 URL6 = sURL
                 thread6 = Nothing
                 thread6 = New Thread(AddressOf DownloadURL6)
-                thread6.Start()
                 rtoINET_Timer(6).Start()
+                thread6.Start()
             Case 7
                 rtoINET_Timer(7).Stop()
                 URL7 = sURL
                 thread7 = Nothing
                 thread7 = New Thread(AddressOf DownloadURL7)
-                thread7.Start()
                 rtoINET_Timer(7).Start()
+                thread7.Start()
             Case 8
                 rtoINET_Timer(8).Stop()
                 URL8 = sURL
                 thread8 = Nothing
                 thread8 = New Thread(AddressOf DownloadURL8)
-                thread8.Start()
                 rtoINET_Timer(8).Start()
+                thread8.Start()
         End Select
     End Sub
     ''' <summary>
