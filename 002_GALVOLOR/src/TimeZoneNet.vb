@@ -17,6 +17,9 @@ Module TimeZoneNet
         ' Use a constant year to avoid leap year (Feb 29) date impact
         dtmSample = New DateTime(2000, 1, 1)
         utcOffset = oTimeZone.GetUtcOffset(oTimeZone.ToLocalTime(dtmSample))
+        If oTimeZone.IsDaylightSavingTime(oTimeZone.ToLocalTime(dtmSample)) Then
+            utcOffset = utcOffset - oTimeZone.GetDaylightChanges(2000).Delta
+        End If
 
         ' BIAS is based on UTC= local time + bias
         bias = -utcOffset.TotalMinutes
