@@ -118,7 +118,7 @@ Partial Module ASPInit
                     strDevNum = objSensor.SourceDC
                     If strDevNum <> "" Then
                         If objSensor.Source = 2 Then
-                            InternalSensorCollection.Add(strDevNum, rtoZoneSoilSensor(intElemCtr))
+                            If Not InternalSensorCollection.ContainsKey(strDevNum) Then InternalSensorCollection.Add(strDevNum, rtoZoneSoilSensor(intElemCtr))
                         ElseIf objSensor.Source = 1 Then
                             strBSChub = objSensor.SourceDC
                             If InStr(strBSChub, ":") > 0 Then
@@ -159,104 +159,104 @@ Partial Module ASPInit
             ' example, "AB" qualifies, but "A" and "ABCD" do not. Anything else non-empty reaches
             ' the hub dictionary only if it contains a colon.
             If Len(rtoHumiditySensor.SourceDC) > 1 And Len(rtoHumiditySensor.SourceDC) < 4 And rtoHumiditySensor.Source = 4 Then
-                InternalSensorCollection.Add(rtoHumiditySensor.SourceDC, rtoHumiditySensor)  'Sensor Source     
+                If Not InternalSensorCollection.ContainsKey(rtoHumiditySensor.SourceDC) Then InternalSensorCollection.Add(rtoHumiditySensor.SourceDC, rtoHumiditySensor)  'Sensor Source     
             ElseIf rtoHumiditySensor.SourceDC <> "" Then
                 If InStr(rtoHumiditySensor.SourceDC, ":") > 0 Then
                     If Not rtoBSCDeviceDictionary.ContainsKey(rtoHumiditySensor.SourceDC) Then
                         rtoBSCDeviceDictionary.Add(rtoHumiditySensor.SourceDC, New Microsoft.VisualBasic.Collection)
-                        rtoBSCDeviceDictionary.Item(rtoHumiditySensor.SourceDC).Add(rtoHumiditySensor)
                     End If
+                    rtoBSCDeviceDictionary.Item(rtoHumiditySensor.SourceDC).Add(rtoHumiditySensor)
                 End If
             End If
             ' The temperature SourceDC is logged before it is classified, so the log shows the raw
             ' value even if nothing gets registered.
             If rtbDebugLog Then Common.hsWritelog("dalraTo Debug", "Init Temp Sensor Device = " & rtoTemperatureSensor.SourceDC)
             If Len(rtoTemperatureSensor.SourceDC) > 1 And Len(rtoTemperatureSensor.SourceDC) < 4 And rtoTemperatureSensor.Source = 4 Then
-                InternalSensorCollection.Add(rtoTemperatureSensor.SourceDC, rtoTemperatureSensor)  'Sensor Source     
+                If Not InternalSensorCollection.ContainsKey(rtoTemperatureSensor.SourceDC) Then InternalSensorCollection.Add(rtoTemperatureSensor.SourceDC, rtoTemperatureSensor)  'Sensor Source     
             ElseIf rtoTemperatureSensor.SourceDC <> "" Then
                 If InStr(rtoTemperatureSensor.SourceDC, ":") > 0 Then
                     If Not rtoBSCDeviceDictionary.ContainsKey(rtoTemperatureSensor.SourceDC) Then
                         rtoBSCDeviceDictionary.Add(rtoTemperatureSensor.SourceDC, New Microsoft.VisualBasic.Collection)
-                        rtoBSCDeviceDictionary.Item(rtoTemperatureSensor.SourceDC).Add(rtoTemperatureSensor)
                     End If
+                    rtoBSCDeviceDictionary.Item(rtoTemperatureSensor.SourceDC).Add(rtoTemperatureSensor)
                 End If
             End If
             If Len(rtoRainSensor.SourceDC) > 1 And Len(rtoRainSensor.SourceDC) < 4 And rtoRainSensor.Source = 4 Then
-                InternalSensorCollection.Add(rtoRainSensor.SourceDC, rtoRainSensor)  'Sensor Source     
+                If Not InternalSensorCollection.ContainsKey(rtoRainSensor.SourceDC) Then InternalSensorCollection.Add(rtoRainSensor.SourceDC, rtoRainSensor)  'Sensor Source     
             ElseIf rtoRainSensor.SourceDC <> "" Then
                 If InStr(rtoRainSensor.SourceDC, ":") > 0 Then
                     If Not rtoBSCDeviceDictionary.ContainsKey(rtoRainSensor.SourceDC) Then
                         rtoBSCDeviceDictionary.Add(rtoRainSensor.SourceDC, New Microsoft.VisualBasic.Collection)
-                        rtoBSCDeviceDictionary.Item(rtoRainSensor.SourceDC).Add(rtoRainSensor)
                     End If
+                    rtoBSCDeviceDictionary.Item(rtoRainSensor.SourceDC).Add(rtoRainSensor)
                 End If
             End If
             If Len(rtoWindSensor.SourceDC) > 1 And Len(rtoWindSensor.SourceDC) < 4 And rtoWindSensor.Source = 4 Then
-                InternalSensorCollection.Add(rtoWindSensor.SourceDC, rtoWindSensor)  'Sensor Source     
+                If Not InternalSensorCollection.ContainsKey(rtoWindSensor.SourceDC) Then InternalSensorCollection.Add(rtoWindSensor.SourceDC, rtoWindSensor)  'Sensor Source     
             ElseIf rtoWindSensor.SourceDC <> "" Then
                 If InStr(rtoWindSensor.SourceDC, ":") > 0 Then
                     If Not rtoBSCDeviceDictionary.ContainsKey(rtoWindSensor.SourceDC) Then
                         rtoBSCDeviceDictionary.Add(rtoWindSensor.SourceDC, New Microsoft.VisualBasic.Collection)
-                        rtoBSCDeviceDictionary.Item(rtoWindSensor.SourceDC).Add(rtoWindSensor)
                     End If
+                    rtoBSCDeviceDictionary.Item(rtoWindSensor.SourceDC).Add(rtoWindSensor)
                 End If
             End If
             If Len(rtoSolarSensor.SourceDC) > 1 And Len(rtoSolarSensor.SourceDC) < 4 And rtoSolarSensor.Source = 4 Then
-                InternalSensorCollection.Add(rtoSolarSensor.SourceDC, rtoSolarSensor)  'Sensor Source     
+                If Not InternalSensorCollection.ContainsKey(rtoSolarSensor.SourceDC) Then InternalSensorCollection.Add(rtoSolarSensor.SourceDC, rtoSolarSensor)  'Sensor Source     
             ElseIf rtoSolarSensor.SourceDC <> "" Then
                 If InStr(rtoSolarSensor.SourceDC, ":") > 0 Then
                     If Not rtoBSCDeviceDictionary.ContainsKey(rtoSolarSensor.SourceDC) Then
                         rtoBSCDeviceDictionary.Add(rtoSolarSensor.SourceDC, New Microsoft.VisualBasic.Collection)
-                        rtoBSCDeviceDictionary.Item(rtoSolarSensor.SourceDC).Add(rtoSolarSensor)
                     End If
+                    rtoBSCDeviceDictionary.Item(rtoSolarSensor.SourceDC).Add(rtoSolarSensor)
                 End If
             End If
             If Len(rtoETSensor.SourceDC) > 1 And Len(rtoETSensor.SourceDC) < 4 And rtoETSensor.Source = 4 Then
-                InternalSensorCollection.Add(rtoETSensor.SourceDC, rtoETSensor)  'Sensor Source     
+                If Not InternalSensorCollection.ContainsKey(rtoETSensor.SourceDC) Then InternalSensorCollection.Add(rtoETSensor.SourceDC, rtoETSensor)  'Sensor Source     
             ElseIf rtoETSensor.SourceDC <> "" Then
                 If InStr(rtoETSensor.SourceDC, ":") > 0 Then
                     If Not rtoBSCDeviceDictionary.ContainsKey(rtoETSensor.SourceDC) Then
                         rtoBSCDeviceDictionary.Add(rtoETSensor.SourceDC, New Microsoft.VisualBasic.Collection)
-                        rtoBSCDeviceDictionary.Item(rtoETSensor.SourceDC).Add(rtoETSensor)
                     End If
+                    rtoBSCDeviceDictionary.Item(rtoETSensor.SourceDC).Add(rtoETSensor)
                 End If
             End If
             ' The current icon sensor has only the internal path; any other SourceDC leaves it
             ' unregistered. The forecast sensors below follow the same rule.
             If Len(rtoCurrentIconSensor.SourceDC) > 1 And Len(rtoCurrentIconSensor.SourceDC) < 4 And rtoCurrentIconSensor.Source = 4 Then
-                InternalSensorCollection.Add(rtoCurrentIconSensor.SourceDC, rtoCurrentIconSensor)  'Sensor Source     
+                If Not InternalSensorCollection.ContainsKey(rtoCurrentIconSensor.SourceDC) Then InternalSensorCollection.Add(rtoCurrentIconSensor.SourceDC, rtoCurrentIconSensor)  'Sensor Source     
             End If
             If Len(rtoUVSensor.SourceDC) > 1 And Len(rtoUVSensor.SourceDC) < 4 And rtoUVSensor.Source = 4 Then
-                InternalSensorCollection.Add(rtoUVSensor.SourceDC, rtoUVSensor)  'Sensor Source     
+                If Not InternalSensorCollection.ContainsKey(rtoUVSensor.SourceDC) Then InternalSensorCollection.Add(rtoUVSensor.SourceDC, rtoUVSensor)  'Sensor Source     
             ElseIf rtoUVSensor.SourceDC <> "" Then
                 If InStr(rtoUVSensor.SourceDC, ":") > 0 Then
                     If Not rtoBSCDeviceDictionary.ContainsKey(rtoUVSensor.SourceDC) Then
                         rtoBSCDeviceDictionary.Add(rtoUVSensor.SourceDC, New Microsoft.VisualBasic.Collection)
-                        rtoBSCDeviceDictionary.Item(rtoUVSensor.SourceDC).Add(rtoUVSensor)
                     End If
+                    rtoBSCDeviceDictionary.Item(rtoUVSensor.SourceDC).Add(rtoUVSensor)
                 End If
             End If
             If Len(rtoRadiationSensor.SourceDC) > 1 And Len(rtoRadiationSensor.SourceDC) < 4 And rtoRadiationSensor.Source = 4 Then
-                InternalSensorCollection.Add(rtoRadiationSensor.SourceDC, rtoRadiationSensor)  'Sensor Source     
+                If Not InternalSensorCollection.ContainsKey(rtoRadiationSensor.SourceDC) Then InternalSensorCollection.Add(rtoRadiationSensor.SourceDC, rtoRadiationSensor)  'Sensor Source     
             ElseIf rtoRadiationSensor.SourceDC <> "" Then
                 If InStr(rtoRadiationSensor.SourceDC, ":") > 0 Then
                     If Not rtoBSCDeviceDictionary.ContainsKey(rtoRadiationSensor.SourceDC) Then
                         rtoBSCDeviceDictionary.Add(rtoRadiationSensor.SourceDC, New Microsoft.VisualBasic.Collection)
-                        rtoBSCDeviceDictionary.Item(rtoRadiationSensor.SourceDC).Add(rtoRadiationSensor)
                     End If
+                    rtoBSCDeviceDictionary.Item(rtoRadiationSensor.SourceDC).Add(rtoRadiationSensor)
                 End If
             End If
             If Len(rtoForecastIconSensor.SourceDC) > 1 And Len(rtoForecastIconSensor.SourceDC) < 4 And rtoForecastIconSensor.Source = 4 Then
-                InternalSensorCollection.Add(rtoForecastIconSensor.SourceDC, rtoForecastIconSensor)  'Sensor Source     
+                If Not InternalSensorCollection.ContainsKey(rtoForecastIconSensor.SourceDC) Then InternalSensorCollection.Add(rtoForecastIconSensor.SourceDC, rtoForecastIconSensor)  'Sensor Source     
             End If
             If Len(rtoForecastMaxSensor.SourceDC) > 1 And Len(rtoForecastMaxSensor.SourceDC) < 4 And rtoForecastMaxSensor.Source = 4 Then
-                InternalSensorCollection.Add(rtoForecastMaxSensor.SourceDC, rtoForecastMaxSensor)  'Sensor Source     
+                If Not InternalSensorCollection.ContainsKey(rtoForecastMaxSensor.SourceDC) Then InternalSensorCollection.Add(rtoForecastMaxSensor.SourceDC, rtoForecastMaxSensor)  'Sensor Source     
             End If
             If Len(rtoForecastMinSensor.SourceDC) > 1 And Len(rtoForecastMinSensor.SourceDC) < 4 And rtoForecastMinSensor.Source = 4 Then
-                InternalSensorCollection.Add(rtoForecastMinSensor.SourceDC, rtoForecastMinSensor)  'Sensor Source     
+                If Not InternalSensorCollection.ContainsKey(rtoForecastMinSensor.SourceDC) Then InternalSensorCollection.Add(rtoForecastMinSensor.SourceDC, rtoForecastMinSensor)  'Sensor Source     
             End If
             If Len(rtoForecastRainSensor.SourceDC) > 1 And Len(rtoForecastRainSensor.SourceDC) < 4 And rtoForecastRainSensor.Source = 4 Then
-                InternalSensorCollection.Add(rtoForecastRainSensor.SourceDC, rtoForecastRainSensor)  'Sensor Source     
+                If Not InternalSensorCollection.ContainsKey(rtoForecastRainSensor.SourceDC) Then InternalSensorCollection.Add(rtoForecastRainSensor.SourceDC, rtoForecastRainSensor)  'Sensor Source     
             End If
 
         Catch ex As Exception
