@@ -139,6 +139,7 @@ Class CM11A
         X10ReceiveQueue = Nothing
         x10ReceiveCommandQueue = Nothing
         ShutdownCM11A_Port()
+        GlobalData.gRain8X10PortOpened = False
         ShutdownCM11A_Socket()
 
     End Sub
@@ -1393,7 +1394,7 @@ Class CM11A
             ' SEE IF THIS IS A COMMAND OR A STATUS MESSAGE
 
 
-            SyncLock x10ReceiveCommandQueue
+            SyncLock x10ReceiveCommandQueue.SyncRoot
                 Try
                     iStep = 40
                     iTotalMessageSize = CShort(x10ReceiveCommandQueue.Count)
