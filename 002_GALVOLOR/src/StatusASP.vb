@@ -375,7 +375,7 @@ Module StatusASP
 
                 If bHandheld = False Then
                     'Add Refresh display option
-                    Call oFastString.Add("<table width " & sTableWidth & "><tr>")
+                    Call oFastString.Add("<table width='" & sTableWidth & "'><tr>")
                     ' Only rtiVersion 2 gets the Save and View buttons and the H and T columns.
                     If rtiVersion = 2 Then
                         If gViewSelected = True Then
@@ -662,7 +662,7 @@ Module StatusASP
                                 Call oFastString.Add(FormatCell("&nbsp;", sBackground, "1", "Center"))
                             End If
                         ElseIf sDC = rtsHouseCode & 94 Then
-                            Call oFastString.Add(FormatCell("<input type='submit' name='refreshVersion' value='Refresh'", sBackground, "1", "Center"))
+                            Call oFastString.Add(FormatCell("<input type='submit' name='refreshVersion' value='Refresh'>", sBackground, "1", "Center"))
                         Else
                             Call oFastString.Add(FormatCell("&nbsp;", sBackground, "1", "Center")) 'Software Version 2.1.2.0
                         End If
