@@ -53,7 +53,7 @@ Class ConfigLinkClass
 
             RedirPage = sPageHtml
         Catch ex As Exception
-180:        Common.hsWritelog("dalraTo", "ConfigLink ReDirPage")
+180:        Common.hsWritelogEx("dalraTo", "ConfigLink ReDirPage", ex.Message)
             RedirPage = ""
         End Try
     End Function
