@@ -182,7 +182,7 @@ Public Class HTTPServer
             If (rtbDebugLog = True) Then
                 hsWritelogEx("dalraTo Debug", "AuthenticationSchemeForClient", ex.Message)
             End If
-            Return AuthenticationSchemes.Anonymous
+            Return AuthenticationSchemes.Basic
         End Try
     End Function
 
