@@ -39,7 +39,7 @@ Partial Friend Module AreaASP
                 Common.TraceMessage("Area Start")
 
 20:             Dim sClientInput As String = Common.hsForm(oRequest, "clientinput")
-30:             If sClientInput <> "" Then
+30:             If sClientInput <> "" AndAlso Not GlobalData.gGuest Then
 40:                 If Common.hsForm(oRequest, "complete") = "" Then
 50:                     Common.hsWritelog("dalraTo", "Area Changes not accepted due to detection of error during load of page")
 60:                 Else

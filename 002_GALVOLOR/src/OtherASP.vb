@@ -116,7 +116,7 @@ Module OtherASP
 111:
                 End If
 20:
-            ElseIf hsForm(oRequest, "clientinput") <> "" Then
+            ElseIf hsForm(oRequest, "clientinput") <> "" AndAlso Not gGuest Then
 30:
                 If hsForm(oRequest, "complete") = "" Then
 40:                 hsWritelog("dalraTo", "Other Changes not accepted due to detection of error during load of page")

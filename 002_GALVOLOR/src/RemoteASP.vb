@@ -20,7 +20,7 @@ Module RemoteASP
             ' A post carries clientinput. The hidden 'complete' field is written last in the form,
             ' so a post without it came from a page that did not finish loading, and its partial
             ' field set is ignored rather than saved.
-            If hsForm(RequestObject, "clientinput") <> "" Then
+            If hsForm(RequestObject, "clientinput") <> "" AndAlso Not gGuest Then
                 If hsForm(RequestObject, "complete") = "" Then
                     hsWritelog("dalraTo", "Rain8/Devices Changes not accepted due to detection of error during load of page")
                 Else

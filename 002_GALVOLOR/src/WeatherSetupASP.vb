@@ -18,7 +18,7 @@ Module WeatherSetupASP
 				' A post from this form carries clientinput. Without the complete marker,
 				' rendering broke partway, and the partial post is logged and dropped rather than
 				' written over the settings.
-				If hsForm(oRequest, "clientinput") <> "" Then
+				If hsForm(oRequest, "clientinput") <> "" AndAlso Not gGuest Then
 					If hsForm(oRequest, "complete") = "" Then
 						hsWritelog("dalraTo", "Weather Setup Changes not accepted due to detection of error during load of page")
 					Else

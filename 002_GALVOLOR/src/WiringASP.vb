@@ -20,7 +20,7 @@ Module WiringASP
             '
             '''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
             sResp = hsForm(oRequest, "clientinput")
-            If sResp <> "" Then
+            If sResp <> "" AndAlso Not gGuest Then
                 If hsForm(oRequest, "complete") = "" Then
                     hsWritelog("dalraTo", "Rain8/Devices Changes not accepted due to detection of error during load of page")
                 Else

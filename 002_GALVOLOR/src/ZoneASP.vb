@@ -34,7 +34,7 @@ Module ZoneASP
 
             sClientData = hsForm(oRequest, "clientinput")
             ' "clientinput" is present only on a post from this form.
-            If sClientData <> "" Then
+            If sClientData <> "" AndAlso Not gGuest Then
                 iLockCount = 30
                 sClientData = hsForm(oRequest, "complete")
                 ' "complete" is the last field in the form. If it is missing, the page never

@@ -38,7 +38,7 @@ Module ProgramASP
             sTempS = "clientinput"
             ' Changes are processed only on a post from this form, which always carries
             ' clientinput.
-            If hsForm(oRequest, sTempS) <> "" Then
+            If hsForm(oRequest, sTempS) <> "" AndAlso Not gGuest Then
                 iCount = 60
                 sTempS = "complete"
                 ' The hidden "complete" field is written after all program inputs, so a post
