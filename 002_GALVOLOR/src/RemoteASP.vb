@@ -363,7 +363,7 @@ Module RemoteASP
             hs.SaveIniSetting("REMOTE", "W800Port", hsForm(oRequest, "W800Port"), "dalraTo.ini")
             hs.SaveIniSetting("REMOTE", "DebounceInterval", hsForm(oRequest, "DebounceInterval"), "dalraTo.ini")
         End If
-        hs.SaveIniSetting("REMOTE", "Voice", hsForm(oRequest, "Voice"), "dalraTo.ini")
+        If Not (rtiVersion = 0 Or rtiVersion = 1) Then hs.SaveIniSetting("REMOTE", "Voice", hsForm(oRequest, "Voice"), "dalraTo.ini")
         hs.FlushIniCache()
     End Sub
     Public Sub AcceptRemoteMappingSelections(ByVal oRequest As Object)
