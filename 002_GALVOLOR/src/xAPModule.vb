@@ -1067,7 +1067,7 @@ Private Function DemuxBinary(ByVal s As String) As Byte()
                     .Add(Chr(Sprinklers.FromHex(s.Substring(a, 2))))
                 Next
             End If
-            Return System.Text.Encoding.UTF8.GetBytes(.Value)
+            Return Array.ConvertAll(Of Char, Byte)(.Value.ToCharArray(), Function(c) CByte(Asc(c)))
         End With
     End Using
 End Function
