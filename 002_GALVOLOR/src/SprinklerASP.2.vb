@@ -895,11 +895,11 @@ Partial Module SprinklerASP
                                 ' a global factor of 1 gives (600 + 30) × 1.5 = 945.
                                 iSecondsLeft = CInt((RTData.rtiZoneDurationMonth(iMonth, k) * RTData.rtnAreaDurationTime(j, 0) * 60 + RTData.rtiZoneDurationMonthSeconds(iMonth, k) * RTData.rtnAreaDurationTime(j, 0)) * RTData.rtnDurationFactor)
                                 P = 2680
-                                If dZoneAutoTime(k).Day = DateAdd(DateInterval.Day, 1, Now).Day Then
+                                If dZoneAutoTime(k).Date = DateAdd(DateInterval.Day, 1, Now.Date) Then
                                     P = 2690
                                     sTimeDay = "Tomorrow"
                                     P = 2700
-                                ElseIf dZoneAutoTime(k).Day = Now.Day Then
+                                ElseIf dZoneAutoTime(k).Date = Now.Date Then
                                     P = 2710
                                     If openclose = 2 Then
                                         P = 2720

@@ -71,11 +71,11 @@ Partial Module TouchASP
             bDevice = IsDate("13/1/2000")
 
 20:
-            If dDate.Day = DateAdd(DateInterval.Day, 1, Now).Day Then
+            If dDate.Date = DateAdd(DateInterval.Day, 1, Now.Date) Then
 30:
                 slevel = "Tomorrow"
 40:
-            ElseIf dDate.Day = Now.Day Then
+            ElseIf dDate.Date = Now.Date Then
 50:
                 slevel = "Today"
 60:
