@@ -920,6 +920,7 @@ Partial Module SprinklerASP
                                         ' 120 s already run and counts 2 of 4, the result is 480 ×
                                         ' 0.5 = 240 s, shown as "4".
                                         nDuration = CShort(((RTData.rtiZoneDurationMonth(iMonth, k) * 60 + RTData.rtiZoneDurationMonthSeconds(iMonth, k)) * RTData.rtnAreaNextStartDuration(j) - CInt(RTData.rtnZoneRunTime(k))) * (RTData.rtiZoneRoundRobinCount(k) / RTData.rtiAreaRoundRobinCount(j)))            'fix 8/8/09
+                                        If nDuration < 0 Then nDuration = 0
                                         P = 2790
                                         sSeconds = Int(nDuration / 60)
                                         P = 2800
