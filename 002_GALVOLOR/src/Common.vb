@@ -325,7 +325,7 @@ Partial Module Common
             ' The tank device code is the house code followed by 62, e.g. "S62".
             iDeviceRef = hs.DeviceExists(rtsHouseCode & 62)
 
-            If iDeviceRef > 0 Then
+            If iDeviceRef > -1 Then
 
                 oNextDevice = hs.GetDevice(iDeviceRef)
 
