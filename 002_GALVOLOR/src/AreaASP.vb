@@ -83,6 +83,7 @@ Partial Friend Module AreaASP
 280:                fs.Add(HTMLIncludes.CustomHeader("", gOnLoad, "", "x", "", "no", "0", "no", "no", "", "yes", oRequest))  'no bca, no hooks, no device selected
 290:            End If
 300:            fs.Add("<div id=""overDiv"" style=""position:absolute; visibility:hidden; z-index:1000;""></div>") 'needed to display popup pictures
+            fs.Add(StatusASP.PicturePopup(oRequest))
 310:            fs.Add("<div><center><small>")
 320:            fs.Add("<form name='control' method='post'>")
 330:            fs.Add("<input type='hidden' name='clientinput' value='yes'>")

@@ -88,6 +88,7 @@ Module MasterASP
                 End If
 
                 html.Add("<div id=""overDiv"" style=""position:absolute; visibility:hidden; z-index:1000;""></div>")
+                html.Add(StatusASP.PicturePopup(oRequest))
 
                 html.Add("<div><center><small>")
                 html.Add("<form name='control' method='post'>")
