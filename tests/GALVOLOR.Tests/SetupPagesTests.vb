@@ -17,7 +17,7 @@ Public Class SetupPagesTests
 
     ''' <summary>
     ''' Posts a setup form as a browser does: clientinput first, complete last, escapes in upper-case
-    ''' hex (the program's decoder reads only those).
+    ''' hex.
     ''' </summary>
     Private Function Save(ByVal sPage As String, ParamArray aFields() As String) As String
         Dim aAll As New List(Of String)
