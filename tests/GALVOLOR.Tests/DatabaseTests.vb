@@ -132,6 +132,20 @@ Public Class DatabaseTests
             End Sub)
     End Sub
 
+    ''' <summary>The rain of the last hour is the newest running total 30 to 150 minutes old less the first one at least 30 minutes older.</summary>
+    <Theory>
+    <InlineData("3")>
+    <InlineData("2")>
+    Public Sub RainLastHourTakesTheNewestPair(ByVal sUseSQL As String)
+        OnNewDatabase(sUseSQL,
+            Sub(sLog As String)
+                Run("INSERT INTO Sensors (SampleDate, Rain) VALUES (@p0, @p1)", Common.StdTime(Now.AddMinutes(-35)), 125)
+                Run("INSERT INTO Sensors (SampleDate, Rain) VALUES (@p0, @p1)", Common.StdTime(Now.AddMinutes(-70)), 100)
+                Run("INSERT INTO Sensors (SampleDate, Rain) VALUES (@p0, @p1)", Common.StdTime(Now.AddMinutes(-100)), 90)
+                Assert.Equal(0.25, Database.RainLastHour(), 3)
+            End Sub)
+    End Sub
+
     ''' <summary>The annual wind chart (/calendar, house code, 67_A) numbers this year's weeks from 1 January on each engine.</summary>
     <Theory>
     <InlineData("3")>

@@ -9,6 +9,7 @@
 Public Class HostedTests
     Private Shared ReadOnly oRun As New Lazy(Of String)(AddressOf RunExample)
     Private Shared iOutsideServersPort As Integer
+    Private Shared sPictures As String
 
     Public Sub New(ByVal fixture As ProgramFixture)
         iOutsideServersPort = fixture.OutsideServers.Port
@@ -22,6 +23,14 @@ Public Class HostedTests
             Directory.CreateDirectory(Path.GetDirectoryName(sTarget))
             File.Copy(sFile, sTarget)
         Next
+        ' Two pictures whose names differ only by a space and an underscore: the start's rename of
+        ' the first finds its new name taken.
+        sPictures = Path.Combine(sFolder, "HTML", "dalraTo", "Pictures")
+        Directory.CreateDirectory(sPictures)
+        Using oBitmap As New Drawing.Bitmap(4, 3)
+            oBitmap.Save(Path.Combine(sPictures, "Side Bed.jpg"), Drawing.Imaging.ImageFormat.Jpeg)
+            oBitmap.Save(Path.Combine(sPictures, "Side_Bed.jpg"), Drawing.Imaging.ImageFormat.Jpeg)
+        End Using
         Dim oStart As New ProcessStartInfo("mono", """" & Path.Combine(sFolder, "HostExample.exe") & """") With {.UseShellExecute = False, .RedirectStandardOutput = True, .WorkingDirectory = sFolder}
         oStart.EnvironmentVariables("MONO_IOMAP") = "all"
         ' As the README's start does: the example's downloads (the update check of its new day) go
@@ -57,6 +66,7 @@ Public Class HostedTests
         Assert.Contains("host got RegisterEventCB 17 HomeseerApp", sOut)
         Assert.Contains("call status devices in the host returned 98", sOut)
         Assert.Contains("host got NewDeviceRef Site Status", sOut)
+        Assert.True(File.Exists(Path.Combine(sPictures, "Side Bed.jpg")))
     End Sub
 
     <Fact>

@@ -145,6 +145,19 @@ Public Class SetupPagesTests
         End Try
     End Sub
 
+    ''' <summary>A form posted with lower-case escapes ("06%3a15"), as Mono's WebClient sends it, is read as sent.</summary>
+    <Fact>
+    Public Sub AreaPageReadsLowerCaseEscapes()
+        Dim dKept = KeepIni()
+        Try
+            oProgram.Post("/area", New Collections.Specialized.NameValueCollection From {{"clientinput", "yes"}, {"ControlStrategy_0", "0"}, {"rtSEQUENCE_0", "1"},
+                {"StartTime1_0", "06:15"}, {"DurationTime1_0", "1.0"}, {"complete", "1"}})
+            Assert.Equal("06:15", GALVOLOR.RTData.rtspAreaStartTime(0, 0))
+        Finally
+            RestoreIni(dKept)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub WiringAndLayoutPagesAssignValvesToAreas()
         Dim dKept = KeepIni()
@@ -263,8 +276,10 @@ Public Class SetupPagesTests
             If iVersion < 2 Then Assert.Contains("name ='Database' value='" & sDatabase & "'", oProgram.GetPage("/other"))
             Dim sPage As String = SaveMultipart("/other", "", "", Nothing, "Version", "2", "ServerPort", CStr(oProgram.Port), "UseSQL", "3",
                                                 "Database", sDatabase, "CalendarDays", "45", "StatusRefresh", "30", "HeaderHelp", "1",
-                                                "LoginUsername", "gardener", "LoginPassword", "Hose-42")
+                                                "LoginUsername", "gardener", "LoginPassword", "Hose-42", "StyleSheet", "ab")
             Assert.Equal("2", IniValue("Homeseer Devices", "Version"))
+            ' A style sheet named "ab" (no such file) falls back to the program's own; the setup goes on past it.
+            Assert.Equal("dalraTo/StyleNoBody.css", GALVOLOR.GlobalData.styleSheet)
             Assert.Equal(2, CInt(GALVOLOR.RTData.rtiVersion))
             Assert.Equal(45, CInt(GALVOLOR.GlobalData.gCalendarDays))
             Assert.Equal("gardener", GALVOLOR.GlobalData.gLoginUserName)

@@ -290,6 +290,27 @@ Public Class SprinklerPagesTests
 
     ' ---------------------------------------------------------------- faults
 
+    ''' <summary>
+    ''' A zone of a measured-moisture area offers Reset to Allow Cycle Today unchecked, also when the
+    ''' zone is disabled: a save of the page does not reset it.
+    ''' </summary>
+    <Fact>
+    Public Sub SprinklerLeavesMeasuredResetUncheckedForADisabledZone()
+        Dim iZone As Integer = Zone("R1")
+        Dim iArea As Integer = GALVOLOR.RTData.rtiZoneArea(iZone)
+        Dim iStrategy = GALVOLOR.RTData.rtiAreaControlStrategy(iArea)
+        Dim sPage As String
+        Try
+            Send("/sprinkler", "clientinput", "yes", "manualduration0", "5", "disable" & iZone, "on", "manualduration1", "5", "complete", "1")
+            GALVOLOR.RTData.rtiAreaControlStrategy(iArea) = 3
+            sPage = oProgram.GetPage("/sprinkler")
+        Finally
+            GALVOLOR.RTData.rtiAreaControlStrategy(iArea) = iStrategy
+            Send("/sprinkler", "clientinput", "yes", "manualduration0", "5", "manualduration1", "5", "complete", "1")
+        End Try
+        Assert.Contains("name='measuredreset" & iZone & "' value='on'>", sPage)
+    End Sub
+
     <Fact>
     Public Sub SprinklerKeepsTheSecondsOfAManualDuration()
         Dim sPage As String = Send("/sprinkler", "clientinput", "yes", "manualduration0", "2:30", "manualduration1", "5", "complete", "1")

@@ -60,6 +60,9 @@ Public Class TrayTests
             Invoke("mnuTraySetup_Click", Nothing, EventArgs.Empty)   ' shown again: read back
             Assert.Equal("127.0.0.1", oProgram.Tray.aIP.Text)
             Assert.False(oProgram.Tray.mnuLaunch.Enabled)
+            ' The plug-in runs already: choosing Auto again leaves Launch off.
+            oProgram.Tray.aLaunchAuto.Checked = True
+            Assert.False(oProgram.Tray.mnuLaunch.Enabled)
         Finally
             File.WriteAllText(sIni, sShipped)
             oProgram.Tray.Enabled = False

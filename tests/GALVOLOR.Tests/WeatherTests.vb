@@ -265,6 +265,24 @@ Public Class WeatherTests
         Assert.Equal(CStr(Now.Hour Mod 12), aCells(iUV + 2))
     End Sub
 
+    ''' <summary>
+    ''' The ET of the radiation source (ET source 8): 86 F, 50 %, 10 mph and a radiation of no net
+    ''' gain (so the time of day does not count) give 0.174 mm, in inches, with 37 / (T + 273).
+    ''' </summary>
+    <Fact>
+    Public Sub RadiationEtUsesKelvinInTheWindTerm()
+        Dim iVersion As Short = GALVOLOR.RTData.rtiVersion, iMode = GALVOLOR.RTData.rtiUseETHistoryMode
+        Dim bTemp As Boolean = GALVOLOR.RTData.rtbMetricTemp, bWind As Boolean = GALVOLOR.RTData.rtbMetricWind
+        Try
+            GALVOLOR.RTData.rtiVersion = 2 : GALVOLOR.RTData.rtiUseETHistoryMode = 0
+            GALVOLOR.RTData.rtbMetricTemp = False : GALVOLOR.RTData.rtbMetricWind = False
+            Assert.InRange(GALVOLOR.RTData.oRealTimeClass.ComputeET0(50.65789F, 86.0F, 50.0F, 10.0F), 0.0068F, 0.0069F)
+        Finally
+            GALVOLOR.RTData.rtiVersion = iVersion : GALVOLOR.RTData.rtiUseETHistoryMode = iMode
+            GALVOLOR.RTData.rtbMetricTemp = bTemp : GALVOLOR.RTData.rtbMetricWind = bWind
+        End Try
+    End Sub
+
     <Fact>
     Public Sub UpdateCheckShowsTheAnnouncedVersion()
         oStandIn.SetWeather("Version", "9.8.7")

@@ -188,6 +188,33 @@ Public Class X10DevicesTests
         Assert.DoesNotContain("A3 ON", oCM11A.Transmitted)
     End Sub
 
+    ' With action safety on, the action check sends again each queued command that its device did
+    ' not follow, the newest one of each device: A2 ON as well as the second A3 command.
+    <Fact>
+    Public Sub ActionCheckSendsEveryQueuedDevicesNewestCommand()
+        Dim hs = GALVOLOR.GlobalData.hs
+        Dim oEngine = GALVOLOR.RTData.oRealTimeClass
+        Dim bSafety As Boolean = GALVOLOR.RTData.rtbActionSafety
+        hs.ExecX10("A2", "OFF", 0)
+        hs.ExecX10("A3", "OFF", 0)
+        Assert.True(oCM11A.WaitForTransmission("A3 OFF", 60000))
+        oCM11A.ClearTransmitted()
+        Try
+            GALVOLOR.RTData.rtbActionSafety = True
+            oEngine.AddAction("A2", "on", 0, 0)
+            oEngine.AddAction("A3", "off", 0, 0)
+            oEngine.AddAction("A3", "on", 0, 0)
+            oEngine.CheckAction()
+            Assert.True(oCM11A.WaitForTransmission("A3 ON", 60000))
+            Assert.True(oCM11A.WaitForTransmission("A2 ON", 60000))
+        Finally
+            GALVOLOR.RTData.rtbActionSafety = bSafety
+            ReDim GALVOLOR.RTData.rtsActionListDeviceCode(0), GALVOLOR.RTData.rtsActionListAction(0), GALVOLOR.RTData.rtdActionListTime(0), GALVOLOR.RTData.rtiActionDuration(0)
+            hs.ExecX10("A2", "OFF", 0)
+            hs.ExecX10("A3", "OFF", 0)
+        End Try
+    End Sub
+
     ' Fault: when the W800 dropped its TCP connection the read worker read the closed stream in a
     ' loop and never connected again.
     <Fact>
