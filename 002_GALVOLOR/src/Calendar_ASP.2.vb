@@ -349,14 +349,10 @@ Partial Module Calendar_ASP
                                             End If
                                         End If
                                     Next
+                                ElseIf rtoValveDictionary.ContainsKey(sHouseCode) Then
+                                    dDate2 = dZoneAutoTime(rtoValveDictionary(sHouseCode))
                                 Else
                                     dDate2 = dZoneAutoTime(0)
-                                    For iI = 0 To RTData.rtiZoneUbound
-                                        If rtsZoneDeviceCode(iI) = sHouseCode Then
-                                            dDate2 = dZoneAutoTime(iI)
-                                            Exit For
-                                        End If
-                                    Next
                                 End If
 
                                 iMinSecondaryRow = CShort(DateDiff("d", dHSStart, dDate2) - iCalendarDays)
@@ -450,14 +446,10 @@ Partial Module Calendar_ASP
                                             End If
                                         End If
                                     Next
+                                ElseIf rtoValveDictionary.ContainsKey(sHouseCode) Then
+                                    dDate2 = dZoneAutoTime(rtoValveDictionary(sHouseCode))
                                 Else
                                     dDate2 = dZoneAutoTime(0)
-                                    For iI = 0 To RTData.rtiZoneUbound
-                                        If rtsZoneDeviceCode(iI) = sHouseCode Then
-                                            dDate2 = dZoneAutoTime(iI)
-                                            Exit For
-                                        End If
-                                    Next
                                 End If
 
                                 iMinSecondaryRow = CShort(DateDiff("d", dHSStart, dDate2) - iCalendarDays)
@@ -551,14 +543,10 @@ Partial Module Calendar_ASP
                                             End If
                                         End If
                                     Next
+                                ElseIf rtoValveDictionary.ContainsKey(sHouseCode) Then
+                                    dDate2 = dZoneAutoTime(rtoValveDictionary(sHouseCode))
                                 Else
                                     dDate2 = dZoneAutoTime(0)
-                                    For iI = 0 To RTData.rtiZoneUbound
-                                        If rtsZoneDeviceCode(iI) = sHouseCode Then
-                                            dDate2 = dZoneAutoTime(iI)
-                                            Exit For
-                                        End If
-                                    Next
                                 End If
 
                                 iMinSecondaryRow = CShort(DateDiff("d", dHSStart, dDate2) - iCalendarDays)
@@ -652,14 +640,10 @@ Partial Module Calendar_ASP
                                             End If
                                         End If
                                     Next
+                                ElseIf rtoValveDictionary.ContainsKey(sHouseCode) Then
+                                    dDate2 = dZoneAutoTime(rtoValveDictionary(sHouseCode))
                                 Else
                                     dDate2 = dZoneAutoTime(0)
-                                    For iI = 0 To RTData.rtiZoneUbound
-                                        If rtsZoneDeviceCode(iI) = sHouseCode Then
-                                            dDate2 = dZoneAutoTime(iI)
-                                            Exit For
-                                        End If
-                                    Next
                                 End If
 
                                 iMinSecondaryRow = CShort(DateDiff("d", dHSStart, dDate2) - iCalendarDays)
