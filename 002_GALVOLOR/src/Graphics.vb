@@ -476,7 +476,6 @@ Module Graphics
         Try
             Using SrcImage As Image = Image.FromFile(GlobalData.gDataPath & GlobalData.Slash & "HTML" & GlobalData.Slash & "dalraTo" & GlobalData.Slash & "clock.gif"), SrcBitmap As New System.Drawing.Bitmap(SrcImage), gc As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(SrcBitmap)
                 Dim sngTwips As Single = iPixels * gc.DpiX / 1440
-                gc.Dispose()
                 Return sngTwips
             End Using
         Catch ex As Exception
