@@ -146,8 +146,10 @@ Class TinyClient
             ' ends the chain.
             Exit Sub
         Catch ex As Exception
-            ' Any other failure still restarts receiving. Data stays Nothing, so the decoding
+            ' Other failures restart receiving only while the socket is still open and bound. Data stays Nothing, so the decoding
             ' below throws, the error is swallowed and no event is raised for this attempt.
+            Dim client As UdpClient = _UDPClient
+            abort = client Is Nothing OrElse client.Client Is Nothing OrElse Not client.Client.IsBound OrElse TypeOf ex Is ObjectDisposedException
             If rtbDebugLog = True Then hsWritelogEx("dalraTo Debug", "TinyUDP Receive", ex.Message)
         Finally
             ' restart
