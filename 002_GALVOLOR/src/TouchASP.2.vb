@@ -80,11 +80,10 @@ Partial Module TouchASP
 290:            For iZone = 0 To iZoneClientUbound
 300:                iZoneActual = iZoneMapFromClient(iZone)
 310:                iStrand = rtiZoneArea(iZoneActual)
-                    ' Zones whose area index is negative write nothing here. Their entries in
-                    ' names, nstart, zoneauto and the other script arrays stay undefined, while
-                    ' scrollleft and scrollright still step through every index from 0 to
-                    ' iZoneClientUbound.
-                    If iStrand >= 0 Then
+                    ' Zones whose area index is negative still get entries in names, nstart,
+                    ' zoneauto and the other script arrays, since scrollleft and scrollright
+                    ' step through every index from 0 to iZoneClientUbound. Their auto times
+                    ' are zero and their moisture is the calculated level.
 320:                    myFastString.Add("names[" & iZone & "]=""" & sButtonPath & "Z" & iZoneActual & ".jpg"";" & vbCrLf)
 330:                    If (iStrand >= 0) Then
 340:                        sArea = CStr(iStrand)
@@ -119,7 +118,7 @@ Partial Module TouchASP
 450:                    myFastString.Add("nstart[" & iZone & "]=""&nbsp;&nbsp;&nbsp;&nbsp;" & Left(DisplayDC(rtsZoneDeviceCode(iZoneActual)) & "&nbsp;" & x, 35) & """;" & vbCrLf)
 460:                    myFastString.Add("zonedc[" & iZone & "]=""" & Rain8Module.EncodeDevice(rtsZoneDeviceCode(iZoneActual)) & """;" & vbCrLf)
                         ' Builds the 24 per-slot durations as one comma list. Each entry is the
-                        ' month duration times the area slot time times rtnDurationFactor. Every
+                        ' month duration times the area slot time, or 0 for a zone with no area. Every
                         ' entry is prefixed with a comma and the first comma is cut by
                         ' Substring(1), so ",10,0,5" becomes "10,0,5". The script reads the result
                         ' as zoneauto[zone][timeslot(zone)].
@@ -130,8 +129,8 @@ Partial Module TouchASP
                             With objFastStringDP
 480:                            For iSlot = 0 To 23
 490:                                .Add(",")
-                                    ' This value includes Duration factor ??
-500:                                .Add(CStr(rtiZoneDurationMonth(iSlot, iZoneActual) * rtnAreaDurationTime(iStrand, iSlot)) * rtnDurationFactor)
+                                    ' The duration factor is applied by the page script.
+500:                                .Add(CStr(If(iStrand >= 0, rtiZoneDurationMonth(iSlot, iZoneActual) * rtnAreaDurationTime(iStrand, iSlot), 0)))
 510:
                                 Next iSlot
 520:                            myFastString.Add("zoneauto[" & iZone & "]=new Array(" & .Value.Substring(1) & ");" & vbCrLf)
@@ -141,7 +140,7 @@ Partial Module TouchASP
 530:
                             End With
                         End Using
-540:                    If rtiAreaControlStrategy(iStrand) = 3 Then ' soil
+540:                    If iStrand >= 0 AndAlso rtiAreaControlStrategy(iStrand) = 3 Then ' soil
                             ' Soil control (strategy 3) reports measured moisture, either per zone
                             ' or per area depending on the area setting. Any other strategy
                             ' reports the calculated zone level. Levels are fractions shown as
@@ -160,7 +159,6 @@ Partial Module TouchASP
 580:
                         End If
 590:                    myFastString.Add("zonemanual[" & iZone & "]=""" & rtiZoneManualDuration(iZoneActual) & """;" & vbCrLf)
-                    End If
 600:
                 Next iZone
 610:            myFastString.Add("function checkSoil(){" & vbCrLf)
@@ -219,13 +217,13 @@ Partial Module TouchASP
                 ' setNext reads the nstart hidden fields written here for the second next-start
                 ' line, and checkSoil polls the soil fields every 10 seconds. Each field name ends
                 ' in the client zone index, as in soil3.
-                If iStrand >= 0 Then
 1040:               For iZone = 0 To iZoneClientUbound   ' For Each what we might want to display
 1050:                   iZoneActual = iZoneMapFromClient(iZone)
+                        iStrand = rtiZoneArea(iZoneActual)
 1060:                   dZoneNextTime(iZoneActual) = dZoneAutoTime(iZoneActual)
 1070:                   MyNextParts = FormatDate(dZoneAutoTime(iZoneActual), iZoneActual, rtbZoneManualEnable(iZoneActual))
 1080:                   myFastString.Add("<input type='hidden' name='" & "nstart" & iZone & "' value='" & "&nbsp;&nbsp;&nbsp;&nbsp;" & SeasonalTime(MyNextParts) & "'>")
-1090:                   If rtiAreaControlStrategy(iStrand) = 3 Then ' soil
+1090:                   If iStrand >= 0 AndAlso rtiAreaControlStrategy(iStrand) = 3 Then ' soil
                             If rtbAreaMoistureByZone(iStrand) Then
 1100:                           myFastString.Add("<input type='hidden' name='" & "soil" & iZone & "' value='" & Math.Round(rtnZoneMeasuredMoistureLevel(iZoneActual) * 100) & "'>")
                             Else
@@ -238,7 +236,6 @@ Partial Module TouchASP
                         End If
 1140:
                     Next iZone
-                End If
 1150:           myFastString.Add("<input type='hidden' name='timeslot' value='" & GetTimeSlots() & "'>")
 
                 'Decouple plugin
