@@ -14,7 +14,7 @@ Partial Module TouchASP
     Dim errline As Integer = 20
     Dim bZoneInUse(RTData.rtiZoneUbound) As Boolean
     Dim dZoneTime As DateTime
-    Dim iArea, iTimeSlot As Int16
+    Dim iArea, iTimeSlot, iNextSlot As Int16
     Dim iDeviceIndex As Integer
     Dim iScrollLeft, iScrollRight As Int16
     Dim idx, iSensor, iZone, iFrameZone, iZoneframe As Int16
@@ -23,6 +23,7 @@ Partial Module TouchASP
     Dim sSize As String
     Dim sProgram() As String
     Dim sArea, sControl, sNextZone, sOtherText, sNextScheduledZoneName, sRemainingTimeText, sRemaining As String
+    Dim sSelectedZoneName As String
     Dim strRunList As String
     Dim sb As FastString
     Dim listmarkup As List(Of String)
@@ -93,7 +94,7 @@ Partial Module TouchASP
       End If
       errline = 250
       ' This time slot picks the column of rtiZoneDurationMonth used for the auto minutes and for
-      ' the next zone's duration further down.
+      ' the program number shown further down.
       iTimeSlot = Rain8Module.LastValidTimeSlot(iArea)
       errline = 260
       sProgram = FormatDate(GlobalData.dZoneAutoTime(iCurrentZone), iCurrentZone, RTData.rtbZoneManualEnable(iCurrentZone))
@@ -112,7 +113,7 @@ Partial Module TouchASP
         errline = 320
         ' In kiosk mode the page is offset by KioskLeft and KioskTop from the ini file, which
         ' default to -10 and 10.
-        sb.Add("<div style='position: absolute; left=" + GlobalData.hs.GetIniSetting("Homeseer Devices", "KioskLeft", "-10", "dalraTo.ini") + "; top=" + GlobalData.hs.GetIniSetting("Homeseer Devices", "KioskTop", "10", "dalraTo.ini") + "; width: 800; height: 600;'><table border='0' cellpadding='0' cellspacing='0' width='800'>")
+        sb.Add("<div style='position: absolute; left: " + GlobalData.hs.GetIniSetting("Homeseer Devices", "KioskLeft", "-10", "dalraTo.ini") + "; top: " + GlobalData.hs.GetIniSetting("Homeseer Devices", "KioskTop", "10", "dalraTo.ini") + "; width: 800; height: 600;'><table border='0' cellpadding='0' cellspacing='0' width='800'>")
         errline = 330
       End If
 
@@ -373,7 +374,7 @@ Partial Module TouchASP
       sb.Add("      <td valign='top' align='center'><table border='0' width='266' cellpadding='0' cellspacing='0'>")
       errline = 1480
       ' The program number is shown 1-based, so time slot 0 displays as # 1.
-      st2 = CStr(Rain8Module.LastValidTimeSlot(iArea) + 1)
+      st2 = CStr(iTimeSlot + 1)
       errline = 1490
       sb.Add("        <td colspan='2' valign='top' align='center'><div id='program'><b><font size='4' color='white'>Auto Program # " + st2 + "</font></b></div></td>")
       errline = 1500
@@ -829,25 +830,25 @@ Partial Module TouchASP
       errline = 3540
       sb.Add("            <td align='left'>&nbsp;</td></tr><tr><td><font color='white' size='2'><b><center>Selected Zone</center></b></font></td>")
       errline = 3550
-      iDeviceIndex = GlobalData.hs.DeviceExists(RTData.rtsZoneDeviceCode(iz))
+      iDeviceIndex = GlobalData.hs.DeviceExists(RTData.rtsZoneDeviceCode(iCurrentZone))
       errline = 3560
       If iDeviceIndex > -1 Then
         Dim odev As Object
 
         odev = GlobalData.hs.GetDevice(iDeviceIndex)
         If GlobalData.HS3 Then
-          sNextScheduledZoneName = GlobalData.oHS.Device_Name(odev)
+          sSelectedZoneName = GlobalData.oHS.Device_Name(odev)
         Else
-          sNextScheduledZoneName = odev.name
+          sSelectedZoneName = odev.name
         End If
         errline = 3580
       Else
         errline = 3590
-        sNextScheduledZoneName = "Unknown"
+        sSelectedZoneName = "Unknown"
         errline = 3600
       End If
       errline = 3610
-      sb.Add("            </tr><tr><td><font color='white' size='1'><b><div id='nextstart1'>&nbsp;&nbsp;&nbsp;&nbsp;" + DisplayDC(RTData.rtsZoneDeviceCode(iCurrentZone)) + "&nbsp;" + sNextScheduledZoneName + "</div></b></font></td>")
+      sb.Add("            </tr><tr><td><font color='white' size='1'><b><div id='nextstart1'>&nbsp;&nbsp;&nbsp;&nbsp;" + DisplayDC(RTData.rtsZoneDeviceCode(iCurrentZone)) + "&nbsp;" + sSelectedZoneName + "</div></b></font></td>")
       errline = 3620
       sb.Add("            </tr><tr><td><font color='white' size='1'><b><div id='nextstart2'>&nbsp;&nbsp;&nbsp;&nbsp;" + SeasonalTime(sProgram) + "</div></b></font></td>")
       errline = 3630
@@ -861,8 +862,15 @@ Partial Module TouchASP
       ' value refers to a stale zone.
       If RTData.rtiNextScheduledZone >= 0 Then
         errline = 3670
-        ' The duration uses iTimeSlot, which was chosen from the current zone's area.
-        iNextZoneDuration = RTData.rtiZoneDurationMonth(iTimeSlot, RTData.rtiNextScheduledZone)
+        ' The duration uses the time slot of the next scheduled zone's own area, or slot 0 for a
+        ' zone outside areas 0 to 7, as the status poll does.
+        iNextSlot = RTData.rtiZoneArea(RTData.rtiNextScheduledZone)
+        If iNextSlot >= 0 And iNextSlot <= 7 Then
+          iNextSlot = Rain8Module.LastValidTimeSlot(iNextSlot)
+        Else
+          iNextSlot = 0
+        End If
+        iNextZoneDuration = RTData.rtiZoneDurationMonth(iNextSlot, RTData.rtiNextScheduledZone)
         errline = 3680
         dNextScheduledTime = GlobalData.dZoneAutoTime(RTData.rtiNextScheduledZone)
         errline = 3690
