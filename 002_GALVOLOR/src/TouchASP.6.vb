@@ -118,6 +118,7 @@ Partial Module TouchASP
                         Name = "Unknown"
                     End If
                     sHeader = " onMouseOver=""return showStatus('" & Name & "');"""
+                    Name = HttpUtility.HtmlEncode(Name)
                     sFooter = " onMouseOut=""return showStatus(' ');"""
 
                     sb.Add("<td height='13' align='center'>")
@@ -231,7 +232,7 @@ Partial Module TouchASP
                 End With
             End Using
         Catch ex As Exception
-            Call Common.hsWritelog("dalraTo", FunctionName)
+            Call Common.hsWritelogEx("dalraTo", FunctionName, ex.Message)
             Return ""
         End Try
 
