@@ -570,7 +570,7 @@ Partial Module TouchASP
 2181:
                                     ' Volume is minutes times rate. For example, 12 min at 2.5 per
                                     ' minute shows 30.
-                                    tTodayReason = "<a class='p4' href='#' title='Inhibits'>" & DisplayDC(rtsZoneDeviceCode(iRunningZone)) & ":&nbsp;" & iZoneMinutesRemaining & "&nbsp;min&nbsp;&nbsp;&nbsp;" & Math.Round(iZoneMinutesRemaining * rtnZoneWaterRate(iServerCurrentZone)) & "&nbsp;" & tUnits & "</a>"
+                                    tTodayReason = "<a class='p4' href='#' title='Inhibits'>" & DisplayDC(rtsZoneDeviceCode(iRunningZone)) & ":&nbsp;" & iZoneMinutesRemaining & "&nbsp;min&nbsp;&nbsp;&nbsp;" & Math.Round(iZoneMinutesRemaining * rtnZoneWaterRate(iRunningZone)) & "&nbsp;" & tUnits & "</a>"
                                 Else
 2180:
                                     tTodayReason = "<a class='p4' href='#' title='Inhibits'>" & DisplayDC(rtsZoneDeviceCode(iRunningZone)) & ":&nbsp;" & iZoneMinutesRemaining & "&nbsp;min&nbsp;&nbsp;&nbsp;Site:&nbsp;" & rtiAreaMinutesRemaining(8) & "&nbsp;min</a>"
