@@ -145,6 +145,7 @@ Partial Module TouchASP
                         sStyleSheetData = oStSw.ReadToEnd
 
 
+                        oStSw.Close()
                         oStSw = Nothing
 
 
@@ -297,11 +298,11 @@ Partial Module TouchASP
                     Next
                     iTrace = 440
                     ' The saved zone is only a fallback. An out-of-range one, or one without an
-                    ' area, is replaced by the first client zone.
+                    ' area in 0 to 7, is replaced by the first client zone.
                     iServerCurrentZone = Val(hs.GetIniSetting("Touch", "CurrentZone", "0", "dalraTo.ini"))
                     If iServerCurrentZone > rtiZoneUbound Then
                         iServerCurrentZone = iZoneMapFromClient(0)
-                    ElseIf rtiZoneArea(iServerCurrentZone) < 0 Or rtiZoneArea(iServerCurrentZone) > rtiZoneUbound Then
+                    ElseIf rtiZoneArea(iServerCurrentZone) < 0 Or rtiZoneArea(iServerCurrentZone) > 7 Then
                         iServerCurrentZone = iZoneMapFromClient(0)
                     End If
                     iTrace = 450
