@@ -68,7 +68,7 @@ Module TouchAreaASP
                         ' The style sheet is read from disk and inlined on every calendar refresh.
                         ' Its name comes from whichever of KioskAreaPage or TouchAreaPage ran
                         ' last.
-                        sS = New IO.StreamReader(GlobalData.gDataPath & GlobalData.Slash & "HTML" & GlobalData.Slash & "dalraTo" & GlobalData.Slash & sStyleSheet & ".css").ReadToEnd
+                        sS = IO.File.ReadAllText(GlobalData.gDataPath & GlobalData.Slash & "HTML" & GlobalData.Slash & "dalraTo" & GlobalData.Slash & sStyleSheet & ".css")
                         .Add("<style type=""text/css"" media=screen>") : .Add(sS) : .Add("</style>")
                         .Add("</head><body bgcolor='#0093C3'>")
                         .Add("<table width='533' cellspacing='0' border='0' cellpadding='0' valign='bottom'><td valign='bottom'>")
@@ -398,8 +398,8 @@ Module TouchAreaASP
                     .Add("function setRunStop(){" & vbCrLf)
                     .Add("  var sCmd='Run_Area_';" & vbCrLf)
                     .Add("  if (isGreen(area)) sCmd='Stop_Area_';" & vbCrLf)
-                    .Add("  if (document.images['arearun'])document.images['arearun'].src=""/dalraTo/Buttons/Control_""+sCmd+parseInt(area+1*1)+"".jpg"";" & vbCrLf)
-                    .Add("  if (document.images['arearun']) document.images['arearun'].alt=sCmd+parseInt(area+1*1);" & vbCrLf)
+                    .Add("  if (document.images['arearun'])document.images['arearun'].src=""/dalraTo/Buttons/Control_""+sCmd+(parseInt(area)+1)+"".jpg"";" & vbCrLf)
+                    .Add("  if (document.images['arearun']) document.images['arearun'].alt=sCmd+(parseInt(area)+1);" & vbCrLf)
                     .Add("}" & vbCrLf)
                     .Add("function submitAndClear() {" & vbCrLf)
                     .Add("    if (document.HiddenForm) document.HiddenForm.submit();" & vbCrLf)
@@ -430,7 +430,7 @@ Module TouchAreaASP
                     .Add("  scrollto(iarea);" & vbCrLf)
                     .Add("}" & vbCrLf)
                     .Add("function scrollright() {" & vbCrLf)
-                    .Add("  var iarea=(area+1) % " & CStr(iAreaUbound + 1) & ";" & vbCrLf)
+                    .Add("  var iarea=(parseInt(area)+1) % " & CStr(iAreaUbound + 1) & ";" & vbCrLf)
                     .Add("  scrollto(iarea);" & vbCrLf)
                     .Add("}" & vbCrLf)
                     .Add("function scrollto(iarea) {" & vbCrLf)
@@ -910,13 +910,13 @@ Module TouchAreaASP
         Dim rVal(2) As String
 
         Try
-            ' Only the day of the month is compared, and the Tomorrow case is tested before Today.
+            ' Only the calendar date is compared, and the Tomorrow case is tested before Today.
             ' Other dates show a three-letter weekday and the formatted day, with rtsDayOfWeek
             ' indexed from Sunday as 0.
-            Select Case dDate.Day
-                Case DateAdd(DateInterval.Day, 1.0, Now).Day
+            Select Case dDate.Date
+                Case DateAdd(DateInterval.Day, 1.0, Now).Date
                     sDay = "Tomorrow"
-                Case Now.Day ' Today
+                Case Now.Date ' Today
                     sDay = "Today"
                 Case Else
                     sDay = RTData.rtsDayOfWeek(Weekday(dDate, FirstDayOfWeek.Sunday) - 1).Substring(0, 3) & "-" & FormattedDay(dDate)
@@ -937,15 +937,15 @@ Module TouchAreaASP
                 ' Manual enabled and display because it will run before a condition changes.
                 iDuration = AreaManualDuration(iArea)
             Else
-                ' Area 0 uses time slot 0 and its unscaled duration; other areas use their last
-                ' valid slot and the next-start factor.
-                If iArea > 0 Then
+                ' Every area uses its last valid slot and the next-start factor; a negative
+                ' index uses time slot 0 and its unscaled duration.
+                If iArea >= 0 Then
                     iTimeSlot = LastValidTimeSlot(iArea)
                 Else
                     iTimeSlot = 0
                 End If
                 ' Duration Adjustment for optimize since start time was last computed
-                If iArea > 0 Then
+                If iArea >= 0 Then
                     ' Example: zone minutes summing to 20 with a factor of 1.5 give 30, so a 06:00
                     ' start ends at 06:30. The product is stored back as whole minutes.
                     iDuration = AreaDurationMonth(iTimeSlot, iArea) * RTData.rtnAreaNextStartDuration(iArea)
@@ -1003,12 +1003,12 @@ Module TouchAreaASP
     End Function
 
     ''' <summary>
-    ''' Drops the first character and reads the rest as a one-based area, so "x3" gives 2. Any
-    ''' result outside 0..7 returns iDefaultArea, and an empty or non-numeric rest counts as -1.
+    ''' Reads the text as a one-based area, so "3" gives 2. Any
+    ''' result outside 0..7 returns iDefaultArea, and an empty or non-numeric text counts as -1.
     ''' </summary>
     Private Function GetAreaIndex(ByVal sAreaNumber As String, ByVal iDefaultArea As Short) As Short
         Dim iArea As Short
-        iArea = CShort(Val(sAreaNumber.Substring(1))) - 1
+        iArea = CShort(Val(sAreaNumber)) - 1
         If iArea < 0 Or iArea > 7 Then iArea = iDefaultArea
         GetAreaIndex = iArea
     End Function
@@ -1056,10 +1056,10 @@ Module TouchAreaASP
                             RTData.rtdZoneDeviceLastChange(iIndexZone) = DateAdd(DateInterval.Minute, CDbl((-RTData.rtiZoneDurationMonth(iTimeSlot,
                                 iIndexZone) - 2) * RTData.rtnAreaNextStartDuration(iAreaClient)), Now())
                         End If
-                        ' Every zone after the running one in index order is flagged as watered
-                        ' today, whatever area it belongs to.
+                        ' Every zone of the area after the running one in index order is
+                        ' flagged as watered today.
                         For i = iIndexZone + 1 To RTData.rtiZoneUbound
-                            RTData.rtbZoneWateredToday(i) = True
+                            If RTData.rtiZoneArea(i) = iAreaClient Then RTData.rtbZoneWateredToday(i) = True
                         Next
                     End If
                     ' The area's fertiliser device, if it has one, is sent OFF unless it is
@@ -1298,7 +1298,7 @@ Module TouchAreaASP
                     End If
                     ' Adding 0.1 before CShort pushes exact halves upward. CShort rounds to even,
                     ' so 5 × 0.5 = 2.5 would become 2, but 2.6 becomes 3.
-                    Dim iMin As Short = CShort((RTData.rtiZoneDurationMonth(0, j) * RTData.rtnAreaNextStartDuration(i)) + 0.1)
+                    Dim iMin As Short = CShort((RTData.rtiZoneDurationMonth(timeslot, j) * RTData.rtnAreaNextStartDuration(i)) + 0.1)
                     If Not RTData.rtbZoneAutoDisable(j) And iMin > 0 Then
                         ' An area's start is its earliest zone start. Its finish is the latest
                         ' zone start plus that zone's minutes, so zones run one after another
@@ -1503,7 +1503,7 @@ Module TouchAreaASP
                                     vDate = FormatDate(AreaAutoTime(CShort(iIndex)), iIndex, AreaManualEnable(CShort(iIndex)))
                                     fsTemp.Add("if(parent.document.HiddenNext && parent.document.HiddenNext.nstart" & CStr(iIndex) &
                                             ")parent.document.HiddenNext.nstart" & CStr(iIndex) & ".value=""&nbsp;&nbsp;&nbsp;&nbsp;" & SeasonalTime(vDate) & """;" & vbCrLf)
-                                    fMoisture = AreaCalculatedMoistureLevel(CShort(iCurrentArea))
+                                    fMoisture = AreaCalculatedMoistureLevel(CShort(iIndex))
                                     sMoisture = CStr(Math.Round(fMoisture(0) * 100)) & "% to " & CStr(Math.Round(fMoisture(1) * 100)) & "%"
                                     fsTemp.Add("if(parent.document.HiddenNext && parent.document.HiddenNext.nsoil" & CStr(iIndex) &
                                             ")parent.document.HiddenNext.nsoil" & CStr(iIndex) & ".value=""&nbsp;&nbsp;&nbsp;&nbsp;" & sMoisture & """;" & vbCrLf)
@@ -1614,18 +1614,17 @@ Module TouchAreaASP
                             iThisAreaMinutesRemaining = RTData.rtiAreaMinutesRemaining(iAreaNumber)
                         End If
                         vInhibitsColl = ActiveInhibitsCollection(-1)
-                        ' The notification panel is rewritten only when the site total or the
-                        ' running area's minutes change. With nothing running, that area's minutes
-                        ' count as 0.
-                        If (iAreaMinutesRemaining <> RTData.rtiAreaMinutesRemaining(8)) Or (iThisAreaMinutesRemaining <> iAreaOneAreaMinutesRemaining) Then
+                        ' The notification panel is rewritten only when the site total, the
+                        ' running area's minutes or the inhibit count change. With nothing running,
+                        ' that area's minutes count as 0.
+                        If (iAreaMinutesRemaining <> RTData.rtiAreaMinutesRemaining(8)) Or (iThisAreaMinutesRemaining <> iAreaOneAreaMinutesRemaining) Or vInhibitsColl.Count <> iPriorInhibitCount Then
                             iAreaOneAreaMinutesRemaining = iThisAreaMinutesRemaining
                             iAreaMinutesRemaining = RTData.rtiAreaMinutesRemaining(8)
+                            iPriorInhibitCount = CShort(vInhibitsColl.Count)
                             If iAreaMinutesRemaining = 0 Or iAreaNumber < 0 Then
 
                                 sButtonName = "&nbsp;"
-                                ' The count comes from iPriorInhibitCount, which was set when
-                                ' TouchArea built the page. The inhibit image is rebuilt only when
-                                ' the count text changes.
+                                ' The inhibit image is rebuilt only when the count text changes.
                                 If iPriorInhibitCount = 0 Then
                                     sButtonName = "&nbsp;"
                                     sString = "No Active Areas"
