@@ -530,7 +530,7 @@ Module WUForecast
             iOffset = InStr(iStart, sData, """")
             xmlLastUpdateTime = sData.Substring(iStart - 1, iOffset - iStart)
             ' In the form "Day, DD Mon YYYY HH:MM:SS zone", tokens 1 to 3 give the date. Fewer
-            ' than four tokens throws and the call returns 0, and an unparsable date falls back to
+            ' than five tokens throws and the call returns 0, and an unparsable date falls back to
             ' today.
             s = Split(xmlLastUpdateTime)
             xmlDateTime = s(1) & " " & s(2) & " " & s(3)
@@ -539,7 +539,7 @@ Module WUForecast
             Else
                 xmlDate = StdDate(CDate(FormatDateTime(Now, DateFormat.ShortDate)))
             End If
-            xmlAMPM = xmlDateTime & " " & s(3)
+            xmlAMPM = xmlDateTime & " " & s(4)
             iLogSection = 880
             iLogSection = 890
             iLogSection = 900
