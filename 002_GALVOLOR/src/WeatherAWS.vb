@@ -84,9 +84,9 @@ Module WeatherAWS
         iError = 600
       End If
       iError = 610
-      ' This is stored even when empty, which is what the no-data log check above compares
-      ' against.
-      pResponse(iAwsNumber) = response
+      ' This is stored only when not empty, so the comparison above is always against the last
+      ' delivered data and the no-data log check fires only until data first arrives.
+      If response <> "" Then pResponse(iAwsNumber) = response
       Return returner
     Catch ex As Exception
       iError = 630
