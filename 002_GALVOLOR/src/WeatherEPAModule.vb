@@ -211,6 +211,8 @@ Module WeatherEPAModule
                 ElseIf rtsLastEPAUV = "" Then
                     mStep = 110
                     Return
+                Else
+                    sUV = rtsLastEPAUV
                 End If
                 mStep = 590
                 mStep = 600
