@@ -145,13 +145,13 @@ Module WeatherNWSModule
                 RTData.rtdLastNWSBackupDate = Now
                 lPathName = 40
                 ' Slots are joined with "|", one field per day, for example "75|78|80|77|74".
-                ws = Join(GlobalData.xmlForeicond, "|")
                 lPathName = 50
                 If GlobalData.xmlForeicond(0) = "" Then
                     lPathName = 60
                     GlobalData.xmlForeicond(0) = GlobalData.xmlForeicond(1)
                     lPathName = 70
                 End If
+                ws = Join(GlobalData.xmlForeicond, "|")
                 lPathName = 80
                 With RTData.rtoForecastIconSensor
                     lPathName = 90
@@ -383,7 +383,7 @@ Module WeatherNWSModule
                                 lPathName = 530
                             ElseIf (Not bCelsTemp) And (Not RTData.rtbMetricTemp) Then
                                 lPathName = 540
-                                sTemp = CStr(System.Math.Round((Val(timeNode.ChildNodes.Item(0).Value) - 32) / 1.8))
+                                sTemp = CStr(System.Math.Round(Val(timeNode.ChildNodes.Item(0).Value) * 1.8 + 32))
                                 lPathName = 550
                             Else
                                 lPathName = 560
