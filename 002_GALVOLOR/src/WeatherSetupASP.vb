@@ -951,7 +951,9 @@ Module WeatherSetupASP
 				Else
 					sItem = ""
 				End If
-				hs.SaveIniSetting("Homeseer Devices", "StationID" & i, sItem, "dalraTo.ini")
+				If rtsCurrentWeatherSource <> "3" Then
+					hs.SaveIniSetting("Homeseer Devices", "StationID" & i, sItem, "dalraTo.ini")
+				End If
 				
 				sQuote = Chr(34)
 				sField = "WUStationID_" & i
@@ -966,6 +968,9 @@ Module WeatherSetupASP
 		
 		Public Sub AcceptInternetDownloadMethodSelections(ByVal oRequest As Object)
 			
+			If rtiVersion = 0 Or rtiVersion = 1 Then
+				Exit Sub
+			End If
 			hs.SaveIniSetting("Homeseer Devices", "forecasttimeout", hsForm(oRequest, "forecasttimeout"), "dalraTo.ini")
 			hs.SaveIniSetting("Homeseer Devices", "weathertimeout", hsForm(oRequest, "weathertimeout"), "dalraTo.ini")
 			
@@ -984,7 +989,9 @@ Module WeatherSetupASP
 			
 			For i = 0 To 12
 				hs.SaveIniSetting("Homeseer Devices", "WeatherSensorSource" & i, hsForm(oRequest, "WeatherSensorSource" & i), "dalraTo.ini")
-				hs.SaveIniSetting("Homeseer Devices", "WeatherSensorInterval" & i, hsForm(oRequest, "WeatherSensorInterval" & i), "dalraTo.ini")
+				If Not (rtiVersion = 1 And rtbParentIsStandAlone) Then
+					hs.SaveIniSetting("Homeseer Devices", "WeatherSensorInterval" & i, hsForm(oRequest, "WeatherSensorInterval" & i), "dalraTo.ini")
+				End If
 				hs.SaveIniSetting("Homeseer Devices", arrWeatherSensorKey(i), hsForm(oRequest, arrWeatherSensorKey(i)), "dalraTo.ini")
 				hs.SaveIniSetting("Homeseer Devices", arrWeatherSensorKey(i) & "_Station", hsForm(oRequest, arrWeatherSensorKey(i) & "_Station"), "dalraTo.ini")
 			Next i

@@ -251,7 +251,10 @@ Public Class SetupPagesTests
     <Fact>
     Public Sub SensorPageSavesWeatherSetupAndEngineUsesIt()
         Dim dKept = KeepIni()
+        Dim iVersion As Short = GALVOLOR.RTData.rtiVersion
         Try
+            ' The download timeouts are on the page (and saved) in the Professional version only.
+            GALVOLOR.RTData.rtiVersion = 2
             Save("/sensor", "zipCode", IniValue("Homeseer Devices", "zipcode").Replace("(none)", ""), "Latitude", "40.5", "Longitude", "-75.25",
                             "ETLimit", "60", "UseETHistory", "1", "rtbMetricTemp", "1", "weathertimeout", "30")
             Assert.Equal("40.5", IniValue("Homeseer Devices", "Latitude"))
@@ -262,6 +265,7 @@ Public Class SetupPagesTests
             Assert.True(GALVOLOR.RTData.rtbMetricTemp)
             Assert.Equal(30, CInt(GALVOLOR.GlobalData.gWeatherTimeout))
         Finally
+            GALVOLOR.RTData.rtiVersion = iVersion
             RestoreIni(dKept)
         End Try
     End Sub
