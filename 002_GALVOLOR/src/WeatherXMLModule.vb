@@ -864,7 +864,9 @@ Module WeatherXMLModule
                             For Each head In dayf.ChildNodes
                                 If head Is Nothing Then Exit For
                                 If head.Name = "hi" Then 'CURR
-                                    If head.InnerText = "" Then
+                                    If xmlItem <> 0 Then
+                                        ' Only day 0 decides whether today's high is available.
+                                    ElseIf head.InnerText = "" Then
                                         lHigh = False
                                     Else
                                         i = 1190
