@@ -144,7 +144,8 @@ Module ZoneASP
 
 
                 iLockCount = 410
-                fs.Add(ZonesToAreas(False))
+                Dim sZones As String = ZonesToAreas(False)
+                fs.Add(sZones)
                 iLockCount = 420
                 fs.Add("<IFRAME frameborder=0 scrolling='no' name='hiddenframe' cols='0' rows='0' width='0' height='0' size='0'></IFRAME>")
 
@@ -152,7 +153,9 @@ Module ZoneASP
                 ' This field must stay after the zone tables. ZoneASPX refuses a post without it,
                 ' which keeps a half-loaded page from saving a partial set of fields over the
                 ' cleared section.
-                fs.Add("<input type='hidden' name='complete' value='1'>")
+                If sZones <> "" Then
+                    fs.Add("<input type='hidden' name='complete' value='1'>")
+                End If
                 iLockCount = 430
 
                 fs.Add("</form></small></center></div>")
@@ -758,6 +761,8 @@ Module ZoneASP
                                 lc1060 = 1600
                                 fs.Add(FormatCell(sCtemp, sRowClass, "1", "Right"))
                                 lc1060 = 1610
+                            Else
+                                fs.Add("<input type='hidden' name='" & sFertAbbrev & iI & "' value='" & HtmlAttr(hs.GetIniSetting("ZONES", sFertAbbrev & iI, "", "dalraTo.ini")) & "'>" & "<input type='hidden' name='" & sSoilAbbrev & iI & "' value='" & HtmlAttr(hs.GetIniSetting("ZONES", sSoilAbbrev & iI, "", "dalraTo.ini")) & "'>" & "<input type='hidden' name='" & sCropAbbrev & iI & "' value='" & HtmlAttr(hs.GetIniSetting("ZONES", sCropAbbrev & iI, "", "dalraTo.ini")) & "'>")
                             End If
                             lc1060 = 1620
                             If bFactorColumn Then
@@ -786,6 +791,8 @@ Module ZoneASP
                                 lc1060 = 1680
                                 fs.Add(FormatCell("Calc&nbsp;<input type='text' size='3' name='" & sFlowAbbrev & iI & "' value='" & HtmlAttr(hs.GetIniSetting("ZONES", sFlowAbbrev & iI, "", "dalraTo.ini")) & "'>" & "&nbsp;" & sTimeUnits & "/min" & sCtemp, sRowClass, "1", "Center"))
                                 lc1060 = 1690
+                            Else
+                                fs.Add("<input type='hidden' name='" & sFlowAbbrev & iI & "' value='" & HtmlAttr(hs.GetIniSetting("ZONES", sFlowAbbrev & iI, "", "dalraTo.ini")) & "'>" & "<input type='hidden' name='" & sFlowMaxAbbrev & iI & "' value='" & HtmlAttr(hs.GetIniSetting("ZONES", sFlowMaxAbbrev & iI, "", "dalraTo.ini")) & "'>")
                             End If
                             lc1060 = 1700
                         Else
@@ -918,6 +925,7 @@ Module ZoneASP
         Catch ex As Exception
             lc1060 = 2280
             hsWritelogEx("dalraTo", "AddZone", ex.Message)
+            Throw
 
         End Try
 
@@ -1021,7 +1029,7 @@ Module ZoneASP
                     For Each key As KeyValuePair(Of String, String) In SortedRain8InUseDictionary
 
                         lockCount = 300
-                        sStemp = hs.GetIniSetting("Rain8Units", sDC, "", "dalraTo.ini")
+                        sStemp = hs.GetIniSetting("Rain8Units", key.Value, "", "dalraTo.ini")
                         lockCount = 310
 
                         I = InStr(sStemp, ",")
@@ -1029,7 +1037,7 @@ Module ZoneASP
 
                         If I > 0 Then
                             lockCount = 330
-                            sDC = sStemp.Substring(0, I - 1)
+                            sStemp = sStemp.Substring(0, I - 1)
                             lockCount = 340
                         End If
 
@@ -1039,10 +1047,10 @@ Module ZoneASP
 
                         If Not bSel Then
                             lockCount = 370
-                            bSel = Not rtoFertDictionary.ContainsKey(sDC) And Not rtoPumpDictionary.ContainsKey(sDC) And Not Rain8DeviceDictionary.ContainsKey(sDC)
+                            bSel = Not rtoFertDictionary.ContainsKey(sStemp) And Not rtoPumpDictionary.ContainsKey(sStemp) And Not Rain8DeviceDictionary.ContainsKey(sStemp)
 
                             If Not bSel Then
-                                bSel = (Rain8DeviceDictionary.Item(sDC).InArea < 0)
+                                bSel = Rain8DeviceDictionary.ContainsKey(sStemp) AndAlso (Rain8DeviceDictionary.Item(sStemp).InArea < 0)
                             End If
                             lockCount = 380
                         End If
