@@ -281,7 +281,7 @@ Module ZoneTimeASP
 
         Catch ex As Exception
             iStep = 890
-            hsWritelog("dalraTo", "ZoneTimeASP " & sAreaRow)
+            hsWritelogEx("dalraTo", "ZoneTimeASP " & sAreaRow, ex.Message)
             ZoneTimePage_ = ""
 
         End Try
@@ -316,9 +316,12 @@ Module ZoneTimeASP
         Dim iZone As Short
         Dim hZone As Short
 
-        If Rain8UnitDictionary.ContainsKey(sParent) Then
+        If sParent.Length > 3 AndAlso Rain8UnitDictionary.ContainsKey(sParent) Then
             sParent1 = Rain8UnitDictionary(sParent).DC
             If sParent1 <> "" Then sParent1 = sParent1.ToUpper
+        ElseIf sParent.Length <= 3 Then
+            ' Short settings are the device code itself, as when the page is built.
+            sParent1 = sParent.ToUpper
         Else
             ' "Unknown" can never equal an upper-cased device code, so an unlisted unit finds no
             ' zone and nothing is saved.
