@@ -24,6 +24,7 @@ Class branelorHomeseer
     ''' </summary>
     Private iMaxReference As Integer
     Private WithEvents X10Timer As Timers.Timer
+    Private Shared ReadOnly X10Lock As New Object
 
     Private Const INI_READ As Boolean = False
     Private Const INI_WRITE As Boolean = True
@@ -819,15 +820,14 @@ Class branelorHomeseer
             Else
                 sPath = gDataPath & Slash & "Config" & Slash & sIniFile
             End If
-            ' The slot search runs only if the file exists. Otherwise a new slot is appended and
-            ' loaded from that path.
-            If System.IO.File.Exists(sPath) Then
+            ' The slot search runs whether or not the file exists yet. Otherwise a new slot is
+            ' appended and loaded from that path.
                 iState = 110
                 For i = 0 To LastIniUbound
                     iState = 120
                     If LastIniFile(i) = sIniFileLower Then
                         iState = 130
-                        dDate = FileDateTime(sPath)
+                        If System.IO.File.Exists(sPath) Then dDate = FileDateTime(sPath) Else dDate = LastIniDate(i)
                         iState = 140
                         ' A read reloads only when the file on disk is newer than the cached copy.
                         ' A write records the newer date but does not reload, so keys written and
@@ -849,7 +849,6 @@ Class branelorHomeseer
                     End If
                     iState = 230
                 Next i
-            End If
             iState = 240
             ' The four arrays grow together; slot i in each one describes the same file.
             LastIniUbound = LastIniUbound + 1
@@ -868,7 +867,7 @@ Class branelorHomeseer
             iState = 330
             LastIniObject(LastIniUbound).Load(sPath)
             iState = 300
-            LastIniDate(LastIniUbound) = FileDateTime(sPath)
+            If System.IO.File.Exists(sPath) Then LastIniDate(LastIniUbound) = FileDateTime(sPath)
             iState = 310
             LastIniFile(LastIniUbound) = sIniFileLower
             iState = 340
@@ -1116,6 +1115,10 @@ GotIt:
                     iState = 340
                     Return oHS.NewDevice(sDeviceName)
                 End If
+            End If
+            If Not rtbParentIsStandAlone Then
+                If HS2 Or HS3 Then Return oHS.NewDeviceRef(sDeviceName)
+                Return oHS.NewDevice(sDeviceName)
             End If
 
         Catch nError
@@ -1702,11 +1705,13 @@ GotIt:
                 'X10 and Zone devices for Rain8LinkUPB, etc.
                 iState = 150
                 ' The state is passed both as the command and as the retry command.
+                SyncLock X10Lock
                 If CanSendItNow(sDC, sState, bNoLog, iType, sState) Then
                     iState = 160
                     SendItNow(sDC, sState, bNoLog, iType, OnOffToStatus(sState))
                     iState = 170
                 End If
+                End SyncLock
                 iState = 180
             End If
         Catch nError As Exception
@@ -2324,6 +2329,7 @@ GotIt:
         Dim command As X10Command
         Dim oTimer As System.Timers.Timer
         Try
+            SyncLock X10Lock
             iState = 20
             oTimer = Me.X10Timer
             iState = 30
@@ -2352,6 +2358,7 @@ GotIt:
             End If
             iState = 150
             oTimer = Nothing
+            End SyncLock
         Catch nError As Exception
             hsWritelogEx("dalraTo", "X10Timer_Timer", nError.Message)
         End Try
