@@ -40,7 +40,7 @@ Partial Module Common
                 x = 70
                 If RTData.rtiVersion = 0 Or Not RTData.rtbDisplaySoilMoisture Then
                     x = 80
-                    sSB.Add("<img alt = ' ' src='/dalraTo/Images/Sensors/blank3.gif' height='12 width='12'>")
+                    sSB.Add("<img alt = ' ' src='/dalraTo/Images/Sensors/blank3.gif' height='12' width='12'>")
                     x = 90
                 Else
                     x = 100
@@ -544,7 +544,7 @@ Partial Module Common
                     x = 130
                     If rtbZoneManualEnable(iZoneRef) Then
                         x = 140
-                        iRemainingSeconds = ((rtiZoneManualDuration(iZoneRef) - CInt(rtnZoneRunTime(iZoneRef))) * 60)
+                        iRemainingSeconds = (rtiZoneManualDuration(iZoneRef) * 60 - CInt(rtnZoneRunTime(iZoneRef)))
                         x = 150
                     Else
                         x = 160
@@ -556,7 +556,7 @@ Partial Module Common
                             x = 180
                         Else
                             x = 190
-                            iRemainingSeconds = ((rtiZoneDurationMonth(iTimeslot, iZoneRef) * 60 + rtiZoneDurationMonthSeconds(iTimeslot, iZoneRef)) * rtnAreaNextStartDuration(rtiZoneArea(iZoneRef)) - CInt(rtnZoneRunTime(iZoneRef) * 60))
+                            iRemainingSeconds = ((rtiZoneDurationMonth(iTimeslot, iZoneRef) * 60 + rtiZoneDurationMonthSeconds(iTimeslot, iZoneRef)) * rtnAreaNextStartDuration(rtiZoneArea(iZoneRef)) - CInt(rtnZoneRunTime(iZoneRef)))
                             x = 200
                         End If
                         x = 210
