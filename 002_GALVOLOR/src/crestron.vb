@@ -95,7 +95,8 @@ Friend Class Crestron
         End Try
     End Function
     ''' <summary>
-    ''' The port, queue and timer are created once, on the first call. An already open port returns
+    ''' The port is created once, on the first call; the queue and timer then and again after
+    ''' ShutdownCrestron. An already open port returns
     ''' True without reapplying settings. sPort is the number only: "3" opens COM3. Any exception is
     ''' logged and returns False.
     ''' </summary>
@@ -110,6 +111,11 @@ Friend Class Crestron
                 CrestronReceiveQueue = New Queue(Of Byte)
                 CrestronTimeoutTimer = New Timers.Timer
                 CrestronTimeoutTimer.Stop()
+            End If
+
+            If CrestronReceiveQueue Is Nothing Then
+                CrestronReceiveQueue = New Queue(Of Byte)
+                CrestronTimeoutTimer = New Timers.Timer
             End If
 
             If Crestron_Port.IsOpen Then
@@ -183,6 +189,7 @@ Friend Class Crestron
                         .Stop()
                         lLine = 90
                         .Interval = 2000
+                        .Start()
                         lLine = 100
                     End With
 
