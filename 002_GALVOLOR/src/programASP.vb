@@ -259,16 +259,18 @@ Module ProgramASP
                         iCount = 340
                         sDeviceCode = RTData.rtsZoneDeviceCode(iZone)
                         iCount = 350
-                        ' Every zone's device code must be in Rain8DeviceDictionary. Otherwise the
-                        ' indexer throws, and the Catch ends the whole table without its closing
-                        ' tag.
-                        With GlobalData.Rain8DeviceDictionary(sDeviceCode)
-                            iCount = 360
-                            sDeviceCodeString = .Version & ":" & .Unit & ":" & .Valve
-                        End With
+                        ' Zones whose device code is not in Rain8DeviceDictionary are left out of
+                        ' the table.
+                        bNoZoneKey = Not GlobalData.Rain8DeviceDictionary.ContainsKey(sDeviceCode)
+                        If Not bNoZoneKey Then
+                            With GlobalData.Rain8DeviceDictionary(sDeviceCode)
+                                iCount = 360
+                                sDeviceCodeString = .Version & ":" & .Unit & ":" & .Valve
+                            End With
+                        End If
                         iCount = 370
                         ' Zones without a key entry are left out of the table.
-                        If RTData.rtoZoneKeyDictionary.ContainsKey(sDeviceCodeString) Then
+                        If Not bNoZoneKey AndAlso RTData.rtoZoneKeyDictionary.ContainsKey(sDeviceCodeString) Then
                             iCount = 380
                             sAutoMinsMode = RTData.rtoZoneKeyDictionary(sDeviceCodeString)
                             iCount = 390
@@ -431,17 +433,20 @@ Module ProgramASP
                         iCount = 180
                         sDeviceCodeString = RTData.rtsZoneDeviceCode(iZone)
                         iCount = 190
+                        ' As in the page builder, zones without a device or key entry are skipped.
+                        If GlobalData.Rain8DeviceDictionary.ContainsKey(sDeviceCodeString) Then
                         With GlobalData.Rain8DeviceDictionary(sDeviceCodeString)
                             iCount = 200
                             sDeviceCodeString = .Version & ":" & .Unit & ":" & .Valve
                             iCount = 210
-                            ' Unlike the page builder, this does not check ContainsKey. A missing
-                            ' key throws and skips the remaining zones, the flush and the sync.
-                            sZoneKey = RTData.rtoZoneKeyDictionary(sDeviceCodeString)
-                            iCount = 220
-                            ZoneTimeASP.AcceptZoneTimeChanges(oRequest, sZoneKey)
+                            If RTData.rtoZoneKeyDictionary.ContainsKey(sDeviceCodeString) Then
+                                sZoneKey = RTData.rtoZoneKeyDictionary(sDeviceCodeString)
+                                iCount = 220
+                                ZoneTimeASP.AcceptZoneTimeChanges(oRequest, sZoneKey)
+                            End If
                             iCount = 230
                         End With
+                        End If
 
                         iCount = 240
                     End If
