@@ -255,7 +255,7 @@
 560:                    iHour = Now.Hour
 570:                    nCurrent = nCurrent - nCumulative
 580:                End If
-590:                bChanged = ((nCurrent >= 0) And (nCurrent < 15))
+590:                bChanged = ((nCurrent >= 0) And (nCurrent < 150))
 600:            Case 11
 610:                bChanged = True
 620:            Case Else
