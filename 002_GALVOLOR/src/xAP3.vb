@@ -92,6 +92,13 @@ Public Class xAP3
             gXAPLoaded = False
 
             ' the simplest thing for now, if need to have this module properly support being reloaded later, come back to visit this
+            If BSCTimer IsNot Nothing Then BSCTimer.Dispose()
+            If ReceiveMessageTimer IsNot Nothing Then ReceiveMessageTimer.Dispose()
+            If xAPResponseTimer IsNot Nothing Then xAPResponseTimer.Dispose()
+            If HeartbeatTimer IsNot Nothing Then
+                RemoveHandler HeartbeatTimer.Elapsed, AddressOf HeartBeatTimer_Elapsed
+                HeartbeatTimer.Dispose()
+            End If
             BSCTimer = Nothing
             ReceiveMessageTimer = Nothing
             xAPResponseTimer = Nothing
@@ -277,14 +284,14 @@ Public Class xAP3
                                 lStep = 80
 
                                 ' Example: key "0A" gives zone 10, unit Int(9 / 8) + 1 = 2,
-                                ' channel 10 Mod 8 = 2.
+                                ' channel (9 Mod 8) + 1 = 2.
                                 Zone = FromHex(kvp.Key)
 
                                 lStep = 90
 
                                 Rain8Unit = (Int((Zone - 1) / 8)) + 1
                                 lStep = 100
-                                Rain8Channel = Zone Mod 8
+                                Rain8Channel = ((Zone - 1) Mod 8) + 1
                                 lStep = 110
 
                                 ' A zone fails only once Retry has been counted below zero, so a
