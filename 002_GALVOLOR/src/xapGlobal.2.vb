@@ -34,31 +34,25 @@ Module xapGlobal
             Else
                 sUID = sUIDIn
             End If
+            mymsg = New xapQueuedMessage
+            With mymsg
+                .MsgTarget = sTarget
+                .MsgClass = sClass
+                .MsgSection = sSection
+                .MsgData = sData
+                .MsgUID = sUID
+                .MsgSubAddress = sSubaddress
+            End With
+            XapSendCollection.Enqueue(mymsg)
             If gXAPReady Then
-                If XapSendCollection.Count > 0 Then
-                    ' Works on a snapshot, and the queue is cleared only after every stored
-                    ' message has been sent.
-                    For Each mymsg In XapSendCollection.ToArray
-                        m = mymsg
-                        oxAP.SendXap(m.MsgTarget, m.MsgClass, m.MsgSection, m.MsgData, m.MsgSubAddress, m.MsgUID)
-                        m = Nothing
-                    Next
-                    mymsg = Nothing
-                    XapSendCollection.Clear()
-                End If
-                oxAP.SendXap(sTarget, sClass, sSection, sData, sSubaddress, sUID)
-            Else
-                mymsg = New xapQueuedMessage
-                With mymsg
-                    .MsgTarget = sTarget
-                    .MsgClass = sClass
-                    .MsgSection = sSection
-                    .MsgData = sData
-                    .MsgUID = sUID
-                    .MsgSubAddress = sSubaddress
-                End With
-                XapSendCollection.Enqueue(mymsg)
-
+                ' Each message leaves the queue only after it has been sent.
+                Do While XapSendCollection.Count > 0
+                    m = XapSendCollection.Peek
+                    oxAP.SendXap(m.MsgTarget, m.MsgClass, m.MsgSection, m.MsgData, m.MsgSubAddress, m.MsgUID)
+                    XapSendCollection.Dequeue()
+                    m = Nothing
+                Loop
+                mymsg = Nothing
             End If
 
 
