@@ -150,8 +150,11 @@ Module XapAppModule
         Dim iPos As Integer
         If sUID = "" Then Return sUIDDefault
         If rtbXapV13 = False Then
-            ' Example: "FF.1234:5600" gives "FF123456".
-            Return Replace(Replace(sUID, ".", ""), ":", "").Substring(0, 8)
+            ' Example: "FF.1234:5600" gives "FF123456". Fewer than eight characters returns the
+            ' default.
+            Dim sPlain As String = Replace(Replace(sUID, ".", ""), ":", "")
+            If sPlain.Length < 8 Then Return sUIDDefault
+            Return sPlain.Substring(0, 8)
         End If
         iPos = InStrRev(sUID, ":")
         If iPos = 0 Then
@@ -181,7 +184,7 @@ Module XapAppModule
             SetPrimaryPath = Plugin_XAP_UID
             If gPrimaryPath <> "" Then
 30:
-                If gPrimaryPath.Substring(0, 2) <> "\\" Then
+                If Not gPrimaryPath.StartsWith("\\", StringComparison.Ordinal) Then
 40:
                     Common.TraceMessage("Path " & gPrimaryPath & " to Primary dalraTo does not start with \\", True, False)
 50:
