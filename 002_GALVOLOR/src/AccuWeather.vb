@@ -90,13 +90,13 @@ Module AccuWeather
                     If pResponse = webResponse Then hsWritelog("dalraTo Debug", "Internet data has not changed from WeatherXML site " & href)
                 End If
             Else
-                ' Logs only when this pass and the previous one were both empty.
+                ' Logs only while no reply has arrived yet.
                 If pResponse = "" Then
                     If rtbDebugLog Then hsWritelog("dalraTo Debug", "No internet data returned from WeatherXML site " & href)
                 End If
             End If
             'store the latest response
-            pResponse = webResponse
+            If webResponse <> "" Then pResponse = webResponse
 
         Catch e As Exception
             Common.hsWritelogNoBlinkEx("dalraTo", "WeatherXML GetURL", e.Message)

@@ -96,8 +96,8 @@ Module WUForecast
                 End If
                 iLogSection = 580
             Else
-                ' This is logged only when the previous call also came back empty. The first empty
-                ' call after a reply is just the request half of the fetch.
+                ' This is logged only until a first reply arrives. Later empty calls are just the
+                ' request half of the fetch.
                 If pResponse = "" Then
                     iLogSection = 590
                     If rtbDebugLog Then
@@ -109,9 +109,8 @@ Module WUForecast
                 End If
             End If
             iLogSection = 630
-            ' This is set even when empty, so after an empty call the next reply always counts as
-            ' changed.
-            pResponse = sData
+            ' Only a reply is kept, so the next reply is compared with the last one.
+            If sData <> "" Then pResponse = sData
             Return sTempName
         Catch ex As Exception
             iLogSection = 650

@@ -104,7 +104,7 @@ Module WeatherEPAModule
                 End If
                 mStep = 530
             Else
-                ' A missing response is logged only when the previous one was also empty.
+                ' A missing response is logged only while no reply has arrived yet.
                 If pResponse = "" Then
                     mStep = 540
                     If rtbDebugLog Then
@@ -116,7 +116,7 @@ Module WeatherEPAModule
                 End If
             End If
             mStep = 580
-            pResponse = Response
+            If Response <> "" Then pResponse = Response
         Catch ex As Exception
             mStep = 600
             If rtbDebugLog Then

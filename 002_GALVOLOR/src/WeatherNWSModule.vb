@@ -98,9 +98,8 @@ Module WeatherNWSModule
                 End If
             End If
             lPathName = 600
-            ' This is recorded even when empty, so "no data" is logged only once until a reply
-            ' arrives again.
-            pResponse = HTML
+            ' Only a reply is recorded, so the next reply is compared with the last one.
+            If HTML <> "" Then pResponse = HTML
             GetURL = tmp
 
         Catch ex As Exception

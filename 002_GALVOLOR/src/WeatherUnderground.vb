@@ -100,7 +100,7 @@ Module WeatherUnderground
                 End If
                 i = 550
             Else
-                ' The "no data" line is logged only when the previous reply was empty too.
+                ' The "no data" line is logged only while no reply has arrived yet.
                 If pResponse(ival) = "" Then
                     i = 560
                     If RTData.rtbDebugLog = True Then
@@ -112,8 +112,8 @@ Module WeatherUnderground
                 End If
             End If
             i = 600
-            ' Stored even when empty, so the next call compares against this reply.
-            pResponse(ival) = sInternetData
+            ' Only a reply is stored, so the next reply is compared with the last one.
+            If sInternetData <> "" Then pResponse(ival) = sInternetData
             GetURL = sHTML
         Catch ex As Exception
             i = 620

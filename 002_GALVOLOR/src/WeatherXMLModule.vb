@@ -109,8 +109,8 @@ Module WeatherXMLModule
                 i = 580
             Else
 
-                ' pResponse is "" when the previous call also returned nothing, and the no-data
-                ' message is logged only then.
+                ' pResponse is "" until a first reply arrives, and the no-data message is logged
+                ' only then.
                 If pResponse = "" Then
                     i = 590
                     If rtbDebugLog = True Then
@@ -123,8 +123,8 @@ Module WeatherXMLModule
             End If
 
             i = 630
-            ' Remembered for the change check on the next call, including an empty result.
-            pResponse = sResult
+            ' Only a reply is remembered, so the next reply is compared with the last one.
+            If sResult <> "" Then pResponse = sResult
 
         Catch ex As Exception
 
