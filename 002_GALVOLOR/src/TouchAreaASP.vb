@@ -565,8 +565,8 @@ Module TouchAreaASP
                     Else
                         ' Kiosk placement offsets come from the INI file, with defaults of -10 and
                         ' 10.
-                        .Add("<div style='position: absolute; left=" & hs.GetIniSetting("Homeseer Devices", "KioskLeft", "-10", "dalraTo.ini") &
-                            "; top=" & hs.GetIniSetting("Homeseer Devices", "KioskTop", "10", "dalraTo.ini") & "; width: 800; height: 600;'><table border='0' cellpadding='0' cellspacing='0' width='800'>")
+                        .Add("<div style='position: absolute; left: " & hs.GetIniSetting("Homeseer Devices", "KioskLeft", "-10", "dalraTo.ini") &
+                            "; top: " & hs.GetIniSetting("Homeseer Devices", "KioskTop", "10", "dalraTo.ini") & "; width: 800; height: 600;'><table border='0' cellpadding='0' cellspacing='0' width='800'>")
                     End If
                     .Add("  <div style='position: absolute; width: 800;'>")
                     .Add("  <td align='center'><table border='0' cellpadding='0' cellspacing='0' width='800'>")
