@@ -527,10 +527,9 @@ Module Rain8Module
     End Function
     Public Function TextualDay(ByVal dDate As DateTime) As String
 
-        If dDate.Day = Now.Day Then
+        If dDate.Date = Now.Date Then
             Return "Today"
-        ElseIf DateTime.FromOADate(dDate.Day) = _
-               DateAdd(DateInterval.Day, -1, DateTime.FromOADate(Now.Day)) Then
+        ElseIf dDate.Date = DateAdd(DateInterval.Day, -1, Now.Date) Then
             Return "Yesterday"
         Else
             ' Weekday counts Sunday as 1, so index 0 is Sunday's entry. The first three characters
