@@ -311,6 +311,25 @@ Public Class SprinklerPagesTests
         Assert.Contains("name='measuredreset" & iZone & "' value='on'>", sPage)
     End Sub
 
+    ''' <summary>
+    ''' Stopping an area whose zone waters under the schedule (no manual override) leaves the zones
+    ''' of other areas later in index order to water today.
+    ''' </summary>
+    <Fact>
+    Public Sub StoppingAnAreaLeavesTheOtherAreasZonesToWater()
+        oProgram.GetPage("/kioskarea")
+        GALVOLOR.RTData.rtbZoneWateredToday(Zone("R2")) = False
+        GALVOLOR.GlobalData.hs.SetDeviceStatus("R1", 2)
+        Try
+            Assert.False(GALVOLOR.Rain8Module.Override())
+            Send("/kioskarea?frame=hidden", "Frame", "hidden", "area", "0", "clientinput", "command", "clientvalue", "Stop_Area_1")
+            Assert.False(GALVOLOR.RTData.rtbZoneWateredToday(Zone("R2")))
+        Finally
+            GALVOLOR.GlobalData.hs.SetDeviceStatus("R1", 3)
+            Settle()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub SprinklerKeepsTheSecondsOfAManualDuration()
         Dim sPage As String = Send("/sprinkler", "clientinput", "yes", "manualduration0", "2:30", "manualduration1", "5", "complete", "1")

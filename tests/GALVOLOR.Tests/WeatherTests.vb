@@ -139,6 +139,10 @@ Public Class WeatherTests
         SaveSensorPage(New NameValueCollection From {{"CurrentWeatherSource", "3"}, {"WeatherSensorSource1", "0"}})
         oStandIn.SetWeather("Humidity", "47")
         Assert.True(Polled(Sub() GALVOLOR.WeatherAWS.GetAWS(0), Function() GALVOLOR.RTData.rtoHumiditySensor.Current = "47"))
+        ' The AWS-Zip page shows no station lists; a save of it keeps the stored stations.
+        GALVOLOR.GlobalData.hs.SaveIniSetting("Homeseer Devices", "StationID0", "KAWS", "dalraTo.ini")
+        SaveSensorPage(New NameValueCollection)
+        Assert.Contains("STATIONID0=KAWS", oProgram.Ini("dalraTo.ini").ToUpper)
     End Sub
 
     <Fact>
