@@ -55,11 +55,7 @@ Partial Module ASPInit
                     ' Hub-sourced sensors are registered only when SourceDC contains a colon;
                     ' others are ignored.
                     If InStr(strBSChub, ":") > 0 Then
-                        ' rtoBSCDeviceDictionary is not recreated above, so it may already hold
-                        ' keys. The ContainsKey guard avoids a duplicate-key exception, and
-                        ' sensors sharing a hub key end up in one Collection.
-                        If Not rtoBSCDeviceDictionary.ContainsKey(strBSChub) Then rtoBSCDeviceDictionary.Add(strBSChub, New Microsoft.VisualBasic.Collection)
-                        rtoBSCDeviceDictionary.Item(strBSChub).Add(rtoAreaWaterSensor(intElemCtr))  'Water Source
+                        AddHubSensor(strBSChub, rtoAreaWaterSensor(intElemCtr))  'Water Source
                     End If
                 ElseIf objSensor.Source = 4 Then
                     If (blnNetDefined) Then AppendCollection(NetMeterCollection, "M" & strDevNum, rtoAreaWaterSensor(intElemCtr))  'Water Source
@@ -71,15 +67,11 @@ Partial Module ASPInit
                     ' Soil sensors marked Source 2 go to the internal collection, not to the HS
                     ' meter lookup used for water sensors.
                     If objSensor.Source = 2 Then
-                        ' A second sensor with the same SourceDC, compared without case, is not
-                        ' added here; the first one keeps the entry and the remaining sensors are
-                        ' still processed.
-                        If Not InternalSensorCollection.ContainsKey(strDevNum) Then InternalSensorCollection.Add(strDevNum, rtoAreaSoilSensor(intElemCtr))
+                        AddInternalSensor(strDevNum, rtoAreaSoilSensor(intElemCtr))
                     ElseIf objSensor.Source = 1 Then
                         strBSChub = objSensor.SourceDC
                         If InStr(strBSChub, ":") > 0 Then
-                            If Not rtoBSCDeviceDictionary.ContainsKey(strBSChub) Then rtoBSCDeviceDictionary.Add(strBSChub, New Microsoft.VisualBasic.Collection)
-                            rtoBSCDeviceDictionary.Item(strBSChub).Add(rtoAreaSoilSensor(intElemCtr))
+                            AddHubSensor(strBSChub, rtoAreaSoilSensor(intElemCtr))
                         End If
                     End If
                 End If
@@ -92,10 +84,7 @@ Partial Module ASPInit
                     ElseIf objSensor.Source = 2 Then
                         AppendCollection(HSSwitchCollection, "M" & strDevNum, rtoAreaDiscreteSensor(intElemCtr))
                     ElseIf objSensor.Source = 1 Then
-                        If Not rtoBSCDeviceDictionary.ContainsKey(strDevNum) Then
-                            rtoBSCDeviceDictionary.Add(strDevNum, New Microsoft.VisualBasic.Collection)
-                        End If
-                        rtoBSCDeviceDictionary.Item(strDevNum).Add(rtoAreaDiscreteSensor(intElemCtr))
+                        AddHubSensor(strDevNum, rtoAreaDiscreteSensor(intElemCtr))
                     ElseIf objSensor.Source = 4 Then
                         If (blnNetDefined) Then
                             ' This Try keeps a failure for this one network switch from reaching
@@ -118,12 +107,11 @@ Partial Module ASPInit
                     strDevNum = objSensor.SourceDC
                     If strDevNum <> "" Then
                         If objSensor.Source = 2 Then
-                            If Not InternalSensorCollection.ContainsKey(strDevNum) Then InternalSensorCollection.Add(strDevNum, rtoZoneSoilSensor(intElemCtr))
+                            AddInternalSensor(strDevNum, rtoZoneSoilSensor(intElemCtr))
                         ElseIf objSensor.Source = 1 Then
                             strBSChub = objSensor.SourceDC
                             If InStr(strBSChub, ":") > 0 Then
-                                If Not rtoBSCDeviceDictionary.ContainsKey(strBSChub) Then rtoBSCDeviceDictionary.Add(strBSChub, New Microsoft.VisualBasic.Collection)
-                                rtoBSCDeviceDictionary.Item(strBSChub).Add(rtoZoneSoilSensor(intElemCtr))
+                                AddHubSensor(strBSChub, rtoZoneSoilSensor(intElemCtr))
                             End If
                         End If
                     End If
@@ -140,10 +128,7 @@ Partial Module ASPInit
                 ElseIf objSensor.Source = 2 Then
                     AppendCollection(HSSwitchCollection, "M" & strDevNum, rtoDiscreteSensor)
                 ElseIf objSensor.Source = 1 Then
-                    If Not rtoBSCDeviceDictionary.ContainsKey(strDevNum) Then
-                        rtoBSCDeviceDictionary.Add(strDevNum, New Microsoft.VisualBasic.Collection)
-                    End If
-                    rtoBSCDeviceDictionary.Item(strDevNum).Add(rtoDiscreteSensor)
+                    AddHubSensor(strDevNum, rtoDiscreteSensor)
                 ElseIf objSensor.Source = 4 Then
                     If (blnNetDefined) Then
                         Try
@@ -159,104 +144,80 @@ Partial Module ASPInit
             ' example, "AB" qualifies, but "A" and "ABCD" do not. Anything else non-empty reaches
             ' the hub dictionary only if it contains a colon.
             If Len(rtoHumiditySensor.SourceDC) > 1 And Len(rtoHumiditySensor.SourceDC) < 4 And rtoHumiditySensor.Source = 4 Then
-                If Not InternalSensorCollection.ContainsKey(rtoHumiditySensor.SourceDC) Then InternalSensorCollection.Add(rtoHumiditySensor.SourceDC, rtoHumiditySensor)  'Sensor Source     
+                AddInternalSensor(rtoHumiditySensor.SourceDC, rtoHumiditySensor)  'Sensor Source     
             ElseIf rtoHumiditySensor.SourceDC <> "" Then
                 If InStr(rtoHumiditySensor.SourceDC, ":") > 0 Then
-                    If Not rtoBSCDeviceDictionary.ContainsKey(rtoHumiditySensor.SourceDC) Then
-                        rtoBSCDeviceDictionary.Add(rtoHumiditySensor.SourceDC, New Microsoft.VisualBasic.Collection)
-                    End If
-                    rtoBSCDeviceDictionary.Item(rtoHumiditySensor.SourceDC).Add(rtoHumiditySensor)
+                    AddHubSensor(rtoHumiditySensor.SourceDC, rtoHumiditySensor)
                 End If
             End If
             ' The temperature SourceDC is logged before it is classified, so the log shows the raw
             ' value even if nothing gets registered.
             If rtbDebugLog Then Common.hsWritelog("dalraTo Debug", "Init Temp Sensor Device = " & rtoTemperatureSensor.SourceDC)
             If Len(rtoTemperatureSensor.SourceDC) > 1 And Len(rtoTemperatureSensor.SourceDC) < 4 And rtoTemperatureSensor.Source = 4 Then
-                If Not InternalSensorCollection.ContainsKey(rtoTemperatureSensor.SourceDC) Then InternalSensorCollection.Add(rtoTemperatureSensor.SourceDC, rtoTemperatureSensor)  'Sensor Source     
+                AddInternalSensor(rtoTemperatureSensor.SourceDC, rtoTemperatureSensor)  'Sensor Source     
             ElseIf rtoTemperatureSensor.SourceDC <> "" Then
                 If InStr(rtoTemperatureSensor.SourceDC, ":") > 0 Then
-                    If Not rtoBSCDeviceDictionary.ContainsKey(rtoTemperatureSensor.SourceDC) Then
-                        rtoBSCDeviceDictionary.Add(rtoTemperatureSensor.SourceDC, New Microsoft.VisualBasic.Collection)
-                    End If
-                    rtoBSCDeviceDictionary.Item(rtoTemperatureSensor.SourceDC).Add(rtoTemperatureSensor)
+                    AddHubSensor(rtoTemperatureSensor.SourceDC, rtoTemperatureSensor)
                 End If
             End If
             If Len(rtoRainSensor.SourceDC) > 1 And Len(rtoRainSensor.SourceDC) < 4 And rtoRainSensor.Source = 4 Then
-                If Not InternalSensorCollection.ContainsKey(rtoRainSensor.SourceDC) Then InternalSensorCollection.Add(rtoRainSensor.SourceDC, rtoRainSensor)  'Sensor Source     
+                AddInternalSensor(rtoRainSensor.SourceDC, rtoRainSensor)  'Sensor Source     
             ElseIf rtoRainSensor.SourceDC <> "" Then
                 If InStr(rtoRainSensor.SourceDC, ":") > 0 Then
-                    If Not rtoBSCDeviceDictionary.ContainsKey(rtoRainSensor.SourceDC) Then
-                        rtoBSCDeviceDictionary.Add(rtoRainSensor.SourceDC, New Microsoft.VisualBasic.Collection)
-                    End If
-                    rtoBSCDeviceDictionary.Item(rtoRainSensor.SourceDC).Add(rtoRainSensor)
+                    AddHubSensor(rtoRainSensor.SourceDC, rtoRainSensor)
                 End If
             End If
             If Len(rtoWindSensor.SourceDC) > 1 And Len(rtoWindSensor.SourceDC) < 4 And rtoWindSensor.Source = 4 Then
-                If Not InternalSensorCollection.ContainsKey(rtoWindSensor.SourceDC) Then InternalSensorCollection.Add(rtoWindSensor.SourceDC, rtoWindSensor)  'Sensor Source     
+                AddInternalSensor(rtoWindSensor.SourceDC, rtoWindSensor)  'Sensor Source     
             ElseIf rtoWindSensor.SourceDC <> "" Then
                 If InStr(rtoWindSensor.SourceDC, ":") > 0 Then
-                    If Not rtoBSCDeviceDictionary.ContainsKey(rtoWindSensor.SourceDC) Then
-                        rtoBSCDeviceDictionary.Add(rtoWindSensor.SourceDC, New Microsoft.VisualBasic.Collection)
-                    End If
-                    rtoBSCDeviceDictionary.Item(rtoWindSensor.SourceDC).Add(rtoWindSensor)
+                    AddHubSensor(rtoWindSensor.SourceDC, rtoWindSensor)
                 End If
             End If
             If Len(rtoSolarSensor.SourceDC) > 1 And Len(rtoSolarSensor.SourceDC) < 4 And rtoSolarSensor.Source = 4 Then
-                If Not InternalSensorCollection.ContainsKey(rtoSolarSensor.SourceDC) Then InternalSensorCollection.Add(rtoSolarSensor.SourceDC, rtoSolarSensor)  'Sensor Source     
+                AddInternalSensor(rtoSolarSensor.SourceDC, rtoSolarSensor)  'Sensor Source     
             ElseIf rtoSolarSensor.SourceDC <> "" Then
                 If InStr(rtoSolarSensor.SourceDC, ":") > 0 Then
-                    If Not rtoBSCDeviceDictionary.ContainsKey(rtoSolarSensor.SourceDC) Then
-                        rtoBSCDeviceDictionary.Add(rtoSolarSensor.SourceDC, New Microsoft.VisualBasic.Collection)
-                    End If
-                    rtoBSCDeviceDictionary.Item(rtoSolarSensor.SourceDC).Add(rtoSolarSensor)
+                    AddHubSensor(rtoSolarSensor.SourceDC, rtoSolarSensor)
                 End If
             End If
             If Len(rtoETSensor.SourceDC) > 1 And Len(rtoETSensor.SourceDC) < 4 And rtoETSensor.Source = 4 Then
-                If Not InternalSensorCollection.ContainsKey(rtoETSensor.SourceDC) Then InternalSensorCollection.Add(rtoETSensor.SourceDC, rtoETSensor)  'Sensor Source     
+                AddInternalSensor(rtoETSensor.SourceDC, rtoETSensor)  'Sensor Source     
             ElseIf rtoETSensor.SourceDC <> "" Then
                 If InStr(rtoETSensor.SourceDC, ":") > 0 Then
-                    If Not rtoBSCDeviceDictionary.ContainsKey(rtoETSensor.SourceDC) Then
-                        rtoBSCDeviceDictionary.Add(rtoETSensor.SourceDC, New Microsoft.VisualBasic.Collection)
-                    End If
-                    rtoBSCDeviceDictionary.Item(rtoETSensor.SourceDC).Add(rtoETSensor)
+                    AddHubSensor(rtoETSensor.SourceDC, rtoETSensor)
                 End If
             End If
             ' The current icon sensor has only the internal path; any other SourceDC leaves it
             ' unregistered. The forecast sensors below follow the same rule.
             If Len(rtoCurrentIconSensor.SourceDC) > 1 And Len(rtoCurrentIconSensor.SourceDC) < 4 And rtoCurrentIconSensor.Source = 4 Then
-                If Not InternalSensorCollection.ContainsKey(rtoCurrentIconSensor.SourceDC) Then InternalSensorCollection.Add(rtoCurrentIconSensor.SourceDC, rtoCurrentIconSensor)  'Sensor Source     
+                AddInternalSensor(rtoCurrentIconSensor.SourceDC, rtoCurrentIconSensor)  'Sensor Source     
             End If
             If Len(rtoUVSensor.SourceDC) > 1 And Len(rtoUVSensor.SourceDC) < 4 And rtoUVSensor.Source = 4 Then
-                If Not InternalSensorCollection.ContainsKey(rtoUVSensor.SourceDC) Then InternalSensorCollection.Add(rtoUVSensor.SourceDC, rtoUVSensor)  'Sensor Source     
+                AddInternalSensor(rtoUVSensor.SourceDC, rtoUVSensor)  'Sensor Source     
             ElseIf rtoUVSensor.SourceDC <> "" Then
                 If InStr(rtoUVSensor.SourceDC, ":") > 0 Then
-                    If Not rtoBSCDeviceDictionary.ContainsKey(rtoUVSensor.SourceDC) Then
-                        rtoBSCDeviceDictionary.Add(rtoUVSensor.SourceDC, New Microsoft.VisualBasic.Collection)
-                    End If
-                    rtoBSCDeviceDictionary.Item(rtoUVSensor.SourceDC).Add(rtoUVSensor)
+                    AddHubSensor(rtoUVSensor.SourceDC, rtoUVSensor)
                 End If
             End If
             If Len(rtoRadiationSensor.SourceDC) > 1 And Len(rtoRadiationSensor.SourceDC) < 4 And rtoRadiationSensor.Source = 4 Then
-                If Not InternalSensorCollection.ContainsKey(rtoRadiationSensor.SourceDC) Then InternalSensorCollection.Add(rtoRadiationSensor.SourceDC, rtoRadiationSensor)  'Sensor Source     
+                AddInternalSensor(rtoRadiationSensor.SourceDC, rtoRadiationSensor)  'Sensor Source     
             ElseIf rtoRadiationSensor.SourceDC <> "" Then
                 If InStr(rtoRadiationSensor.SourceDC, ":") > 0 Then
-                    If Not rtoBSCDeviceDictionary.ContainsKey(rtoRadiationSensor.SourceDC) Then
-                        rtoBSCDeviceDictionary.Add(rtoRadiationSensor.SourceDC, New Microsoft.VisualBasic.Collection)
-                    End If
-                    rtoBSCDeviceDictionary.Item(rtoRadiationSensor.SourceDC).Add(rtoRadiationSensor)
+                    AddHubSensor(rtoRadiationSensor.SourceDC, rtoRadiationSensor)
                 End If
             End If
             If Len(rtoForecastIconSensor.SourceDC) > 1 And Len(rtoForecastIconSensor.SourceDC) < 4 And rtoForecastIconSensor.Source = 4 Then
-                If Not InternalSensorCollection.ContainsKey(rtoForecastIconSensor.SourceDC) Then InternalSensorCollection.Add(rtoForecastIconSensor.SourceDC, rtoForecastIconSensor)  'Sensor Source     
+                AddInternalSensor(rtoForecastIconSensor.SourceDC, rtoForecastIconSensor)  'Sensor Source     
             End If
             If Len(rtoForecastMaxSensor.SourceDC) > 1 And Len(rtoForecastMaxSensor.SourceDC) < 4 And rtoForecastMaxSensor.Source = 4 Then
-                If Not InternalSensorCollection.ContainsKey(rtoForecastMaxSensor.SourceDC) Then InternalSensorCollection.Add(rtoForecastMaxSensor.SourceDC, rtoForecastMaxSensor)  'Sensor Source     
+                AddInternalSensor(rtoForecastMaxSensor.SourceDC, rtoForecastMaxSensor)  'Sensor Source     
             End If
             If Len(rtoForecastMinSensor.SourceDC) > 1 And Len(rtoForecastMinSensor.SourceDC) < 4 And rtoForecastMinSensor.Source = 4 Then
-                If Not InternalSensorCollection.ContainsKey(rtoForecastMinSensor.SourceDC) Then InternalSensorCollection.Add(rtoForecastMinSensor.SourceDC, rtoForecastMinSensor)  'Sensor Source     
+                AddInternalSensor(rtoForecastMinSensor.SourceDC, rtoForecastMinSensor)  'Sensor Source     
             End If
             If Len(rtoForecastRainSensor.SourceDC) > 1 And Len(rtoForecastRainSensor.SourceDC) < 4 And rtoForecastRainSensor.Source = 4 Then
-                If Not InternalSensorCollection.ContainsKey(rtoForecastRainSensor.SourceDC) Then InternalSensorCollection.Add(rtoForecastRainSensor.SourceDC, rtoForecastRainSensor)  'Sensor Source     
+                AddInternalSensor(rtoForecastRainSensor.SourceDC, rtoForecastRainSensor)  'Sensor Source     
             End If
 
         Catch ex As Exception
@@ -264,6 +225,23 @@ Partial Module ASPInit
             ' before the failure, so a partial set of sensors can be live.
             hsWritelogEx("dalraTo", "InitSensors", ex.Message)
         End Try
+    End Sub
+
+    ''' <summary>
+    ''' A second sensor with the same SourceDC, compared without case, is not added; the first one
+    ''' keeps the entry and the remaining sensors are still processed.
+    ''' </summary>
+    Private Sub AddInternalSensor(ByVal sSourceDC As String, ByVal oSensor As Sensor)
+        If Not InternalSensorCollection.ContainsKey(sSourceDC) Then InternalSensorCollection.Add(sSourceDC, oSensor)
+    End Sub
+
+    ''' <summary>
+    ''' rtoBSCDeviceDictionary is not recreated by InitSensors, so it may already hold the hub key.
+    ''' Sensors sharing a hub key end up in one Collection.
+    ''' </summary>
+    Private Sub AddHubSensor(ByVal sHubKey As String, ByVal oSensor As Sensor)
+        If Not rtoBSCDeviceDictionary.ContainsKey(sHubKey) Then rtoBSCDeviceDictionary.Add(sHubKey, New Microsoft.VisualBasic.Collection)
+        rtoBSCDeviceDictionary.Item(sHubKey).Add(oSensor)
     End Sub
 
 End Module
