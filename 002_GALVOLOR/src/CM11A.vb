@@ -1682,20 +1682,13 @@ Class CM11A
                                         iStep = 160
                                     End If
 
-                                    oX10cloned = New X10Queue
+                                    oX10cloned = CopyX10Queue(oX10)
                                     With oX10cloned
-
-
                                         .Command_Renamed = oX10.RetryCommand
-                                        .DC = oX10.DC
-                                        .Header = oX10.Header
-                                        .Retry = oX10.Retry
-                                        .RetryCommand = oX10.RetryCommand
                                         .State = X10_TRANSMIT_STATE_IDLE
                                         ' The copy has Status False, so sending it never adds a
                                         ' new entry to CM11AStatusResponseCollection.
                                         .Status = False
-                                        .StatusRetry = oX10.StatusRetry
                                         .Tag = oX10.Tag & " Retry " & oX10.RetryCommand
                                     End With
 
