@@ -263,10 +263,10 @@ Partial Module Calendar_ASP
 									For iIndex = 0 To iWeeksPerYear - 1
 										'Caluclate the difference
 										iWeeklyWorking(iIndex) = iWeeklyWorking(iIndex + 1) - iWeeklyWorking(iIndex)
-										iWeekly(iIndex) = iWeekly(iIndex) + Math.Max(iWeeklyWorking(iIndex), 0)
 										If iWeeklyWorking(iIndex) < 0 Then
 											iWeeklyWorking(iIndex) = 0
 										End If
+										iWeekly(iIndex) = iWeekly(iIndex) + iWeeklyWorking(iIndex)
 										If iWeekly(iIndex) < 0 Then
 											iWeekly(iIndex) = 0
 										End If
@@ -367,10 +367,10 @@ Partial Module Calendar_ASP
 										For iIndex = 0 To iWeeksPerYear - 1
 											'Caluclate the difference
 											iWeeklyWorking(iIndex) = iWeeklyWorking(iIndex + 1) - iWeeklyWorking(iIndex)
-											iWeekly(iIndex) = iWeekly(iIndex) + Math.Max(iWeeklyWorking(iIndex), 0)
 											If iWeeklyWorking(iIndex) < 0 Then
 												iWeeklyWorking(iIndex) = 0
 											End If
+											iWeekly(iIndex) = iWeekly(iIndex) + iWeeklyWorking(iIndex)
 											If iWeekly(iIndex) < 0 Then
 												iWeekly(iIndex) = 0
 											End If
@@ -462,10 +462,10 @@ Partial Module Calendar_ASP
 										For iIndex = 0 To iWeeksPerYear - 1
 											'Caluclate the difference
 											iWeeklyWorking(iIndex) = iWeeklyWorking(iIndex + 1) - iWeeklyWorking(iIndex)
-											iWeekly(iIndex) = iWeekly(iIndex) + Math.Max(iWeeklyWorking(iIndex), 0)
 											If iWeeklyWorking(iIndex) < 0 Then
 												iWeeklyWorking(iIndex) = 0
 											End If
+											iWeekly(iIndex) = iWeekly(iIndex) + iWeeklyWorking(iIndex)
 											If iWeekly(iIndex) < 0 Then
 												iWeekly(iIndex) = 0
 											End If
@@ -557,10 +557,10 @@ Partial Module Calendar_ASP
 										For iIndex = 0 To iWeeksPerYear - 1
 											'Caluclate the difference
 											iWeeklyWorking(iIndex) = iWeeklyWorking(iIndex + 1) - iWeeklyWorking(iIndex)
-											iWeekly(iIndex) = iWeekly(iIndex) + Math.Max(iWeeklyWorking(iIndex), 0)
 											If iWeeklyWorking(iIndex) < 0 Then
 												iWeeklyWorking(iIndex) = 0
 											End If
+											iWeekly(iIndex) = iWeekly(iIndex) + iWeeklyWorking(iIndex)
 											If iWeekly(iIndex) < 0 Then
 												iWeekly(iIndex) = 0
 											End If
