@@ -1,7 +1,7 @@
 '*****************************************************************************************************
 ' WebServices
 '
-' Stand-in for the outside web servers the controller calls (ENGINE.md section 4, rows 12-26):
+' Stand-in for the outside web servers the controller calls:
 ' WeatherBug AWS station feed and zip RSS feed, Weather Underground station XML and forecast JSON,
 ' the NWS NDFD forecast, AccuWeather forecastfox, the EPA hourly UV index, the zip setup service,
 ' the station finder, the update check, the registration server (which always refuses) and a

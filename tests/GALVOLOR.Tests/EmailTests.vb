@@ -3,7 +3,7 @@ Imports System.Net
 Imports System.Net.Sockets
 
 ''' <summary>
-''' Issue 11: the Other page's e-mails go out through the SMTP server named in dalraTo.ini. Each
+''' The Other page's e-mails go out through the SMTP server named in dalraTo.ini. Each
 ''' test starts Debian's msmtpd (package msmtp-mta, installed by .ci/run) on a free loopback port;
 ''' msmtpd pipes every message it accepts into a file of its own in a temp folder, read here.
 ''' The settings are saved the way the Other page saves them (hs.SaveIniSetting, the password

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Issue 12: the controller hosted. The program's state is global and the shared fixture already
+''' The controller hosted. The program's state is global and the shared fixture already
 ''' runs a standalone HSPI in this process, so a hosted HSPI can't run here: these tests run the
 ''' example host (stubs/HostExample: the real HSPI in the hands of the stand-in host) once, as a
 ''' separate process in a copy of its folder, and read what it printed: each host call with its

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Issue 5: each setup page saves what is posted (clientinput + complete), and after its ini
+''' Each setup page saves what is posted (clientinput + complete), and after its ini
 ''' write and ASPIniSync the running program holds the new values. Every test puts the ini files
 ''' back as it found them.
 ''' </summary>

@@ -1,7 +1,7 @@
 Imports Mono.Data.Sqlite
 
 ''' <summary>
-''' Issue 4: the pages that show and operate the sprinklers. Each test runs on the shipped sample
+''' The pages that show and operate the sprinklers. Each test runs on the shipped sample
 ''' Scenario 1 (zones R1 and R2 in areas Front and Back), loaded through the host call
 ''' LoadSettings as the program loads any alternate configuration, kept on this run's database and
 ''' port, set to the Professional version the trial allows (the Hide/Touch columns and the
@@ -13,7 +13,7 @@ Imports Mono.Data.Sqlite
 ''' </summary>
 <Collection("Program")>
 Public Class SprinklerPagesTests
-    Private Const CONFIG As String = "Issue4Pages"
+    Private Const CONFIG As String = "SprinklerPages"
     Private ReadOnly oProgram As ProgramFixture
     ' The sample's Rain8Net module, answering on this machine (its unit 1 holds R1 and R2).
     Private Shared oRain8 As Global.Rain8Net.Rain8NetModule
@@ -199,20 +199,20 @@ Public Class SprinklerPagesTests
         ' A clear left pending (a weather "updates have resumed" notice asks for one) is taken by a
         ' poll first, as the tray's own 30 s poll would.
         oProgram.GetPage("/tray?Acknowledge=False")
-        GALVOLOR.Common.TraceMessage("Issue4 notice", True, False)
-        GALVOLOR.Common.TraceMessage("Issue4 plain trace")
-        Assert.Contains("Message=Issue4 notice", oProgram.GetPage("/tray?Acknowledge=False"))
+        GALVOLOR.Common.TraceMessage("Test notice", True, False)
+        GALVOLOR.Common.TraceMessage("Test plain trace")
+        Assert.Contains("Message=Test notice", oProgram.GetPage("/tray?Acknowledge=False"))
         Dim sPage As String = oProgram.GetPage("/messages")
-        Assert.Contains("Issue4 notice", sPage)
-        Assert.DoesNotContain("Issue4 plain trace", sPage)
+        Assert.Contains("Test notice", sPage)
+        Assert.DoesNotContain("Test plain trace", sPage)
         Assert.EndsWith("Message=", oProgram.GetPage("/tray?Acknowledge=False"))
     End Sub
 
     <Fact>
     Public Sub IOWindowShowsTheIOLogAndClearLogEmptiesIt()
-        GALVOLOR.Common.EchoText("Issue4 echo")
-        Assert.Contains("Issue4 echo", oProgram.GetPage("/iowindow"))
-        Assert.DoesNotContain("Issue4 echo", Send("/iowindow", "ClearLog", "Clear Log"))
+        GALVOLOR.Common.EchoText("Test echo")
+        Assert.Contains("Test echo", oProgram.GetPage("/iowindow"))
+        Assert.DoesNotContain("Test echo", Send("/iowindow", "ClearLog", "Clear Log"))
     End Sub
 
     <Fact>

@@ -2,7 +2,7 @@ Imports System.Threading
 Imports Mono.Data.Sqlite
 
 ''' <summary>
-''' Issue 7: the watering engine runs valves on the Rain8Net, EtherRain and UPB modules. Each test
+''' The watering engine runs valves on the Rain8Net, EtherRain and UPB modules. Each test
 ''' starts the module stand-ins it needs, loads a configuration the way the program switches
 ''' settings (HSPI.LoadSettings: Config/Alternate/&lt;name&gt;.ini, Professional version) and
 ''' drives the engine's own entry points; afterwards the fixture's settings are loaded back.
@@ -289,7 +289,7 @@ Public Class WateringEngineTests
     ''' HSPI.LoadSettings; a new day is forced so that the start time is due. The fixture's start
     ''' settings, not the current ones: no other class's weather set-up can hold the schedule back.</summary>
     Private Sub LoadConfiguration(ParamArray aGroups As List(Of String())())
-        Dim oIni As GALVOLOR.IniTool = WriteAlternate("issue7", "2", oProgram.StartIni)
+        Dim oIni As GALVOLOR.IniTool = WriteAlternate("EngineSettings", "2", oProgram.StartIni)
         ' A finished set-up: no "Setup Incomplete" inhibit, and the drivers need no interview.
         oIni.WriteKey("Homeseer Devices", "ExpertMode", "1")
         For Each oGroup As List(Of String()) In aGroups
@@ -303,7 +303,7 @@ Public Class WateringEngineTests
         ' fixed update address (EvaluateNewDay, AvailableVersion), which no test may call.
         GALVOLOR.GlobalData.hs.SaveIniSetting("Sprinklers", "PriorDay", Chr(34) & Now.Day & Chr(34), "dalraTo_State.ini")
         GALVOLOR.GlobalData.hs.FlushIniCache()
-        Assert.True(oProgram.Plugin.LoadSettings("issue7"))
+        Assert.True(oProgram.Plugin.LoadSettings("EngineSettings"))
         Assert.Equal(2S, GALVOLOR.RTData.rtiVersion)
         oProgram.Plugin.ForceNewDay()
         iLogStart = CInt(Query("SELECT IFNULL(MAX(ID), 0) FROM Log"))
@@ -358,10 +358,10 @@ Public Class WateringEngineTests
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Try
-            Dim oIni As GALVOLOR.IniTool = WriteAlternate("issue7_restore", CStr(iOriginalVersion), sOriginal)
+            Dim oIni As GALVOLOR.IniTool = WriteAlternate("EngineRestore", CStr(iOriginalVersion), sOriginal)
             oIni.Save()
             oIni.Close()
-            oProgram.Plugin.LoadSettings("issue7_restore")
+            oProgram.Plugin.LoadSettings("EngineRestore")
         Finally
             For Each oStandIn As IDisposable In oStandIns
                 oStandIn.Dispose()

@@ -38,7 +38,7 @@ Public Class X10DeviceStandIns
 End Class
 
 ''' <summary>
-''' Issue 8: X10, RF and remote-control devices. Each test points the program at the stand-ins
+''' X10, RF and remote-control devices. Each test points the program at the stand-ins
 ''' through its own pages (Rain8 setup, Remote setup): house A units 1-8 are X10 (CM11A), zone 0 is
 ''' A1, house B units 9-16 are RF (CM17A on COM7), W800 code B5 is the alias of zone A1, P2 of
 ''' Inhibit Tomorrow, P3 of Inhibit Today.

@@ -3,7 +3,7 @@ Imports System.Net.Sockets
 Imports System.Text
 
 ''' <summary>
-''' Issue 9: the xAP network (through the xapmcsHub stand-in on 127.0.0.1:3639) and the CommandFusion
+''' The xAP network (through the xapmcsHub stand-in on 127.0.0.1:3639) and the CommandFusion
 ''' panel. Each test is an xAP application of its own on the hub; the program's xAP side is brought
 ''' up as its start does (StartupLaunch, InitXap, GetIP, xAPStartup) with BroadcastAddress=127.0.0.1.
 ''' </summary>

@@ -2,7 +2,7 @@
 ''' The site's sunrise and sunset, which the engine's sunrise/sunset start times rest on.
 ''' </summary>
 <Collection("Program")>
-Public Class GapsTests
+Public Class SunriseSunsetTests
     Private ReadOnly oProgram As ProgramFixture
 
     Public Sub New(ByVal fixture As ProgramFixture)
