@@ -11,8 +11,8 @@ Partial Module AreaASP
         Dim sStartHrs As String
         Dim sEndHrs As String
         Dim sAlwaysEnforce As String
-        Dim sFWSAZ As String
-        Dim sCZIFA As String
+        Dim sFinishAllZones As String
+        Dim sFinishStartedZone As String
         Dim sReg As String
         Dim sAdjAllDay As String
         Dim sAdjAbsTime As String
@@ -57,16 +57,16 @@ Partial Module AreaASP
 
             If sStartedAreaAction = 1 Then
                 sAlwaysEnforce = ""
-                sCZIFA = " checked"
-                sFWSAZ = ""
+                sFinishStartedZone = " checked"
+                sFinishAllZones = ""
             ElseIf sStartedAreaAction = 2 Then
                 sAlwaysEnforce = ""
-                sFWSAZ = " checked"
-                sCZIFA = ""
+                sFinishAllZones = " checked"
+                sFinishStartedZone = ""
             Else
-                sCZIFA = ""
+                sFinishStartedZone = ""
                 sAlwaysEnforce = " checked"
-                sFWSAZ = ""
+                sFinishAllZones = ""
             End If
 
 
@@ -75,9 +75,9 @@ Partial Module AreaASP
             ' ContinueStartedArea above.
             fs.Add(HTMLIncludes.FormatCell("<input type='radio' value='" & 0 & "' name='" & sUIAreaString & "'" & sAlwaysEnforce & ">&nbsp;" & _
                 "Always enforce inhibit&nbsp;&nbsp;&nbsp;" & _
-                "<input type='radio' value='" & 1 & "' name='" & sUIAreaString & "'" & sCZIFA & ">&nbsp;" & _
+                "<input type='radio' value='" & 1 & "' name='" & sUIAreaString & "'" & sFinishStartedZone & ">&nbsp;" & _
                 "Finish started zone&nbsp;&nbsp;&nbsp;" & _
-                "<input type='radio' value='" & 2 & "' name='" & sUIAreaString & "'" & sFWSAZ & ">&nbsp;" & _
+                "<input type='radio' value='" & 2 & "' name='" & sUIAreaString & "'" & sFinishAllZones & ">&nbsp;" & _
                 "Finish all zones in started area", TABLEROWODD, "1", "Center"))
 
 

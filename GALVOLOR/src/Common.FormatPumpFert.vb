@@ -657,7 +657,7 @@ Partial Module Common
                 sChangedStatus = "FAIL"
             End If
             x = 130
-            Dim sSauce As String
+            Dim sStatusHtml As String
             Dim sPumpFailValue As String
 
             Using sSB As New FastString
@@ -749,14 +749,14 @@ Partial Module Common
                     x = 500
                     bChanged = False
                     ' Taken before Dispose. The Using block disposes it again.
-                    sSauce = .Value
+                    sStatusHtml = .Value
                     .Dispose()
                     x = 510
-                    If sCurrentAliasString <> sSauce Then
+                    If sCurrentAliasString <> sStatusHtml Then
                         x = 520
                         bChanged = True
                         x = 530
-                        hs.SetDeviceString(sDeviceCode, sSauce)
+                        hs.SetDeviceString(sDeviceCode, sStatusHtml)
 
                         x = 540
                     End If

@@ -296,7 +296,7 @@ Partial Module Common
     ''' StartCode to MaxCode. For example, "r" with 5 to 8 and R5 taken gives "R6". Returns "" when
     ''' the house code is empty, no code is free, StartCode exceeds MaxCode, or an error occurs.
     ''' </summary>
-    Public Function UseNextVirtualDevice(ByVal thirtsHouseCode As String, ByVal Location As String, ByVal DeviceName As String, ByVal StartCode As Short, ByVal MaxCode As Short, ByVal sIOMisc As String) As String
+    Public Function UseNextVirtualDevice(ByVal sHouseCode As String, ByVal Location As String, ByVal DeviceName As String, ByVal StartCode As Short, ByVal MaxCode As Short, ByVal sIOMisc As String) As String
         Dim DevCode As String
         Dim e As Object
         Dim bCreate As Boolean
@@ -305,13 +305,13 @@ Partial Module Common
             bCreate = False
 30:
             DevCode = ""
-            If thirtsHouseCode = "" Then
+            If sHouseCode = "" Then
                 Return ""
             End If
 40:
             For DevCodeNumber As Short = StartCode To MaxCode
 50:
-                DevCode = thirtsHouseCode.ToUpper & DevCodeNumber
+                DevCode = sHouseCode.ToUpper & DevCodeNumber
 60:
                 If hs.DeviceExists(DevCode) < 0 Then
 70:

@@ -7,7 +7,7 @@ Partial Module Common
         Dim bOnStart As Boolean
         Dim bEnumEmpty As Boolean
         Dim sHouseCode As String
-        Dim iHde_Count As Integer
+        Dim iDevice As Integer
         Dim sMisc As String
 
         sHouseCode = ""
@@ -87,9 +87,9 @@ Partial Module Common
                 oEnum = Nothing
 
             Else
-                For iHde_Count = 1 To hs.DeviceCount
+                For iDevice = 1 To hs.DeviceCount
 
-                    oNextDevice = hs.GetDevice(iHde_Count)
+                    oNextDevice = hs.GetDevice(iDevice)
 
                     If oNextDevice.interface <> "" AndAlso oNextDevice.hc <> "" Then
 

@@ -19,7 +19,7 @@ Module Graphics
         Dim sFilename As String = ""
         Dim sFilenameOut As String
         Dim sNameout As String
-        Dim iPathwon As String
+        Dim sButtonsPath As String
         Dim iPath As String
         Dim NewGraphics As System.Drawing.Graphics = Nothing
         Dim NewPen As Pen
@@ -56,9 +56,9 @@ Module Graphics
                 End With
             End Using
 90:
-            iPathwon = GlobalData.gDataPath & GlobalData.Slash & "HTML" & GlobalData.Slash & "dalraTo" & GlobalData.Slash & "Buttons" & GlobalData.Slash
+            sButtonsPath = GlobalData.gDataPath & GlobalData.Slash & "HTML" & GlobalData.Slash & "dalraTo" & GlobalData.Slash & "Buttons" & GlobalData.Slash
 100:
-            iPath = iPathwon & sFilenameOut
+            iPath = sButtonsPath & sFilenameOut
 240:
             ' Existing output is deleted first. If that fails, the exception is logged and no
             ' image is written.
@@ -94,7 +94,7 @@ Module Graphics
                 .Alignment = StringAlignment.Center
                 .FormatFlags = StringFormatFlags.NoWrap
             End With
-            NewFile = New FileStream(iPathwon & "Button.jpg", FileMode.Open, FileAccess.Read)
+            NewFile = New FileStream(sButtonsPath & "Button.jpg", FileMode.Open, FileAccess.Read)
             Using NewFile
                 ' Button.jpg in the same folder is the background, scaled to 108 by 46.
                 NewImage = System.Drawing.Image.FromStream(NewFile)
@@ -251,13 +251,13 @@ Module Graphics
         Dim sFileOutA As String
         Dim sFileOutB As String
         Dim sFileout As String
-        Dim sPathwon As String = GlobalData.gDataPath & GlobalData.Slash & "HTML" & GlobalData.Slash & "dalraTo" & GlobalData.Slash & "Buttons" & GlobalData.Slash
+        Dim sButtonsPath As String = GlobalData.gDataPath & GlobalData.Slash & "HTML" & GlobalData.Slash & "dalraTo" & GlobalData.Slash & "Buttons" & GlobalData.Slash
 30:
-        sFilenameIn = sPathwon & "Blue_Blank.jpg"
+        sFilenameIn = sButtonsPath & "Blue_Blank.jpg"
 40:
         ' The name uses the counter before it is advanced. Calls write runlist0.jpg through
         ' runlist4.jpg in turn, then wrap back to runlist0.jpg.
-        sFileOutA = sPathwon & "runlist" & CStr(CInt(iRunList)) & ".jpg"
+        sFileOutA = sButtonsPath & "runlist" & CStr(CInt(iRunList)) & ".jpg"
 280:
         ' Turns the disk path into a web path by dropping the data path and HTML folder and using
         ' forward slashes. With Slash as "\", gDataPath &
@@ -355,13 +355,13 @@ Module Graphics
         Dim sLine As String = ""
         Dim dFiledatetime0 As DateTime
         Dim dFiledatetime1 As DateTime
-        Dim sPathwon As String = GlobalData.gDataPath & GlobalData.Slash & "HTML" & GlobalData.Slash & "dalraTo" & GlobalData.Slash & "Buttons" & GlobalData.Slash
+        Dim sButtonsPath As String = GlobalData.gDataPath & GlobalData.Slash & "HTML" & GlobalData.Slash & "dalraTo" & GlobalData.Slash & "Buttons" & GlobalData.Slash
 30:
-        sFilenameIn = sPathwon & "Blue_Blank.jpg"
+        sFilenameIn = sButtonsPath & "Blue_Blank.jpg"
 40:
-        sFileOutA = sPathwon & "inhibitlist0.jpg"
+        sFileOutA = sButtonsPath & "inhibitlist0.jpg"
 50:
-        sFileOutB = sPathwon & "inhibitlist1.jpg"
+        sFileOutB = sButtonsPath & "inhibitlist1.jpg"
         Try
 60:
             If File.Exists(sFileOutA) Then

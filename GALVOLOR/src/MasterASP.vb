@@ -1058,7 +1058,7 @@ Module MasterASP
 
         Try
             Dim i As Short
-            Dim sXnc As String
+            Dim sForecastInches As String
 
 
             For i = 0 To 6
@@ -1073,19 +1073,19 @@ Module MasterASP
             For i = 0 To 2
                 ' Row 2 ("On Today") has no days field, so only rows 0 and 1 save a day count.
                 If i <> 2 Then hs.SaveIniSetting("DONTS", "ForecastWithinDays" & i, hsForm(oRequest, "ForecastWithinDays_" & i), "dalraTo.ini")
-                sXnc = hsForm(oRequest, "ForecastForInches_" & i)
+                sForecastInches = hsForm(oRequest, "ForecastForInches_" & i)
                 If RTData.rtsWeatherSource = "2" And _
                    RTData.rtoForecastRainSensor.Source = 1 And _
-                   sXnc <> "" And _
+                   sForecastInches <> "" And _
                    i = 0 Then
                     ' For row 0 only, and only when the weather source is "2" with forecast sensor
                     ' Source 1, the amount is stored times 100 as a whole number to match the
                     ' divide on display. For example, 0.257 is saved as "26" and shows again as
                     ' 0.26; Math.Round rounds halves to even, so 0.125 becomes "12". In every
                     ' other case the value is saved as typed.
-                    sXnc = CStr(Math.Round(Val(sXnc) * 100))
+                    sForecastInches = CStr(Math.Round(Val(sForecastInches) * 100))
                 End If
-                hs.SaveIniSetting("DONTS", "ForecastForInches" & i, sXnc, "dalraTo.ini")
+                hs.SaveIniSetting("DONTS", "ForecastForInches" & i, sForecastInches, "dalraTo.ini")
                 hs.SaveIniSetting("DONTS", "ForecastWithin" & i, hsForm(oRequest, "ForecastWithin_" & i), "dalraTo.ini")
             Next
 

@@ -738,7 +738,7 @@ Module Sprinklers
     ''' starts it if it is not already running.
     ''' </summary>
     Public Sub SetupXAP()
-        Dim xAter As Int16
+        Dim iMaster As Int16
         Dim sMsg As String
         Dim iSetupXAPFieldsUsed As Integer
 
@@ -783,16 +783,16 @@ Module Sprinklers
             iSetupXAPFieldsUsed = 180
             gXapMode = False
             iSetupXAPFieldsUsed = 190
-            For xAter = 0 To rtiRain8NetMasterUbound
+            For iMaster = 0 To rtiRain8NetMasterUbound
                 iSetupXAPFieldsUsed = 200
-                gRain8Driver(xAter) = Val(hs.GetIniSetting("RAIN8SETUP", Rain8Key("Rain8Driver", xAter), "0", "dalraTo.ini"))
+                gRain8Driver(iMaster) = Val(hs.GetIniSetting("RAIN8SETUP", Rain8Key("Rain8Driver", iMaster), "0", "dalraTo.ini"))
                 iSetupXAPFieldsUsed = 210
                 ' Any Rain8 driver set to 1 or 2 is enough to need messaging.
-                If gRain8Driver(xAter) = 1 Or gRain8Driver(xAter) = 2 Then
+                If gRain8Driver(iMaster) = 1 Or gRain8Driver(iMaster) = 2 Then
                     iSetupXAPFieldsUsed = 220
                     gXapMode = True
                     ' As in InitXap, driver 1 (xAP BSC) needs BSC on for the module's replies.
-                    If gRain8Driver(xAter) = 1 Then rtbXapBSC = True
+                    If gRain8Driver(iMaster) = 1 Then rtbXapBSC = True
                     iSetupXAPFieldsUsed = 230
                 End If
                 iSetupXAPFieldsUsed = 240
