@@ -245,7 +245,7 @@ Partial Module ASPInit
                                     ' status 3 and queued. The queued devices are saved only after
                                     ' the zone loop, when no reader is open.
                                     If Not rtbZoneWateredToday(iZone) Then
-                                        If hs.DeviceStatus(DeviceCode) = 17 Then
+                                        If hs.DeviceStatus(DeviceCode) = DeviceStatus.DISABLED Then
                                             hs.SetDeviceStatus(DeviceCode, 3)
                                             vSyringDone.Add(DeviceCode)
                                         End If
@@ -354,7 +354,7 @@ Partial Module ASPInit
                                 If SqlDataReader.Read Then
                                     rtbZoneWateredToday(iZone) = CBool(SqlDataReader("WateredToday").ToString)
                                     If Not rtbZoneWateredToday(iZone) Then
-                                        If hs.DeviceStatus(DeviceCode) = 17 Then
+                                        If hs.DeviceStatus(DeviceCode) = DeviceStatus.DISABLED Then
                                             hs.SetDeviceStatus(DeviceCode, 3)
                                             vSyringDone.Add(DeviceCode)
                                         End If
@@ -440,7 +440,7 @@ Partial Module ASPInit
                                 If MySqlDataReader.Read Then
                                     rtbZoneWateredToday(iZone) = CBool(MySqlDataReader("WateredToday").ToString)
                                     If Not rtbZoneWateredToday(iZone) Then
-                                        If hs.DeviceStatus(DeviceCode) = 17 Then
+                                        If hs.DeviceStatus(DeviceCode) = DeviceStatus.DISABLED Then
                                             hs.SetDeviceStatus(DeviceCode, 3)
                                             vSyringDone.Add(DeviceCode)
                                         End If
@@ -530,7 +530,7 @@ Partial Module ASPInit
                                     rtbZoneWateredToday(iZone) = CBool(OleDbDataReader("WateredToday").ToString)
 170:
                                     If Not rtbZoneWateredToday(iZone) Then
-                                        If hs.DeviceStatus(DeviceCode) = 17 Then
+                                        If hs.DeviceStatus(DeviceCode) = DeviceStatus.DISABLED Then
                                             hs.SetDeviceStatus(DeviceCode, 3)
                                             vSyringDone.Add(DeviceCode)
                                         End If

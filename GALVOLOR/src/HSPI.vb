@@ -2208,7 +2208,7 @@ Imports System.IO
             RTData.rtbZoneWateredToday(iZone) = False
             RTData.rtbZoneAutoWateredToday(iZone) = False
             sDC = RTData.rtsZoneDeviceCode(iZone)
-            If GlobalData.hs.DeviceStatus(sDC) = 17 Then
+            If GlobalData.hs.DeviceStatus(sDC) = DeviceStatus.DISABLED Then
                 GlobalData.hs.SetDeviceStatus(sDC, 3)
                 Database.SaveDeviceToDB(sDC)
             End If
@@ -2309,7 +2309,7 @@ Imports System.IO
                     RTData.rtnZoneAutoRunTime(iZone) = RTData.rtnZoneRunTime(iZone)
                 End If
                 RTData.rtbZoneWateredToday(iZone) = False
-                If GlobalData.hs.DeviceStatus(sDevice) = 17 Then
+                If GlobalData.hs.DeviceStatus(sDevice) = DeviceStatus.DISABLED Then
                     ' Bug? need to change status so device on since if we don't the ontime will
                     ' always be the old time.
                     GlobalData.hs.SetDeviceStatus(sDevice, 3)

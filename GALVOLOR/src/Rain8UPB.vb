@@ -830,7 +830,7 @@ Friend Class Rain8UPB
 
             End Select
 
-            If hs.DeviceStatus(sHouseDevice) = 17 Then
+            If hs.DeviceStatus(sHouseDevice) = DeviceStatus.DISABLED Then
 
                 If RTData.rtoPumpDictionary.ContainsKey(sHouseDevice) Then
                     Common.FormatPump(sHouseDevice, "FAIL", False)

@@ -12,7 +12,7 @@ Partial Friend Class RealTime
                 RTData.rtbZoneWateredToday(i) = False
 
                 sDeviceCode = RTData.rtsZoneDeviceCode(i)
-                If GlobalData.hs.DeviceStatus(sDeviceCode) = 17 Then
+                If GlobalData.hs.DeviceStatus(sDeviceCode) = DeviceStatus.DISABLED Then
                     ' *** Changed 2.11.8
                     GlobalData.hs.SetDeviceStatus(sDeviceCode, 3)
                     Database.SaveDeviceToDB(sDeviceCode)

@@ -102,7 +102,7 @@ Partial Friend Class RealTime
 					iTest = 290
 					sDevice = rtsZoneDeviceCode(Z)
 					iTest = 300
-					If hs.DeviceStatus(sDevice) = 17 Then
+					If hs.DeviceStatus(sDevice) = DeviceStatus.DISABLED Then
 						iTest = 310
 						hs.SetDeviceStatus(sDevice, 3)
 						iTest = 320
@@ -503,7 +503,7 @@ Partial Friend Class RealTime
 												iTest = 740
 												sZeroRequest = rtsZoneDeviceCode(iZone)
 												iTest = 750
-												If hs.DeviceStatus(sZeroRequest) = 17 Then
+												If hs.DeviceStatus(sZeroRequest) = DeviceStatus.DISABLED Then
 													iTest = 760
 													hs.SetDeviceStatus(sZeroRequest, 3)
 													iTest = 770

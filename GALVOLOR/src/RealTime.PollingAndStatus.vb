@@ -379,7 +379,7 @@ Partial Friend Class RealTime
 600:                                If rtiZoneRoundRobinCount(jZone) > 0 Then
 610:                                    rtbZoneWateredToday(jZone) = False
 620:                                    Dim sDevice As String = rtsZoneDeviceCode(jZone)
-630:                                    If GlobalData.hs.DeviceStatus(sDevice) = 17 Then
+630:                                    If GlobalData.hs.DeviceStatus(sDevice) = DeviceStatus.DISABLED Then
 640:                                        GlobalData.hs.SetDeviceStatus(sDevice, 3)  'only if required.  Other types were handled by the controler!!!
 650:                                        SaveDeviceToDB(sDevice)
 660:
@@ -398,7 +398,7 @@ Partial Friend Class RealTime
 740:
                                             End If
 750:                                        Dim sDevice As String = rtsZoneDeviceCode(jZone)
-760:                                        If GlobalData.hs.DeviceStatus(sDevice) = 17 Then
+760:                                        If GlobalData.hs.DeviceStatus(sDevice) = DeviceStatus.DISABLED Then
 770:                                            GlobalData.hs.SetDeviceStatus(sDevice, 3)  'only if required.  Other types were handled by the controler!!!
 780:                                            SaveDeviceToDB(sDevice)
 790:

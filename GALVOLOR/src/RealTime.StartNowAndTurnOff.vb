@@ -123,7 +123,7 @@ Partial Friend Class RealTime
             ElseIf rtoFertDictionary.ContainsKey(sDC) Then
                 Common.FormatFert(sDC, "FAIL")
             Else
-                If Not GlobalData.hs.DeviceStatus(sDC) = 17 Then
+                If Not GlobalData.hs.DeviceStatus(sDC) = DeviceStatus.DISABLED Then
                     Common.FormatSprinkler(sDC, "FAIL", False)
                     Common.hsWritelog("dalraTo", "Zone " & sDC & " has been declared failed after multiple attempts due to timeout in expected response")
                 End If

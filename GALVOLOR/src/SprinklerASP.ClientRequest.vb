@@ -267,7 +267,7 @@ Partial Module SprinklerASP
                         iError = 730
                         sDeviceCode = rtsZoneDeviceCode(lAreaNdx)
                         iError = 740
-                        If hs.DeviceStatus(sDeviceCode) = 17 Then
+                        If hs.DeviceStatus(sDeviceCode) = DeviceStatus.DISABLED Then
                             iError = 750
                             hs.SetDeviceStatus(sDeviceCode, 3)
                             iError = 760
@@ -339,7 +339,7 @@ Partial Module SprinklerASP
                                 iError = 960
                                 sDeviceCode = rtsZoneDeviceCode(lArea)
                                 iError = 970
-                                If hs.DeviceStatus(sDeviceCode) = 17 Then
+                                If hs.DeviceStatus(sDeviceCode) = DeviceStatus.DISABLED Then
                                     iError = 980
                                     hs.SetDeviceStatus(sDeviceCode, 3)
                                     iError = 990
@@ -426,7 +426,7 @@ Partial Module SprinklerASP
                         iError = 1340
                         sDeviceCode = rtsZoneDeviceCode(lAreaNdx)
                         iError = 1350
-                        If hs.DeviceStatus(sDeviceCode) = 17 Then
+                        If hs.DeviceStatus(sDeviceCode) = DeviceStatus.DISABLED Then
                             iError = 1360
                             hs.SetDeviceStatus(sDeviceCode, 3)
                             iError = 1370
@@ -474,7 +474,7 @@ Partial Module SprinklerASP
                                 iError = 1580
                                 sDeviceCode = rtsZoneDeviceCode(lArea)
                                 iError = 1590
-                                If hs.DeviceStatus(sDeviceCode) = 17 Then
+                                If hs.DeviceStatus(sDeviceCode) = DeviceStatus.DISABLED Then
                                     iError = 1600
                                     hs.SetDeviceStatus(sDeviceCode, 3)
                                     iError = 1610
@@ -595,7 +595,7 @@ Partial Module SprinklerASP
                         iError = 2130
                         sDeviceCode = rtsZoneDeviceCode(lAreaNdx)
                         iError = 2140
-                        If hs.DeviceStatus(sDeviceCode) = 17 Then
+                        If hs.DeviceStatus(sDeviceCode) = DeviceStatus.DISABLED Then
                             iError = 2150
                             hs.SetDeviceStatus(sDeviceCode, 3)
                             iError = 2160
@@ -633,7 +633,7 @@ Partial Module SprinklerASP
                                 iError = 2320
                                 sDeviceCode = rtsZoneDeviceCode(lArea)
                                 iError = 2330
-                                If hs.DeviceStatus(sDeviceCode) = 17 Then
+                                If hs.DeviceStatus(sDeviceCode) = DeviceStatus.DISABLED Then
                                     iError = 2340
                                     hs.SetDeviceStatus(sDeviceCode, 3)
                                     iError = 2350
@@ -672,7 +672,7 @@ Partial Module SprinklerASP
                     iError = 2580
                     sDeviceCode = rtsZoneDeviceCode(lArea)
                     iError = 2590
-                    If hs.DeviceStatus(sDeviceCode) = 17 Then
+                    If hs.DeviceStatus(sDeviceCode) = DeviceStatus.DISABLED Then
                         iError = 2600
                         hs.SetDeviceStatus(sDeviceCode, 3)
                         iError = 2610
@@ -759,7 +759,7 @@ Partial Module SprinklerASP
                         iError = 2890
                         sDeviceCode = rtsZoneDeviceCode(lArea)
                         iError = 2900
-                        If hs.DeviceStatus(sDeviceCode) = 17 Then
+                        If hs.DeviceStatus(sDeviceCode) = DeviceStatus.DISABLED Then
                             iError = 2910
                             hs.SetDeviceStatus(sDeviceCode, 3)
                             iError = 2920
@@ -838,7 +838,7 @@ Partial Module SprinklerASP
                         iError = 3250
                         sDeviceCode = rtsZoneDeviceCode(lArea)
                         iError = 3260
-                        If hs.DeviceStatus(sDeviceCode) = 17 Then
+                        If hs.DeviceStatus(sDeviceCode) = DeviceStatus.DISABLED Then
                             iError = 3270
                             hs.SetDeviceStatus(sDeviceCode, 3)
                             iError = 3280

@@ -61,7 +61,7 @@ Partial Module SprinklerASP
                 sDeviceCode = rtsZoneDeviceCode(i)
 
                 ' Return zones in status 17 to status 3
-                If GlobalData.hs.DeviceStatus(sDeviceCode) = 17 Then
+                If GlobalData.hs.DeviceStatus(sDeviceCode) = DeviceStatus.DISABLED Then
                     GlobalData.hs.SetDeviceStatus(sDeviceCode, 3)
 
                     ' Update the device value in the Database for the device

@@ -107,7 +107,7 @@ Module TCPServerModule
                 Else
 11:                 oFS.Add("Next=" & rtsZoneDeviceCode(rtiNextScheduledZone))
 12:                 oFS.Add(vbCr & vbLf)
-13:                 If hs.DeviceStatus(rtsHouseCode & 53) = 2 Then
+13:                 If hs.DeviceStatus(rtsHouseCode & 53) = DeviceStatus.ON_ Then
                         oFS.Add("Status=" & "on")
                     Else
                         oFS.Add("Status=" & "off")
