@@ -246,7 +246,7 @@ Partial Module ASPInit
                                     ' the zone loop, when no reader is open.
                                     If Not rtbZoneWateredToday(iZone) Then
                                         If hs.DeviceStatus(DeviceCode) = DeviceStatus.DISABLED Then
-                                            hs.SetDeviceStatus(DeviceCode, 3)
+                                            hs.SetDeviceStatus(DeviceCode, DeviceStatus.OFF_)
                                             vSyringDone.Add(DeviceCode)
                                         End If
                                     End If
@@ -355,7 +355,7 @@ Partial Module ASPInit
                                     rtbZoneWateredToday(iZone) = CBool(SqlDataReader("WateredToday").ToString)
                                     If Not rtbZoneWateredToday(iZone) Then
                                         If hs.DeviceStatus(DeviceCode) = DeviceStatus.DISABLED Then
-                                            hs.SetDeviceStatus(DeviceCode, 3)
+                                            hs.SetDeviceStatus(DeviceCode, DeviceStatus.OFF_)
                                             vSyringDone.Add(DeviceCode)
                                         End If
                                     End If
@@ -441,7 +441,7 @@ Partial Module ASPInit
                                     rtbZoneWateredToday(iZone) = CBool(MySqlDataReader("WateredToday").ToString)
                                     If Not rtbZoneWateredToday(iZone) Then
                                         If hs.DeviceStatus(DeviceCode) = DeviceStatus.DISABLED Then
-                                            hs.SetDeviceStatus(DeviceCode, 3)
+                                            hs.SetDeviceStatus(DeviceCode, DeviceStatus.OFF_)
                                             vSyringDone.Add(DeviceCode)
                                         End If
                                     End If
@@ -531,7 +531,7 @@ Partial Module ASPInit
 170:
                                     If Not rtbZoneWateredToday(iZone) Then
                                         If hs.DeviceStatus(DeviceCode) = DeviceStatus.DISABLED Then
-                                            hs.SetDeviceStatus(DeviceCode, 3)
+                                            hs.SetDeviceStatus(DeviceCode, DeviceStatus.OFF_)
                                             vSyringDone.Add(DeviceCode)
                                         End If
                                     End If

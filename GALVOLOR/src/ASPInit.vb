@@ -139,7 +139,7 @@ Partial Module ASPInit
             ' Areas 0 to 7 map to items 11 to 18. An unused area's device is also given status 3.
             For iTmp = 0 To 7
                 SetHideProperty(11 + iTmp, Not rtbAreaIsUsed(iTmp))
-                If Not rtbAreaIsUsed(iTmp) Then hs.SetDeviceStatus(rtsHouseCode & 11 + iTmp, 3)
+                If Not rtbAreaIsUsed(iTmp) Then hs.SetDeviceStatus(rtsHouseCode & 11 + iTmp, DeviceStatus.OFF_)
             Next
 
             'create a backup of the device information if this is HSPro

@@ -240,7 +240,7 @@ Class CM11A
                 If GlobalData.hs.isOff(sDC) = False And iCommand = 14 Then
                     ' SET DEVICE TO OFF
                     iStep = 50
-                    GlobalData.hs.SetDeviceStatus(sDC, 3)
+                    GlobalData.hs.SetDeviceStatus(sDC, DeviceStatus.OFF_)
 
                     iStep = 60
 
@@ -259,7 +259,7 @@ Class CM11A
                     If GlobalData.hs.isOn(sDC) = False And iCommand = 13 Then
                         ' SET DEVICE TO ON
                         iStep = 150
-                        GlobalData.hs.SetDeviceStatus(sDC, 2)
+                        GlobalData.hs.SetDeviceStatus(sDC, DeviceStatus.ON_)
 
                         iStep = 160
 
@@ -1558,7 +1558,7 @@ Class CM11A
                                 If GlobalData.hs.isOff(sMyAddress) = False And (iMyX10Command = 14 Or iMyX10Command = 3) Then
                                     ' SET DEVICE TO OFF
                                     iStep = 510
-                                    GlobalData.hs.SetDeviceStatus(sMyAddress, 3)
+                                    GlobalData.hs.SetDeviceStatus(sMyAddress, DeviceStatus.OFF_)
 
                                     iStep = 520
 
@@ -1576,7 +1576,7 @@ Class CM11A
                                     If GlobalData.hs.isOn(sMyAddress) = False And (iMyX10Command = 13 Or iMyX10Command = 2) Then
                                         ' SET DEVICE TO ON
                                         iStep = 610
-                                        GlobalData.hs.SetDeviceStatus(sMyAddress, 2)
+                                        GlobalData.hs.SetDeviceStatus(sMyAddress, DeviceStatus.ON_)
 
                                         iStep = 620
 

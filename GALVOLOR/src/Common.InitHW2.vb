@@ -208,7 +208,7 @@ Partial Module Common
 
         ' Device codes are the house code text followed by the number, for example "A" & 23 gives
         ' "A23".
-        GlobalData.hs.SetDeviceStatus(RTData.rtsHouseCode & 23, 3)
+        GlobalData.hs.SetDeviceStatus(RTData.rtsHouseCode & 23, DeviceStatus.OFF_)
 
         'Only way to save a key value into the .ini file is through the save command. 
         'This assembly version is not included in the HSPI version. It is also not included in the wizard version

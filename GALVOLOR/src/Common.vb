@@ -157,7 +157,7 @@ Partial Module Common
                     ' A new device starts with an empty string, status 3, value 0 and the current
                     ' time as its last change.
                     .SetDeviceString(DeviceCode, "")
-                    .SetDeviceStatus(DeviceCode, 3)
+                    .SetDeviceStatus(DeviceCode, DeviceStatus.OFF_)
                     .SetDeviceValue(DeviceCode, 0)
                     .SetDeviceLastChange(DeviceCode, Now)
                 End With

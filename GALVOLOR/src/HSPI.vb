@@ -2209,7 +2209,7 @@ Imports System.IO
             RTData.rtbZoneAutoWateredToday(iZone) = False
             sDC = RTData.rtsZoneDeviceCode(iZone)
             If GlobalData.hs.DeviceStatus(sDC) = DeviceStatus.DISABLED Then
-                GlobalData.hs.SetDeviceStatus(sDC, 3)
+                GlobalData.hs.SetDeviceStatus(sDC, DeviceStatus.OFF_)
                 Database.SaveDeviceToDB(sDC)
             End If
             RTData.rtbZoneCarryover(iZone) = False
@@ -2312,7 +2312,7 @@ Imports System.IO
                 If GlobalData.hs.DeviceStatus(sDevice) = DeviceStatus.DISABLED Then
                     ' Bug? need to change status so device on since if we don't the ontime will
                     ' always be the old time.
-                    GlobalData.hs.SetDeviceStatus(sDevice, 3)
+                    GlobalData.hs.SetDeviceStatus(sDevice, DeviceStatus.OFF_)
                     Database.SaveDeviceToDB(sDevice)
                 End If
                 ' A new manual request clears any earlier manual failure.

@@ -1268,7 +1268,7 @@ Class Rain8
                     x = 170
                     .SetDeviceString(DeviceCode, "")
                     x = 180
-                    .SetDeviceStatus(DeviceCode, 3)
+                    .SetDeviceStatus(DeviceCode, DeviceStatus.OFF_)
                     x = 190
                     .SetDeviceValue(DeviceCode, 0)
                     x = 200

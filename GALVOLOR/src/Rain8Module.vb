@@ -1343,7 +1343,7 @@ Module Rain8Module
                                 Common.FormatSprinkler(sDC, "ON", False)
                             End If
 
-                            GlobalData.hs.SetDeviceStatus(sDC, 2)
+                            GlobalData.hs.SetDeviceStatus(sDC, DeviceStatus.ON_)
 
                             ' The last-change time is skipped only when auto-only timing is set
                             ' and override is on.
@@ -1369,7 +1369,7 @@ Module Rain8Module
                                 Common.FormatSprinkler(sDC, "OFF", False)
                             End If
 
-                            GlobalData.hs.SetDeviceStatus(sDC, 3)
+                            GlobalData.hs.SetDeviceStatus(sDC, DeviceStatus.OFF_)
                             If Not RTData.rtbUpdateTimeInAutoOnly Or Not Override() Then
                                 GlobalData.hs.SetDeviceLastChange(sDC, Now)
                             End If

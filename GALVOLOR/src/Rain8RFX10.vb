@@ -374,7 +374,7 @@ Friend Class Rain8RFX10
             ' Level 14 sets status 3 unless the device is already off, and level 13 sets status 2
             ' unless it is already on. Other levels leave status unchanged.
             If Not hs.isOff(sDC) And iLevel = 14 Then
-                hs.SetDeviceStatus(sDC, 3)
+                hs.SetDeviceStatus(sDC, DeviceStatus.OFF_)
                 ' The last-change time is not updated when updates are limited to automatic mode
                 ' and an override is active.
                 If Not (rtbUpdateTimeInAutoOnly And Override()) Then
@@ -382,7 +382,7 @@ Friend Class Rain8RFX10
                 End If
                 SaveDeviceToDB(sDC)
             ElseIf Not hs.isOn(sDC) And iLevel = 13 Then
-                hs.SetDeviceStatus(sDC, 2)
+                hs.SetDeviceStatus(sDC, DeviceStatus.ON_)
                 If Not (rtbUpdateTimeInAutoOnly And Override()) Then
                     hs.SetDeviceLastChange(sDC, Now())
                 End If

@@ -14,7 +14,7 @@ Partial Friend Class RealTime
                 sDeviceCode = RTData.rtsZoneDeviceCode(i)
                 If GlobalData.hs.DeviceStatus(sDeviceCode) = DeviceStatus.DISABLED Then
                     ' *** Changed 2.11.8
-                    GlobalData.hs.SetDeviceStatus(sDeviceCode, 3)
+                    GlobalData.hs.SetDeviceStatus(sDeviceCode, DeviceStatus.OFF_)
                     Database.SaveDeviceToDB(sDeviceCode)
                 End If
 

@@ -3715,7 +3715,7 @@ Partial Class RealTime
 
                 Next
 
-                hs.SetDeviceStatus(rtsOverrideDeviceCode, 3)
+                hs.SetDeviceStatus(rtsOverrideDeviceCode, DeviceStatus.OFF_)
 
                 SaveDeviceToDB(rtsOverrideDeviceCode)
 

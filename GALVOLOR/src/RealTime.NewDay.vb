@@ -104,7 +104,7 @@ Partial Friend Class RealTime
 					iTest = 300
 					If hs.DeviceStatus(sDevice) = DeviceStatus.DISABLED Then
 						iTest = 310
-						hs.SetDeviceStatus(sDevice, 3)
+						hs.SetDeviceStatus(sDevice, DeviceStatus.OFF_)
 						iTest = 320
 						SaveDeviceToDB(sDevice)
 						iTest = 330
@@ -505,7 +505,7 @@ Partial Friend Class RealTime
 												iTest = 750
 												If hs.DeviceStatus(sZeroRequest) = DeviceStatus.DISABLED Then
 													iTest = 760
-													hs.SetDeviceStatus(sZeroRequest, 3)
+													hs.SetDeviceStatus(sZeroRequest, DeviceStatus.OFF_)
 													iTest = 770
 													SaveDeviceToDB(sZeroRequest)
 													iTest = 780

@@ -380,7 +380,7 @@ Partial Friend Class RealTime
 610:                                    rtbZoneWateredToday(jZone) = False
 620:                                    Dim sDevice As String = rtsZoneDeviceCode(jZone)
 630:                                    If GlobalData.hs.DeviceStatus(sDevice) = DeviceStatus.DISABLED Then
-640:                                        GlobalData.hs.SetDeviceStatus(sDevice, 3)  'only if required.  Other types were handled by the controler!!!
+640:                                        GlobalData.hs.SetDeviceStatus(sDevice, DeviceStatus.OFF_)  'only if required.  Other types were handled by the controler!!!
 650:                                        SaveDeviceToDB(sDevice)
 660:
                                         End If
@@ -399,7 +399,7 @@ Partial Friend Class RealTime
                                             End If
 750:                                        Dim sDevice As String = rtsZoneDeviceCode(jZone)
 760:                                        If GlobalData.hs.DeviceStatus(sDevice) = DeviceStatus.DISABLED Then
-770:                                            GlobalData.hs.SetDeviceStatus(sDevice, 3)  'only if required.  Other types were handled by the controler!!!
+770:                                            GlobalData.hs.SetDeviceStatus(sDevice, DeviceStatus.OFF_)  'only if required.  Other types were handled by the controler!!!
 780:                                            SaveDeviceToDB(sDevice)
 790:
                                             End If

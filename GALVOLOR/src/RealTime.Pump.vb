@@ -319,13 +319,13 @@ Partial Friend Class RealTime
             If RTData.rtbAreaSlaveValve(iArea) Then
                 'This is really a slave valve of the pump and is activated at the same time
                 If Not (hs.isOn(sDevice)) And sMessage = "ON" Then
-                    hs.SetDeviceStatus(sDevice, 2)
+                    hs.SetDeviceStatus(sDevice, DeviceStatus.ON_)
                     ' Stamping the change time makes ManagePumpOff wait its 30 seconds before
                     ' switching this device off.
                     hs.SetDeviceLastChange(sDevice, Now)
                     FormatPump(sDevice, sOffOn, RTData.rtbAreaPumpNormalLogic(iArea))
                 ElseIf Not (hs.isOff(sDevice)) And sMessage = "OFF" Then
-                    hs.SetDeviceStatus(sDevice, 3)
+                    hs.SetDeviceStatus(sDevice, DeviceStatus.OFF_)
                     hs.SetDeviceLastChange(sDevice, Now)
                     FormatPump(sDevice, sOffOn, RTData.rtbAreaPumpNormalLogic(iArea))
                 End If

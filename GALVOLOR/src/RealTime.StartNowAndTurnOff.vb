@@ -162,7 +162,7 @@ Partial Friend Class RealTime
                     ' if no other active zones forced off or on, reshow trigger as inactive
                     If Not bGroupActive Then
                         '   set override trigger
-                        GlobalData.hs.SetDeviceStatus(rtsOverrideDeviceCode, 3) ' Inactive
+                        GlobalData.hs.SetDeviceStatus(rtsOverrideDeviceCode, DeviceStatus.OFF_) ' Inactive
                         Database.SaveDeviceToDB(rtsOverrideDeviceCode)
                         If rtbDebugLog Then
                             Common.hsWritelog("dalraTo Debug", "EvaluteWaterNow Manual Control Completed with Valve Failure")

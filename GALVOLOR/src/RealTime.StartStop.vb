@@ -358,12 +358,12 @@ Friend Partial Class RealTime
                 iStep = 110 : RTData.rtnZoneRunTime(iZone) = 0 ' reset manual duration
                 iStep = 120
                 If hs.DeviceStatus(RTData.rtsZoneDeviceCode(iZone)) = 17 Then ' if carryover bit is on, it should not be on
-                    iStep = 130 : hs.SetDeviceStatus(RTData.rtsZoneDeviceCode(iZone), 3)
+                    iStep = 130 : hs.SetDeviceStatus(RTData.rtsZoneDeviceCode(iZone), DeviceStatus.OFF_)
                     iStep = 140 : SaveDeviceToDB(RTData.rtsZoneDeviceCode(iZone))
                     iStep = 150
                 End If
                 iStep = 160
-                hs.SetDeviceStatus(RTData.rtsOverrideDeviceCode, 2)
+                hs.SetDeviceStatus(RTData.rtsOverrideDeviceCode, DeviceStatus.ON_)
                 iStep = 170 : SaveDeviceToDB(RTData.rtsOverrideDeviceCode)
                 iStep = 180
                 FormatHTML(91, "", True)

@@ -336,14 +336,14 @@ Partial Friend Class RealTime
     Private Sub Timer2_Tick(ByVal sender As Object, ByVal eventArgs As System.EventArgs) Handles Timer2.Elapsed
         Dim ref As String = rtsHouseCode & 65
 
-        hs.SetDeviceStatus(ref, 3)
+        hs.SetDeviceStatus(ref, DeviceStatus.OFF_)
         SaveDeviceToDB(ref)
         Timer2.Enabled = False
     End Sub
 
     Private Sub Timer3_Tick(ByVal sender As Object, ByVal eventArgs As System.EventArgs) Handles Timer3.Elapsed
         Dim ref As String = rtsHouseCode & 66
-        hs.SetDeviceStatus(rtsHouseCode & 66, 3)
+        hs.SetDeviceStatus(rtsHouseCode & 66, DeviceStatus.OFF_)
         SaveDeviceToDB(ref)
         Timer3.Enabled = False
     End Sub

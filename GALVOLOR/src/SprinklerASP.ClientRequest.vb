@@ -56,7 +56,7 @@ Partial Module SprinklerASP
             ' including blank, falls through.
             If sReply = SEASONAL_SHUTDOWN_ON Then
                 iError = 1190
-                hs.SetDeviceStatus(rtsSeasonalDeviceCode, 2)
+                hs.SetDeviceStatus(rtsSeasonalDeviceCode, DeviceStatus.ON_)
                 iError = 1200
                 FormatHTML(20, "", True)
                 iError = 1210
@@ -68,7 +68,7 @@ Partial Module SprinklerASP
                 Exit Sub
             ElseIf sReply = SEASONAL_SHUTDOWN_OFF Then
                 iError = 1250
-                hs.SetDeviceStatus(rtsSeasonalDeviceCode, 3)
+                hs.SetDeviceStatus(rtsSeasonalDeviceCode, DeviceStatus.OFF_)
                 iError = 1260
                 FormatHTML(20, "", False)
                 iError = 1270
@@ -269,7 +269,7 @@ Partial Module SprinklerASP
                         iError = 740
                         If hs.DeviceStatus(sDeviceCode) = DeviceStatus.DISABLED Then
                             iError = 750
-                            hs.SetDeviceStatus(sDeviceCode, 3)
+                            hs.SetDeviceStatus(sDeviceCode, DeviceStatus.OFF_)
                             iError = 760
                             SaveDeviceToDB(sDeviceCode)
                             iError = 770
@@ -341,7 +341,7 @@ Partial Module SprinklerASP
                                 iError = 970
                                 If hs.DeviceStatus(sDeviceCode) = DeviceStatus.DISABLED Then
                                     iError = 980
-                                    hs.SetDeviceStatus(sDeviceCode, 3)
+                                    hs.SetDeviceStatus(sDeviceCode, DeviceStatus.OFF_)
                                     iError = 990
                                     SaveDeviceToDB(sDeviceCode)
                                     iError = 1000
@@ -428,7 +428,7 @@ Partial Module SprinklerASP
                         iError = 1350
                         If hs.DeviceStatus(sDeviceCode) = DeviceStatus.DISABLED Then
                             iError = 1360
-                            hs.SetDeviceStatus(sDeviceCode, 3)
+                            hs.SetDeviceStatus(sDeviceCode, DeviceStatus.OFF_)
                             iError = 1370
                             SaveDeviceToDB(sDeviceCode)
                             iError = 1380
@@ -476,7 +476,7 @@ Partial Module SprinklerASP
                                 iError = 1590
                                 If hs.DeviceStatus(sDeviceCode) = DeviceStatus.DISABLED Then
                                     iError = 1600
-                                    hs.SetDeviceStatus(sDeviceCode, 3)
+                                    hs.SetDeviceStatus(sDeviceCode, DeviceStatus.OFF_)
                                     iError = 1610
                                     SaveDeviceToDB(sDeviceCode)
                                     iError = 1620
@@ -597,7 +597,7 @@ Partial Module SprinklerASP
                         iError = 2140
                         If hs.DeviceStatus(sDeviceCode) = DeviceStatus.DISABLED Then
                             iError = 2150
-                            hs.SetDeviceStatus(sDeviceCode, 3)
+                            hs.SetDeviceStatus(sDeviceCode, DeviceStatus.OFF_)
                             iError = 2160
                             SaveDeviceToDB(sDeviceCode)
                             iError = 2170
@@ -635,7 +635,7 @@ Partial Module SprinklerASP
                                 iError = 2330
                                 If hs.DeviceStatus(sDeviceCode) = DeviceStatus.DISABLED Then
                                     iError = 2340
-                                    hs.SetDeviceStatus(sDeviceCode, 3)
+                                    hs.SetDeviceStatus(sDeviceCode, DeviceStatus.OFF_)
                                     iError = 2350
                                     SaveDeviceToDB(sDeviceCode)
                                     iError = 2360
@@ -674,7 +674,7 @@ Partial Module SprinklerASP
                     iError = 2590
                     If hs.DeviceStatus(sDeviceCode) = DeviceStatus.DISABLED Then
                         iError = 2600
-                        hs.SetDeviceStatus(sDeviceCode, 3)
+                        hs.SetDeviceStatus(sDeviceCode, DeviceStatus.OFF_)
                         iError = 2610
                         SaveDeviceToDB(sDeviceCode)
                         iError = 2620
@@ -761,7 +761,7 @@ Partial Module SprinklerASP
                         iError = 2900
                         If hs.DeviceStatus(sDeviceCode) = DeviceStatus.DISABLED Then
                             iError = 2910
-                            hs.SetDeviceStatus(sDeviceCode, 3)
+                            hs.SetDeviceStatus(sDeviceCode, DeviceStatus.OFF_)
                             iError = 2920
                             SaveDeviceToDB(sDeviceCode)
                             iError = 2930
@@ -840,7 +840,7 @@ Partial Module SprinklerASP
                         iError = 3260
                         If hs.DeviceStatus(sDeviceCode) = DeviceStatus.DISABLED Then
                             iError = 3270
-                            hs.SetDeviceStatus(sDeviceCode, 3)
+                            hs.SetDeviceStatus(sDeviceCode, DeviceStatus.OFF_)
                             iError = 3280
                             SaveDeviceToDB(sDeviceCode)
                             iError = 3290

@@ -62,7 +62,7 @@ Partial Module SprinklerASP
 
                 ' Return zones in status 17 to status 3
                 If GlobalData.hs.DeviceStatus(sDeviceCode) = DeviceStatus.DISABLED Then
-                    GlobalData.hs.SetDeviceStatus(sDeviceCode, 3)
+                    GlobalData.hs.SetDeviceStatus(sDeviceCode, DeviceStatus.OFF_)
 
                     ' Update the device value in the Database for the device
                     Database.SaveDeviceToDB(sDeviceCode)

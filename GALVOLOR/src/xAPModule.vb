@@ -670,7 +670,7 @@ Public Sub ReadMessage(ByVal sMessage As String)
             iProfileItem = 2860
             If Not hs.isOff(sDevice) And sCommand = "status_off" Then 'set iostatus to off if it disagrees
                 iProfileItem = 2870
-                hs.SetDeviceStatus(sDevice, 3)
+                hs.SetDeviceStatus(sDevice, DeviceStatus.OFF_)
                 iProfileItem = 2880
                 If (rtbUpdateTimeInAutoOnly = False) Or (Override() = False) Then 'only update if not in manual or demo override
                     iProfileItem = 2900
@@ -682,7 +682,7 @@ Public Sub ReadMessage(ByVal sMessage As String)
                 iProfileItem = 2960
             ElseIf Not hs.isOn(sDevice) And sCommand = "status_on" Then 'set iostatus to on if it disagrees
                 iProfileItem = 2970
-                hs.SetDeviceStatus(sDevice, 2)
+                hs.SetDeviceStatus(sDevice, DeviceStatus.ON_)
                 iProfileItem = 2980
                 If (rtbUpdateTimeInAutoOnly = False) Or (Override() = False) Then 'only update if not in manual or demo override
                     iProfileItem = 3000
