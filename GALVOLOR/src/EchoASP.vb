@@ -132,7 +132,7 @@ Module EchoASP
                     Dim s As String
                     ' Interface option 1 reports the xAP target address. Any other option reports
                     ' IP:port, or only the port when no IP is set.
-                    If RTData.rtiX10InterfaceOption <> 1 Then
+                    If RTData.rtiX10InterfaceOption <> RTData.rtiX10_INTERFACE_XAP Then
                         If GlobalData.gRain8X10IP <> "" Then
                             s = GlobalData.gRain8X10IP & ":" & GlobalData.gRain8X10Port
                         Else

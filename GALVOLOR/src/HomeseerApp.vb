@@ -660,12 +660,12 @@ Class HomeseerApp
                 ' including the first and last.
                 sHouseCodes = GlobalData.gHSDelimiter & GlobalData.hs.GetIniSetting("RAIN8SETUP", "HomeseerDevices", "", "dalraTo.ini") & GlobalData.gHSDelimiter
 
-                If RTData.rtiX10InterfaceOption = 2 Or RTData.rtiRFInterfaceOption = 2 Then
+                If RTData.rtiX10InterfaceOption = RTData.rtiX10_INTERFACE_HOMESEER Or RTData.rtiRFInterfaceOption = 2 Then
                     For iCount3 = Asc("A") To Asc("P")
                         For iCount4 = 0 To 1
                             iLow = GlobalData.gRain8HcUc(iCount3 - Asc("A"), iCount4)
                             If iLow = 1 Or iLow = 2 Or iLow = 3 Then
-                                If (iLow = 1 And RTData.rtiRFInterfaceOption = 2) Or ((iLow = 2 Or iLow = 3) And RTData.rtiX10InterfaceOption = 2) Then
+                                If (iLow = 1 And RTData.rtiRFInterfaceOption = 2) Or ((iLow = 2 Or iLow = 3) And RTData.rtiX10InterfaceOption = RTData.rtiX10_INTERFACE_HOMESEER) Then
                                     ' Each unit slot covers eight valves, numbered iCount4 * 8 +
                                     ' iNext. For house code A, slot 0 covers A1 to A8 and slot 1
                                     ' covers A9 to A16. Codes already served by the interface are

@@ -184,7 +184,7 @@ Friend Class Rain8RFX10
                         Else
                             bPump = False
                         End If
-                        If (iTemp = 1 And rtiRFInterfaceOption = 2) Or ((iTemp = 2 Or iTemp = 3) And rtiX10InterfaceOption = 2) Then
+                        If (iTemp = 1 And rtiRFInterfaceOption = 2) Or ((iTemp = 2 Or iTemp = 3) And rtiX10InterfaceOption = rtiX10_INTERFACE_HOMESEER) Then
                             AddRain8RFX10Unit(rtsModuleType(iTemp), Chr(iUnit) & (iValve * 8 + 1), bPump)
                         Else
                             AddRain8RFX10Unit(rtsModuleType(iTemp), Chr(iUnit) & (iValve * 8 + 1), bPump)
@@ -249,12 +249,12 @@ Friend Class Rain8RFX10
             TraceMessage("Startup 605", False, False)
             ' Option 1 only builds the CM11A queues and timers. Option 0 opens the serial port
             ' when one is configured and not already open.
-            If rtiX10InterfaceOption = 1 Then
+            If rtiX10InterfaceOption = rtiX10_INTERFACE_XAP Then
                 CM11ACollection = New Queue                 '#57
                 CM11AStatusResponseCollection = New X10Dictionary                '#57
                 oCM11AClass.SetupX10Timers()                '#57
             Else
-                If rtiX10InterfaceOption = 0 Then
+                If rtiX10InterfaceOption = rtiX10_INTERFACE_INTERNAL Then
                     If gRain8X10Port <> "" Then
                         If Not oCM11AClass.Rain8X10PortIsOpen Then
                             gRain8X10PortOpened = OpenRain8X10Port()

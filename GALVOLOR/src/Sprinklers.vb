@@ -802,7 +802,7 @@ Module Sprinklers
             ' Messaging is switched on if any single feature needs it. All of them must be off for
             ' gXapMode to stay False.
             gXapMode = gXapMode Or rtbXapBSC Or rtbXapWritelog Or gXapVoice Or rtbXapWeather Or rtiBackupMode <> 0 _
-                Or rtiRFInterfaceOption = 1 Or rtiX10InterfaceOption = 1 Or gRain8UPBDriver = 1 Or gRain8UPBDriver = 2
+                Or rtiRFInterfaceOption = 1 Or rtiX10InterfaceOption = rtiX10_INTERFACE_XAP Or gRain8UPBDriver = 1 Or gRain8UPBDriver = 2
             iSetupXAPFieldsUsed = 260
             ' gXapAttempted only becomes True when startup succeeds. A failed attempt, or one
             ' skipped because gXapMode is False, is therefore retried on the next call.

@@ -1851,7 +1851,7 @@ GotIt:
                             d.DeviceStatus = iLastStatus
                             ' On HS3 the host's last change and status are written directly here
                             ' only when the interface option is not 2.
-                            If HS3 And rtiX10InterfaceOption <> 2 Then
+                            If HS3 And rtiX10InterfaceOption <> rtiX10_INTERFACE_HOMESEER Then
                                 hs.SetDeviceLastChange(sDC, d.DeviceLastChange)
                                 hs.SetDeviceStatus(sDC, iLastStatus)
                             End If
@@ -1882,7 +1882,7 @@ GotIt:
                             d.DeviceLastChange = Now
                             iState = 330
                             d.DeviceStatus = iLastStatus
-                            If HS3 And rtiX10InterfaceOption <> 2 Then
+                            If HS3 And rtiX10InterfaceOption <> rtiX10_INTERFACE_HOMESEER Then
                                 hs.SetDeviceLastChange(sDC, d.DeviceLastChange)
                                 hs.SetDeviceStatus(sDC, iLastStatus)
                             End If
@@ -1971,7 +1971,7 @@ GotIt:
                             d.DeviceLastChange = Now
                             iState = 670
                             d.DeviceStatus = iLastStatus
-                            If HS3 And rtiX10InterfaceOption <> 2 Then
+                            If HS3 And rtiX10InterfaceOption <> rtiX10_INTERFACE_HOMESEER Then
                                 hs.SetDeviceLastChange(sDC, d.DeviceLastChange)
                                 hs.SetDeviceStatus(sDC, iLastStatus)
                             End If
@@ -2013,7 +2013,7 @@ GotIt:
                     iState = 840
                     oHS.SetDeviceStatus(sDC, iLastStatus)
                     iState = 850
-                    If rtiX10InterfaceOption = 2 Then
+                    If rtiX10InterfaceOption = rtiX10_INTERFACE_HOMESEER Then
                         iState = 860
                         SendHS(sDC, sState, bNoLog)
                         iState = 383
@@ -2072,7 +2072,7 @@ GotIt:
             ' by a STATUS REQUEST through the same queue. The nested call passes "STATUS REQUEST",
             ' which fails the first test here, so it goes only one level deep.
             If iType = 3 And sState <> "STATUS REQUEST" _
-                    And rtiX10InterfaceOption = 2 And Not HS3 Then
+                    And rtiX10InterfaceOption = rtiX10_INTERFACE_HOMESEER And Not HS3 Then
                 iState = 1120
                 If gRain8X102ConfigUsed = 0 Then
                     iState = 1130
