@@ -860,7 +860,7 @@ Partial Module ASPInit
             For iArea = 1 To 8
                 MakeControl("Run Area " & CStr(iArea), "")
                 MakeControl("Stop Area " & CStr(iArea), "")
-                If rtiAreaControlStrategy(iArea - 1) = 3 Then bAreaSkipAlert = True
+                If rtiAreaControlStrategy(iArea - 1) = rtiMEASURED Then bAreaSkipAlert = True
             Next iArea
 
             rtbDisplaySoilMoisture = bAreaSkipAlert Or rtiWeatherSensorSource(6) <> 9 Or (rtiWeatherSensorSource(2) <> 7 And rtiWeatherSensorSource(2) <> 8)

@@ -303,7 +303,7 @@ Partial Module AreaASP
 				' Strategies 3 and above keep their time slots in memory rather than on the form,
 				' so they are written back from the arrays after the section was cleared. Only
 				' slots 1 to 23 are written.
-				If rtiAreaControlStrategy(iA) >= 3 Then
+				If rtiAreaControlStrategy(iA) >= rtiMEASURED Then
 					ix = 330
 					For iA2 = 1 To 23
 						ix = 340

@@ -30,7 +30,7 @@ Partial Module AreaASP
             hs.SaveIniSetting("AREA", szKey, strSelected, "dalraTo.ini")
 
             ' A control strategy below 3 has 24 start slots; any other strategy has one.
-            If RTData.rtiAreaControlStrategy(iArea) < 3 Then
+            If RTData.rtiAreaControlStrategy(iArea) < RTData.rtiMEASURED Then
                 timeCntr = 24
             Else
                 timeCntr = 1

@@ -59,7 +59,7 @@ Partial Module AreaASP
 
                     ' Strategies 3 and above show the start option radios and only the first start
                     ' time (jj = 0); other strategies allow up to 24 start rows.
-                    If RTData.rtiAreaControlStrategy(iArea) >= 3 Then
+                    If RTData.rtiAreaControlStrategy(iArea) >= RTData.rtiMEASURED Then
 
                         jj = 0
 

@@ -101,7 +101,7 @@ Module BarHTML
                                         ' Only areas 0 to 7 have settings. Any other area gets no
                                         ' offset and the full capacity.
                                         If iArea >= 0 And iArea <= 7 Then
-                                            If RTData.rtiAreaControlStrategy(iArea) = 3 Then
+                                            If RTData.rtiAreaControlStrategy(iArea) = RTData.rtiMEASURED Then
                                                 'Measured % Saturation
                                                 iMeasuredSaturation = CInt(100 * (RTData.rtnAreaMeasuredThreshold(iArea) - RTData.rtnAreaMeasured0Percent(iArea)) / (RTData.rtnAreaMeasured100Percent(iArea) - RTData.rtnAreaMeasured0Percent(iArea)))
                                                 ' Full saturation in hundredths of an inch, less the
@@ -164,7 +164,7 @@ Module BarHTML
                                         For iZone = 0 To RTData.rtiZoneUbound
                                             iArea = RTData.rtiZoneArea(iZone)
                                             If iArea >= 0 And iArea <= 7 Then
-                                                If RTData.rtiAreaControlStrategy(iArea) = 3 Then
+                                                If RTData.rtiAreaControlStrategy(iArea) = RTData.rtiMEASURED Then
                                                     'Measured % Saturation
                                                     iMeasuredSaturation = CInt(100 * (RTData.rtnAreaMeasuredThreshold(iArea) - RTData.rtnAreaMeasured0Percent(iArea)) / (RTData.rtnAreaMeasured100Percent(iArea) - RTData.rtnAreaMeasured0Percent(iArea)))
                                                     iSatCapacity = CInt(RTData.rtnSaturationInches100Percent * 100) - iMeasuredSaturation
@@ -213,7 +213,7 @@ Module BarHTML
                                             For iZone = 0 To RTData.rtiZoneUbound
                                                 iArea = RTData.rtiZoneArea(iZone)
                                                 If iArea >= 0 And iArea <= 7 Then
-                                                    If RTData.rtiAreaControlStrategy(iArea) = 3 Then
+                                                    If RTData.rtiAreaControlStrategy(iArea) = RTData.rtiMEASURED Then
                                                         'Measured % Saturation
                                                         iMeasuredSaturation = CInt(100 * (RTData.rtnAreaMeasuredThreshold(iArea) - RTData.rtnAreaMeasured0Percent(iArea)) / (RTData.rtnAreaMeasured100Percent(iArea) - RTData.rtnAreaMeasured0Percent(iArea)))
                                                         iSatCapacity = CInt(RTData.rtnSaturationInches100Percent * 100) - iMeasuredSaturation
@@ -261,7 +261,7 @@ Module BarHTML
                                             For iZone = 0 To RTData.rtiZoneUbound
                                                 iArea = RTData.rtiZoneArea(iZone)
                                                 If iArea >= 0 And iArea <= 7 Then
-                                                    If RTData.rtiAreaControlStrategy(iArea) = 3 Then
+                                                    If RTData.rtiAreaControlStrategy(iArea) = RTData.rtiMEASURED Then
                                                         'Measured % Saturation
                                                         iMeasuredSaturation = CInt(100 * (RTData.rtnAreaMeasuredThreshold(iArea) - RTData.rtnAreaMeasured0Percent(iArea)) / (RTData.rtnAreaMeasured100Percent(iArea) - RTData.rtnAreaMeasured0Percent(iArea)))
                                                         iSatCapacity = CInt(RTData.rtnSaturationInches100Percent * 100) - iMeasuredSaturation

@@ -886,7 +886,7 @@ Public Class CommandFusion
             iZone = iShowingZone
             iArea = rtiZoneArea(iZone)
             If iArea >= 0 And iArea < 8 Then
-                If rtiAreaControlStrategy(iArea) = 3 Then
+                If rtiAreaControlStrategy(iArea) = rtiMEASURED Then
                     If rtbAreaMoistureByZone(iArea) Then
                         nValue = rtnZoneMeasuredMoistureLevel(iZone)
                     Else
@@ -915,7 +915,7 @@ Public Class CommandFusion
 
             iArea = rtiZoneArea(rtiNextScheduledZone)
             If iArea >= 0 And iArea < 8 Then
-                If rtiAreaControlStrategy(iArea) = 3 Then
+                If rtiAreaControlStrategy(iArea) = rtiMEASURED Then
                     If rtbAreaMoistureByZone(iArea) Then
                         nValue = rtnZoneMeasuredMoistureLevel(rtiNextScheduledZone)
                     Else
@@ -943,7 +943,7 @@ Public Class CommandFusion
 
         Try
             nMoisture = 9.0
-            If rtiAreaControlStrategy(iShowingArea) = 3 And _
+            If rtiAreaControlStrategy(iShowingArea) = rtiMEASURED And _
               rtbAreaMoistureByZone(iShowingArea) = False Then
                 nMoisture = rtnAreaMeasuredMoistureLevel(iShowingArea)
                 sValue = Math.Round(nMoisture * 100) & " %"

@@ -324,7 +324,7 @@ Partial Module Database
                                         ' Under area strategy, moisture is measured, from the zone
                                         ' or the whole area; otherwise it is the zone's calculated
                                         ' level.
-                                        If RTData.rtiAreaControlStrategy(iArea) = 3 Then  '3=area strategy
+                                        If RTData.rtiAreaControlStrategy(iArea) = RTData.rtiMEASURED Then  '3=area strategy
                                             If RTData.rtbAreaMoistureByZone(iArea) Then
                                                 nVal = RTData.rtnZoneMeasuredMoistureLevel(iZone)
                                             Else

@@ -403,7 +403,7 @@ Partial Module InterviewASP
                     ' so an area without zones can still trigger the text.
                     For I = 0 To RTData.rtiAreaUbound
                         yo = 280
-                        If RTData.rtiAreaControlStrategy(I) <= 2 Then 'Timed Strategy
+                        If RTData.rtiAreaControlStrategy(I) <= RTData.rtiINTERVAL Then 'Timed Strategy
                             yo = 290
                             .Add(InterviewText(GlobalData.sInterviewLevel(0) & "_" & sTitle & "_If TimedStrategy"))
                             yo = 300
@@ -439,7 +439,7 @@ Partial Module InterviewASP
                             ' offered only for areas with a timed strategy.
                             AreaASP.AddInhibitTimes(sb, I)
                             yo = 400
-                            If RTData.rtiAreaControlStrategy(I) <= 2 Then 'Timed Strategy
+                            If RTData.rtiAreaControlStrategy(I) <= RTData.rtiINTERVAL Then 'Timed Strategy
                                 yo = 410
                                 AreaASP.AddStartTimes(sb, I)
                                 bWithTimes = True
@@ -601,7 +601,7 @@ Partial Module InterviewASP
                     yo = 60
                     ' For whole-number strategies, < 3 selects the same set as the <= 2 test in
                     ' TimeofDaySchedulingControl.
-                    If RTData.rtiAreaControlStrategy(I) < 3 Then 'Timed Strategy
+                    If RTData.rtiAreaControlStrategy(I) < RTData.rtiMEASURED Then 'Timed Strategy
                         yo = 70
                         ' Slot 1 is the first start time of the area. One used timed area with a
                         ' start time other than 1500 is enough to show this step.

@@ -487,7 +487,7 @@ Module Rain8Module
                     If iArea >= 0 And iArea < 8 Then
                         ' Strategy 3 uses measured moisture, per zone or per area. Other
                         ' strategies use the calculated zone level.
-                        If RTData.rtiAreaControlStrategy(iArea) = 3 Then
+                        If RTData.rtiAreaControlStrategy(iArea) = RTData.rtiMEASURED Then
                             If RTData.rtbAreaMoistureByZone(iArea) Then
                                 iZone = CInt(RTData.rtnZoneMeasuredMoistureLevel(i) * 100)
                             Else

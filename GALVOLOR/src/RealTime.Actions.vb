@@ -313,14 +313,14 @@ NextAction:
                     ' duration is its minutes plus seconds in the area's last valid time slot,
                     ' scaled by the area's first duration.
                     If Not RTData.rtbZoneAutoDisable(iZone) And (RTData.rtiZoneDurationMonth(iTS, iZone) + RTData.rtiZoneDurationMonthSeconds(iTS, iZone)) * RTData.rtnAreaDurationTime(iArea, 0) > 0 Then
-                        If RTData.rtiAreaControlStrategy(iArea) < 3 Then
+                        If RTData.rtiAreaControlStrategy(iArea) < RTData.rtiMEASURED Then
                             ' *** Added in 2.3.0.3 ***
                             ' If zone outside of minmax or operational hours (valid timeslot)
                             ' then all bets are off
                             RTData.rtiAreaLastZone(iArea) = iZone
                         ElseIf OtherConsideration(iZone, iArea) = 1 Then
                             RTData.rtiAreaLastZone(iArea) = iZone
-                        ElseIf RTData.rtiAreaControlStrategy(iArea) = 3 Then
+                        ElseIf RTData.rtiAreaControlStrategy(iArea) = RTData.rtiMEASURED Then
                             RTData.rtiAreaLastZone(iArea) = iZone
                         ElseIf iZone > RTData.rtiAreaLastZone(iArea) And GlobalData.hs.isOn(RTData.rtsZoneDeviceCode(iZone)) Then
                             RTData.rtiAreaLastZone(iArea) = iZone
@@ -376,7 +376,7 @@ NextAction:
             iCandidateTime = DatePart(DateInterval.Hour, dCandidateTime) * 60 + DatePart(DateInterval.Minute, dCandidateTime)
 
             If dCandidateTime.Day = Now.Day Then
-                If RTData.rtiAreaControlStrategy(iArea) >= 3 Then
+                If RTData.rtiAreaControlStrategy(iArea) >= RTData.rtiMEASURED Then
                     If RTData.rtbAreaStartNextTimeOption(iArea) Then
                         If bETStartInhibitActive Then
                             If iCandidateTime < RTData.rtiAreaStartTime(iArea, 0) Then

@@ -881,7 +881,7 @@ Partial Class RealTime
                     End If
 
                     'check for discrete sensor 
-                    If rtiAreaControlStrategy(iArea) = 3 Then
+                    If rtiAreaControlStrategy(iArea) = rtiMEASURED Then
 
                         ' For the measured strategy, when the area is idle and no delay is
                         ' pending, a change of the area device within the hysteresis minutes
@@ -3001,7 +3001,7 @@ Partial Class RealTime
 
                                             If nMultiplier > 0.0 Then
 
-                                                If rtbAreaAddDeltaMoistureForCycle(iArea) And rtiAreaControlStrategy(iArea) = 4 Then
+                                                If rtbAreaAddDeltaMoistureForCycle(iArea) And rtiAreaControlStrategy(iArea) = rtiCALCULATED Then
 
                                                     ' Per-pass increment = (saturation − threshold, or −
                                                     ' current level) / minutes. Example: (1.0 − 0.4) /
@@ -3213,7 +3213,7 @@ Partial Class RealTime
 
                 FormatHTML(45 + iArea, sTmp, bMoistureReading)
 
-                If rtiAreaControlStrategy(iArea) = 3 Then
+                If rtiAreaControlStrategy(iArea) = rtiMEASURED Then
 
                     If rtbAreaMoistureByZone(iArea) Then
 
@@ -3448,7 +3448,7 @@ Partial Class RealTime
                 If iArea >= 0 Then
 
                     '***Codesection for Moisture based on measurement
-                    If rtiAreaControlStrategy(iArea) = 3 Then
+                    If rtiAreaControlStrategy(iArea) = rtiMEASURED Then
 
                         If rtbAreaMoistureByZone(iArea) Then
 

@@ -408,7 +408,7 @@ Partial Friend Class RealTime
 							iTest = 350
 							' With control strategy 3 or higher and no next-time option, slot 0 is
 							' treated as starting now, so it is picked at once.
-							If (rtiAreaControlStrategy(iArea) >= 3 And rtbAreaStartNextTimeOption(iArea) = False And iSlot = 0) Then
+							If (rtiAreaControlStrategy(iArea) >= rtiMEASURED And rtbAreaStartNextTimeOption(iArea) = False And iSlot = 0) Then
 								iTest = 360
 								iStartTime = iTimeNow
 								iTest = 370
@@ -424,7 +424,7 @@ Partial Friend Class RealTime
 								iTest = 410
 								bAreaDone = True
 								iTest = 420
-								If rtiAreaControlStrategy(iArea) >= 3 And rtbAreaStartNextTimeOption(iArea) = False Then
+								If rtiAreaControlStrategy(iArea) >= rtiMEASURED And rtbAreaStartNextTimeOption(iArea) = False Then
 									iTest = 430
 								Else
 									iTest = 440

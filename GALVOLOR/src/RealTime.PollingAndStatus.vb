@@ -131,7 +131,7 @@ Partial Friend Class RealTime
         Try
             Dim jZone As Short
             Dim bReached As Boolean
-20:         If rtiAreaControlStrategy(iArea) = 3 Then    'soil measured
+20:         If rtiAreaControlStrategy(iArea) = rtiMEASURED Then    'soil measured
                 ' With per-zone sensors, one zone in the area reaching the threshold is enough. A
                 ' moisture sensor reaches it at or below the threshold, a dryness sensor at or
                 ' above.
@@ -392,8 +392,8 @@ Partial Friend Class RealTime
                                     Else   'this is the original start from the setup so rtiZoneRoundRobinCount() has not yet been set
                                         ' Only strategies 3 and 4 seed the zone count from the
                                         ' area count here. Other strategies leave a zone at zero.
-                                        If rtiAreaControlStrategy(jArea) >= 3 Then
-720:                                        If rtiAreaControlStrategy(jArea) = 4 Then   'SeasonalAjust not consecutive
+                                        If rtiAreaControlStrategy(jArea) >= rtiMEASURED Then
+720:                                        If rtiAreaControlStrategy(jArea) = rtiCALCULATED Then   'SeasonalAjust not consecutive
 730:                                            rtbZoneWateredToday(jZone) = False
 740:
                                             End If

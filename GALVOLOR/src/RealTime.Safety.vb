@@ -447,7 +447,7 @@ Partial Friend Class RealTime
 		Else
 			ValidStartTime = (iStartHereTonight <= (Now.Hour * 60) + Now.Minute)
 			If ValidStartTime = False Then
-				If RTData.rtiAreaControlStrategy(iArea) = 4 Or RTData.rtiAreaControlStrategy(iArea) = 3 Then 'BRANELOR4 or BRANELOR3
+				If RTData.rtiAreaControlStrategy(iArea) = RTData.rtiCALCULATED Or RTData.rtiAreaControlStrategy(iArea) = RTData.rtiMEASURED Then 'BRANELOR4 or BRANELOR3
 					' For strategies 3 and 4, an early call stays invalid only when the
 					' start-next-time option is on, the delayed ET start state is not 2 and no
 					' round-robin sibling is due. Otherwise it is valid if the first start
@@ -613,11 +613,11 @@ Partial Friend Class RealTime
 										' either gives no carryover.
 										RTData.rtbZoneCarryover(iZone) = (RTData.rtbZoneAutoDisable(iZone) = False) And ((RTData.rtiZoneDurationMonth(iTimeSlot, iZone) + RTData.rtiZoneDurationMonthSeconds(iTimeSlot, iZone)) * RTData.rtnAreaNextStartDuration(iArea)) > 0
 										iStep = 550
-									ElseIf RTData.rtiAreaControlStrategy(iArea) = 0 Then 'day of week
+									ElseIf RTData.rtiAreaControlStrategy(iArea) = RTData.rtiDAYOFWEEK Then 'day of week
 										iStep = 560
 										RTData.rtbZoneCarryover(iZone) = RTData.rtbAreaDayOfWeek(iArea, iWeekday) And (RTData.rtbZoneAutoDisable(iZone) = False) And (RTData.rtbZoneWateredToday(iZone) = False) And ((RTData.rtiZoneDurationMonth(iTimeSlot, iZone) + RTData.rtiZoneDurationMonthSeconds(iTimeSlot, iZone)) * RTData.rtnAreaNextStartDuration(iArea)) > 0
 										iStep = 570
-									ElseIf RTData.rtiAreaControlStrategy(iArea) = 1 Then ' Even/Odd
+									ElseIf RTData.rtiAreaControlStrategy(iArea) = RTData.rtiEVENODD Then ' Even/Odd
 										iStep = 580
 										If atnRecord.Day Mod 2 = 0 Then
 
@@ -638,7 +638,7 @@ Partial Friend Class RealTime
 											iStep = 660
 										End If
 										iStep = 670
-									ElseIf RTData.rtiAreaControlStrategy(iArea) = 2 Then 'interval days
+									ElseIf RTData.rtiAreaControlStrategy(iArea) = RTData.rtiINTERVAL Then 'interval days
 										iStep = 680
 										If RTData.rtiAreaIntervalDaysCount(iArea) = 0 Then 'interval day
 											iStep = 690

@@ -52,7 +52,7 @@ Partial Friend Class RealTime
                 ' round-robin count of 1.
                 If (iArea >= 0 And iArea < 8) Then
                     ' Watered-today flags are reset only for control strategies 3 and above.
-                    If (rtiAreaControlStrategy(iArea) >= 3) Then
+                    If (rtiAreaControlStrategy(iArea) >= rtiMEASURED) Then
                         rtbZoneWateredToday(jZone) = False
                     End If
                     rtiZoneRoundRobinCount(jZone) = rtiAreaRoundRobinCount(iArea)

@@ -27,7 +27,7 @@ Friend Partial Class RealTime
                     Dim Pct As Integer
                     ' Strategies 3 and 4 ignore the monthly percentage and always use the full
                     ' duration.
-                    If RTData.rtiAreaControlStrategy(iArea) = 3 Or RTData.rtiAreaControlStrategy(iArea) = 4 Then
+                    If RTData.rtiAreaControlStrategy(iArea) = RTData.rtiMEASURED Or RTData.rtiAreaControlStrategy(iArea) = RTData.rtiCALCULATED Then
                         iStep = 90 : Pct = 100
                         iStep = 100
                     Else
@@ -264,7 +264,7 @@ Friend Partial Class RealTime
                         ' Strategies 3 and above keep only the earliest sorted time. Slots 1 to 23
                         ' are forced unusable, with bias 0 and a duration of one
                         ' rtnDurationFactor.
-                        If iTimeIndex > 0 And RTData.rtiAreaControlStrategy(iArea) >= 3 Then
+                        If iTimeIndex > 0 And RTData.rtiAreaControlStrategy(iArea) >= RTData.rtiMEASURED Then
                             iStep = 560 : RTData.rtiAreaStartTime(iArea, iTimeIndex) = CShort(1500) ' This time slot not usable
                             iStep = 570 : RTData.rtiAreaTimeBias(iArea, iTimeIndex) = CShort(0)
                             iStep = 580 : RTData.rtnAreaDurationTime(iArea, iTimeIndex) = RTData.rtnDurationFactor

@@ -324,7 +324,7 @@ Module RunList
 1380:                       .Add(FormatCell(strArea, strOneParity, "1", "Left"))
 1390:
                         End If
-1400:                   If rtiAreaControlStrategy(AreaID) = 3 Then
+1400:                   If rtiAreaControlStrategy(AreaID) = rtiMEASURED Then
 1410:                       If rtbAreaMoistureByZone(AreaID) Then
 1420:                           f = Math.Round(rtnZoneMeasuredMoistureLevel(ZoneID) * 100)    ' sensor rulz
                             Else
@@ -349,7 +349,7 @@ Module RunList
 1520:                       .Add(LeftText(sHTMLtemp & "%", 5))
 1530:
                         Else
-1540:                       If rtiAreaControlStrategy(AreaID) = 4 Then
+1540:                       If rtiAreaControlStrategy(AreaID) = rtiCALCULATED Then
 1550:                           sMoisture2 = "% -> " & Math.Round(rtnAreaCalcMoistureLevel(AreaID) * 100)
 1560:
                             Else

@@ -407,7 +407,7 @@ Partial Module SprinklerASP
                         iError = 1263
                         rtnAreaNextStartDuration(lZone) = rtnAreaDurationTime(lZone, 0) * rtnDurationFactor
                         iError = 1273
-                        If rtiAreaControlStrategy(lZone) = 4 Then
+                        If rtiAreaControlStrategy(lZone) = rtiCALCULATED Then
                             iError = 1283
                             ' The level is set 0.001 below the group's rtnAreaCalcMoistureLevel,
                             ' so it compares strictly lower; for example, 0.5 becomes 0.499.
@@ -458,7 +458,7 @@ Partial Module SprinklerASP
                                 iError = 1500
                                 rtnAreaNextStartDuration(lZone) = rtnAreaDurationTime(lZone, 0) * rtnDurationFactor
                                 iError = 1510
-                                If rtiAreaControlStrategy(lZone) = 4 Then
+                                If rtiAreaControlStrategy(lZone) = rtiCALCULATED Then
                                     iError = 1520
                                     rtnZoneCalculatedMoistureLevel(lArea) = rtnAreaCalcMoistureLevel(lZone) - 0.001F
                                     iError = 1530
@@ -492,7 +492,7 @@ Partial Module SprinklerASP
                     ' every grouped slot regardless of strategy.
                     If hsForm(oRequest, "soil100" & lAreaNdx) <> "" Then
                         iError = 1670
-                        If rtiAreaControlStrategy(lZone) = 4 Then
+                        If rtiAreaControlStrategy(lZone) = rtiCALCULATED Then
                             iError = 1680
                             rtnZoneCalculatedMoistureLevel(lAreaNdx) = rtnSaturationInches100Percent
                             iError = 1690
@@ -508,7 +508,7 @@ Partial Module SprinklerASP
                             iError = 1740
                             If rtiZoneArea(lArea) = lZone Then
                                 iError = 1750
-                                If rtiAreaControlStrategy(lZone) = 4 Then
+                                If rtiAreaControlStrategy(lZone) = rtiCALCULATED Then
                                     iError = 1760
                                     rtnZoneCalculatedMoistureLevel(lArea) = rtnSaturationInches100Percent
                                     iError = 1770
@@ -526,7 +526,7 @@ Partial Module SprinklerASP
                     ' The "areasoilxx" and "sitesoilxx" blocks apply it without checking strategy.
                     If hsForm(oRequest, "soilxx" & lAreaNdx) <> "" Then
                         iError = 1830
-                        If rtiAreaControlStrategy(lZone) = 4 Then
+                        If rtiAreaControlStrategy(lZone) = rtiCALCULATED Then
                             iError = 1840
                             sReply = hsForm(oRequest, "soilxx" & lAreaNdx)
                             iError = 1850

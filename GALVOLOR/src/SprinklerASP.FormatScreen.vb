@@ -394,7 +394,7 @@ Partial Module SprinklerASP
                                     ' instead of skip or reset.
                                     For j = 0 To CShort(7)
                                         P = 1350
-                                        If RTData.rtiAreaControlStrategy(j) = 4 Then
+                                        If RTData.rtiAreaControlStrategy(j) = RTData.rtiCALCULATED Then
                                             P = 1360
                                             b = True
                                             P = 1370
@@ -567,7 +567,7 @@ Partial Module SprinklerASP
                             P = 2140
                             sb.Add("</tr><tr>")
                             P = 2150
-                            If RTData.rtiAreaControlStrategy(i) = 4 Then
+                            If RTData.rtiAreaControlStrategy(i) = RTData.rtiCALCULATED Then
                                 'moisture
                                 P = 2160
                                 If RTData.rtbDisplaySoilMoisture Then
@@ -581,7 +581,7 @@ Partial Module SprinklerASP
                                 End If
                                 P = 2210
                             Else
-                                If RTData.rtiAreaControlStrategy(i) = 3 Then
+                                If RTData.rtiAreaControlStrategy(i) = RTData.rtiMEASURED Then
                                     'measured moisture
                                     P = 2220
                                     sb.Add((HTMLIncludes.FormatCell("Reset to Allow Cycle Today:&nbsp;&nbsp;<input type='checkbox' name='areameasuredreset" & i & "' value='on'>", TABLEROWEVEN, "2", "Left")))
@@ -716,7 +716,7 @@ Partial Module SprinklerASP
                                     ' odd-even and interval areas whose first slot start is not
                                     ' 1500, and only for zones in the Rain8 dictionary. Its key
                                     ' has the form Version:Unit:Valve.
-                                    If Not (RTData.rtiAreaStartTime(j, 1) = 1500) And RTData.rtiAreaControlStrategy(j) < 3 Then
+                                    If Not (RTData.rtiAreaStartTime(j, 1) = 1500) And RTData.rtiAreaControlStrategy(j) < RTData.rtiMEASURED Then
                                         If Rain8DeviceDictionary.ContainsKey(sZoneCode) Then
                                             Dim device As Rain8Device = Rain8DeviceDictionary(sZoneCode)
                                             P = 1941
@@ -1138,7 +1138,7 @@ Partial Module SprinklerASP
                                 sb.Add("</tr><tr>")
 
                                 P = 3820
-                                If RTData.rtiAreaControlStrategy(j) = 4 Then
+                                If RTData.rtiAreaControlStrategy(j) = RTData.rtiCALCULATED Then
                                     'moisture
                                     P = 3830
                                     If RTData.rtbDisplaySoilMoisture Then
@@ -1151,7 +1151,7 @@ Partial Module SprinklerASP
                                         P = 3870
                                     End If
                                     P = 3880
-                                ElseIf RTData.rtiAreaControlStrategy(j) = 3 Then
+                                ElseIf RTData.rtiAreaControlStrategy(j) = RTData.rtiMEASURED Then
                                     'measured moisture
                                     P = 3890
                                     sb.Add((HTMLIncludes.FormatCell("Reset to Allow Cycle Today:&nbsp;&nbsp;<input type='checkbox' name='measuredreset" & k & "' value='on'>", TABLEROWEVEN, "2", "Left")))
@@ -1172,7 +1172,7 @@ Partial Module SprinklerASP
 
                                 If RTData.rtiVersion <> 0 Then
                                     P = 601
-                                    If RTData.rtiAreaControlStrategy(j) = 3 Then
+                                    If RTData.rtiAreaControlStrategy(j) = RTData.rtiMEASURED Then
                                         P = 611
                                         If j >= 0 Then
                                             If RTData.rtbAreaMoistureByZone(j) Then
@@ -1270,7 +1270,7 @@ Partial Module SprinklerASP
                                         P = 4020
                                         sb.Add((HTMLIncludes.FormatCell("Wk Mins:&nbsp;" & RTData.rtiZoneWeekMinutes(k), TABLEROWEVEN, "1", "Center")))
                                         P = 4030
-                                        If RTData.rtiAreaControlStrategy(j) = 3 Then
+                                        If RTData.rtiAreaControlStrategy(j) = RTData.rtiMEASURED Then
                                             P = 4040
                                             If RTData.rtbAreaMoistureByZone(j) Then
                                                 P = 4051

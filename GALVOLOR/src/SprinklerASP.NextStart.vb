@@ -109,7 +109,7 @@ Partial Module SprinklerASP
             iHour = CShort((Now.Hour * 60) + Now.Minute)
 
             If Not rtbZoneWateredToday(iZone) Then
-                If iHour > rtiAreaStartTime(iArea, 0) And (rtiAreaControlStrategy(iArea) < 3 Or rtbAreaStartNextTimeOption(iArea)) Then
+                If iHour > rtiAreaStartTime(iArea, 0) And (rtiAreaControlStrategy(iArea) < rtiMEASURED Or rtbAreaStartNextTimeOption(iArea)) Then
                     'try today
                     iReply = CShort(rtiAreaStartTime(iArea, 0))
                 Else

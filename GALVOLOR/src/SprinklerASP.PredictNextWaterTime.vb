@@ -177,7 +177,7 @@ Partial Module SprinklerASP
                 ' The area's fixed start is used only when it falls strictly after the no-watering
                 ' end, and only for strategies 0 to 2 or when the start-next-time option is set.
                 ' Otherwise the day starts at the offset.
-                If RTData.rtiAreaStartTime(iArea, 0) > iOffset And (RTData.rtiAreaControlStrategy(iArea) < 3 Or RTData.rtbAreaStartNextTimeOption(iArea)) Then
+                If RTData.rtiAreaStartTime(iArea, 0) > iOffset And (RTData.rtiAreaControlStrategy(iArea) < RTData.rtiMEASURED Or RTData.rtbAreaStartNextTimeOption(iArea)) Then
 470:
                     iAreaStart = RTData.rtiAreaStartTime(iArea, 0)
 480:
@@ -195,7 +195,7 @@ Partial Module SprinklerASP
                 ' A later next-start minute replaces the base start for today only, never for the
                 ' value stored above. A value of 1500 is never taken, and soil-moisture areas
                 ' without the start-next-time option always keep the base start.
-                If RTData.rtiAreaNextStartTime(iArea) > iAreaStart And RTData.rtiAreaNextStartTime(iArea) <> 1500 And Not (RTData.rtiAreaControlStrategy(iArea) = 3 And Not RTData.rtbAreaStartNextTimeOption(iArea)) Then
+                If RTData.rtiAreaNextStartTime(iArea) > iAreaStart And RTData.rtiAreaNextStartTime(iArea) <> 1500 And Not (RTData.rtiAreaControlStrategy(iArea) = RTData.rtiMEASURED And Not RTData.rtbAreaStartNextTimeOption(iArea)) Then
 530:
                     iAreaStart = RTData.rtiAreaNextStartTime(iArea)
 540:

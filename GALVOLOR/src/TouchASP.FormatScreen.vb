@@ -140,7 +140,7 @@ Partial Module TouchASP
 530:
                             End With
                         End Using
-540:                    If iStrand >= 0 AndAlso rtiAreaControlStrategy(iStrand) = 3 Then ' soil
+540:                    If iStrand >= 0 AndAlso rtiAreaControlStrategy(iStrand) = rtiMEASURED Then ' soil
                             ' Soil control (strategy 3) reports measured moisture, either per zone
                             ' or per area depending on the area setting. Any other strategy
                             ' reports the calculated zone level. Levels are fractions shown as
@@ -223,7 +223,7 @@ Partial Module TouchASP
 1060:                   dZoneNextTime(iZoneActual) = dZoneAutoTime(iZoneActual)
 1070:                   MyNextParts = FormatDate(dZoneAutoTime(iZoneActual), iZoneActual, rtbZoneManualEnable(iZoneActual))
 1080:                   myFastString.Add("<input type='hidden' name='" & "nstart" & iZone & "' value='" & "&nbsp;&nbsp;&nbsp;&nbsp;" & SeasonalTime(MyNextParts) & "'>")
-1090:                   If iStrand >= 0 AndAlso rtiAreaControlStrategy(iStrand) = 3 Then ' soil
+1090:                   If iStrand >= 0 AndAlso rtiAreaControlStrategy(iStrand) = rtiMEASURED Then ' soil
                             If rtbAreaMoistureByZone(iStrand) Then
 1100:                           myFastString.Add("<input type='hidden' name='" & "soil" & iZone & "' value='" & Math.Round(rtnZoneMeasuredMoistureLevel(iZoneActual) * 100) & "'>")
                             Else

@@ -461,7 +461,7 @@ Partial Module TouchASP
 1790:
                                 ' Strategy 3 uses measured moisture, per zone or per area. Other
                                 ' strategies use the calculated level.
-                                If rtiAreaControlStrategy(iArea) = 3 Then
+                                If rtiAreaControlStrategy(iArea) = rtiMEASURED Then
                                     If rtbAreaMoistureByZone(iArea) Then
 1800:
                                         nSoilLevel = rtnZoneMeasuredMoistureLevel(iServerCurrentZone)

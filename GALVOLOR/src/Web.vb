@@ -283,7 +283,7 @@ Partial Module TouchASP
                                         End If
                                         ' Strategies 3 and 4 use no monthly scaling (100 percent).
                                         ' Others use this month's percentage, indexed 0 to 11.
-                                        If rtiAreaControlStrategy(index) = 3 Or rtiAreaControlStrategy(index) = 4 Then
+                                        If rtiAreaControlStrategy(index) = rtiMEASURED Or rtiAreaControlStrategy(index) = rtiCALCULATED Then
                                             iValue = 100
                                         Else
                                             iValue = rtiAreaTimeFactorPercentage(index, Now.Month - 1)

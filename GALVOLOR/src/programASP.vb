@@ -184,7 +184,7 @@ Module ProgramASP
             iCount = 30
             For area As Short = 0 To 7
                 iCount = 40
-                If RTData.rtbAreaIsUsed(area) And RTData.rtiAreaControlStrategy(area) < 3 Then
+                If RTData.rtbAreaIsUsed(area) And RTData.rtiAreaControlStrategy(area) < RTData.rtiMEASURED Then
                     iCount = 50
                     If Not gAreaName(area) = "" Then
                         iCount = 60
@@ -391,7 +391,7 @@ Module ProgramASP
             iCount = 20
             For area = 0 To RTData.rtiAreaUbound
                 iCount = 30
-                If RTData.rtiAreaControlStrategy(area) < 3 And _
+                If RTData.rtiAreaControlStrategy(area) < RTData.rtiMEASURED And _
                         RTData.rtbAreaIsUsed(area) Then
                     iCount = 40
                     For x = 0 To 23
@@ -429,7 +429,7 @@ Module ProgramASP
                 ' Zones with an area below 0 are skipped.
                 If area >= 0 Then
                     iCount = 170
-                    If RTData.rtbAreaIsUsed(area) And RTData.rtiAreaControlStrategy(area) < 3 Then
+                    If RTData.rtbAreaIsUsed(area) And RTData.rtiAreaControlStrategy(area) < RTData.rtiMEASURED Then
                         iCount = 180
                         sDeviceCodeString = RTData.rtsZoneDeviceCode(iZone)
                         iCount = 190
