@@ -827,7 +827,7 @@ Partial Module ASPInit
                     ' passed as one quoted argument, so a MonitorAction of "2" gives "Irrigation
                     ' Active,600,2". Shell returns the new process ID, which is logged below.
                     If y = 0 Then
-                        rtiMonitorDetectedState = 0
+                        rtiMonitorDetectedState = rtMONITOR_UNDETECTED
                         y = Shell(gDataPath & Slash & "Bin" & Slash & "dalraTo" & Slash & "xapmcsMonitorRole.exe """ & "Irrigation Active,600," & Report0 & """", AppWinStyle.MinimizedFocus)
                         If rtbDebugLog Then
                             hsWritelog("dalraTo Debug", "CommonIniPost Starting New Monitor with PID=" & CStr(y))
@@ -837,7 +837,7 @@ Partial Module ASPInit
                 rtiBackupMode = iRoundRobin
                 gMonitorAction = Report0
             Else
-                rtiBackupMode = 0
+                rtiBackupMode = rtiNO_BACKUP
                 gMonitorAction = "0"
             End If
 

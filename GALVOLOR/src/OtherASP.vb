@@ -878,7 +878,7 @@ Module OtherASP
 290:
                 End If
                 Dim sSpace1, sSpace2, sMonitorRow As String
-300:            If rtiBackupMode <> 0 And rtiBackupMode <> 3 Then
+300:            If rtiBackupMode <> rtiNO_BACKUP And rtiBackupMode <> rtiMONITORED_BACKUP Then
 310:                sMonitorRow = "tablecellmisc"
 320:
                 Else
@@ -999,7 +999,7 @@ Module OtherASP
 20:         If rtiVersion = 0 Or rtiVersion = 1 Then
 30:             Exit Try
             End If
-50:         If rtiBackupMode <> 0 And rtiBackupMode <> 3 Then ' Changes for v2.1.0.9 Changes for v2.1.0.5
+50:         If rtiBackupMode <> rtiNO_BACKUP And rtiBackupMode <> rtiMONITORED_BACKUP Then ' Changes for v2.1.0.9 Changes for v2.1.0.5
 60:             sMonitorRow = "tablecellmisc"
 70:
             Else
@@ -1092,14 +1092,14 @@ Module OtherASP
 70:             .Add(FormatCell("Supplemental xAP Interface", TABLEHEADER, "3", "Center"))
 80:             .Add("</tr><tr>") ' Changes for v2.0.0.111 end
                 ' Changes for v2.2.0.2 begin
-90:             If rtiBackupMode <> 0 And rtiBackupMode <> 3 Then
+90:             If rtiBackupMode <> rtiNO_BACKUP And rtiBackupMode <> rtiMONITORED_BACKUP Then
 100:                sTableRow = "tablecellmisc"
 110:
                 Else
 120:                sTableRow = TABLEROWODD
 130:
                 End If
-140:            If gPrimaryPath = "" Or (rtiBackupMode <> 0 And rtiBackupMode <> 3) Then ' Changes for v2.2.0.37
+140:            If gPrimaryPath = "" Or (rtiBackupMode <> rtiNO_BACKUP And rtiBackupMode <> rtiMONITORED_BACKUP) Then ' Changes for v2.2.0.37
 150:                sUID = Plugin_XAP_UID
 160:
                 Else

@@ -105,7 +105,7 @@ Partial Friend Class RealTime
 470:                            Retval = ComputeET(LightFactor, Temperature, RH, Wind)
 480:
                             End If
-                            If rtiUseETHistoryMode = 2 AndAlso rtsETSuffix.Contains("(limited)") Then SourceSuffix = "limited"
+                            If rtiUseETHistoryMode = rtiET_LIMITED AndAlso rtsETSuffix.Contains("(limited)") Then SourceSuffix = "limited"
                         End If
                     End If
 490:
@@ -209,7 +209,7 @@ Partial Friend Class RealTime
         Try
 20:         If rtiVersion = 0 Then ComputeET = 0 : Exit Function
 
-50:         If rtiUseETHistoryMode = 1 Then
+50:         If rtiUseETHistoryMode = rtiET_HISTORY Then
 60:             ComputeET = rtnETHistory
                 ' This exit also skips the debug log and leaves rtsETSuffix unchanged.
                 Exit Function
@@ -277,7 +277,7 @@ Partial Friend Class RealTime
             End If
 
 510:        rtsETSuffix = " <small><font color='gray'>(calc)</font></small>"
-520:        If rtiUseETHistoryMode = 2 Then
+520:        If rtiUseETHistoryMode = rtiET_LIMITED Then
                 ' Local history dependent mode, compute a tolerance
 530:            Tolerance = rtnETHistory * rtnETLimit
 540:            If nRn < (rtnETHistory - Tolerance) Then
@@ -345,7 +345,7 @@ Partial Friend Class RealTime
         Try
 20:         If rtiVersion = 0 Then ComputeET0 = 0 : Exit Function
 
-50:         If rtiUseETHistoryMode = 1 Then
+50:         If rtiUseETHistoryMode = rtiET_HISTORY Then
 60:             ComputeET0 = rtnETHistory
                 Exit Function
             End If
@@ -419,7 +419,7 @@ Partial Friend Class RealTime
             End If
 
 510:        rtsETSuffix = " <small><font color='gray'>(calc)</font></small>"
-520:        If rtiUseETHistoryMode = 2 Then
+520:        If rtiUseETHistoryMode = rtiET_LIMITED Then
                 ' Local history dependent mode, compute a tolerance
 530:            Tolerance = rtnETHistory * rtnETLimit
 540:            If nET < (rtnETHistory - Tolerance) Then

@@ -255,13 +255,13 @@ Partial Friend Class RealTime
 			iStep = 20
 			bSyringTrigger = False
 			iStep = 30
-			If RTData.rtiSyringMode = 0 Then 'mode is off
+			If RTData.rtiSyringMode = RTData.rtiSYRING_DISABLE Then 'mode is off
 				iStep = 40
 				Exit Sub
 			End If
 
 			iStep = 60
-			If RTData.rtiSyringMode = 1 Then 'time
+			If RTData.rtiSyringMode = RTData.rtiSYRING_TIME Then 'time
 				iStep = 70
 				' Compares the full date and time, not just time of day.
 				If Now > RTData.rtdSyringTime Then 'time has arrived
@@ -270,7 +270,7 @@ Partial Friend Class RealTime
 					iStep = 90
 				End If
 				iStep = 100
-			ElseIf RTData.rtiSyringMode = 3 Then 'Temperature
+			ElseIf RTData.rtiSyringMode = RTData.rtiSYRING_TEMP Then 'Temperature
 				iStep = 110
 				If RTData.rtiTemperature > RTData.rtiSyringTemp Then
 					iStep = 120
@@ -278,7 +278,7 @@ Partial Friend Class RealTime
 					iStep = 130
 				End If
 				iStep = 140
-			ElseIf RTData.rtiSyringMode = 2 Then 'ET
+			ElseIf RTData.rtiSyringMode = RTData.rtiSYRING_ET Then 'ET
 				iStep = 150
 				If RTData.rtnET > RTData.rtnSyringET Then
 					iStep = 160

@@ -350,7 +350,7 @@ Partial Friend Class RealTime
         Dim sReportMsg As String
         Try
             ' Modes 0 and 3 run without a partner computer.
-            If rtiBackupMode = 0 Or rtiBackupMode = 3 Then Exit Sub ' no redundancy defined
+            If rtiBackupMode = rtiNO_BACKUP Or rtiBackupMode = rtiMONITORED_BACKUP Then Exit Sub ' no redundancy defined
 
             ' DateDiff counts minute boundaries crossed, so the timeout can fire up to a minute
             ' early. When the partner stops reporting, this computer takes control, and the
@@ -375,14 +375,14 @@ Partial Friend Class RealTime
                 If GlobalData.gMaster Then
                     sReportMsg = "irrigation active"
                 Else
-                    If rtiBackupMode = 1 Then ' standby computer, master still reporting
+                    If rtiBackupMode = rtiSTANDBY_BACKUP Then ' standby computer, master still reporting
                         sReportMsg = "irrigation standby"
                     Else
                         sReportMsg = "irrigation active"
                     End If
                 End If
             Else
-                If GlobalData.gMaster Or rtiBackupMode = 2 Then
+                If GlobalData.gMaster Or rtiBackupMode = rtiACTIVE_BACKUP Then
                     sReportMsg = "irrigation active"
                 Else
                     sReportMsg = "irrigation standby"

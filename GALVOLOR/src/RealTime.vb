@@ -519,9 +519,9 @@ Partial Friend Class RealTime
                     Call CheckAction()
                     iList = 550
 
-                    If RTData.rtiBackupMode = 3 Then
+                    If RTData.rtiBackupMode = RTData.rtiMONITORED_BACKUP Then
                         iList = 560
-                        If RTData.rtiMonitorDetectedState = 0 Then
+                        If RTData.rtiMonitorDetectedState = RTData.rtMONITOR_UNDETECTED Then
                             iList = 570
                             xapGlobal.SendXapBuffered("branelor.MonitorRole." & RTData.rtsThisComputer, _
                                                       "Homeseer.Role", _
@@ -536,7 +536,7 @@ Partial Friend Class RealTime
                                 iList = 590
                                 hsWritelog("dalraTo", "Backup Monitor function not detected after running for 10 minutes")
                                 iList = 600
-                                RTData.rtiMonitorDetectedState = 2
+                                RTData.rtiMonitorDetectedState = RTData.rtMONITOR_REPORTED
                                 iList = 610
 
                             End If

@@ -754,7 +754,7 @@ Module Sprinklers
                 iSetupXAPFieldsUsed = 50
             Else
                 iSetupXAPFieldsUsed = 60
-                rtiBackupMode = 0
+                rtiBackupMode = rtiNO_BACKUP
                 iSetupXAPFieldsUsed = 70
             End If
             iSetupXAPFieldsUsed = 80
@@ -801,7 +801,7 @@ Module Sprinklers
             If gRain8UPBDriver = 1 Then rtbXapBSC = True
             ' Messaging is switched on if any single feature needs it. All of them must be off for
             ' gXapMode to stay False.
-            gXapMode = gXapMode Or rtbXapBSC Or rtbXapWritelog Or gXapVoice Or rtbXapWeather Or rtiBackupMode <> 0 _
+            gXapMode = gXapMode Or rtbXapBSC Or rtbXapWritelog Or gXapVoice Or rtbXapWeather Or rtiBackupMode <> rtiNO_BACKUP _
                 Or rtiRFInterfaceOption = 1 Or rtiX10InterfaceOption = rtiX10_INTERFACE_XAP Or gRain8UPBDriver = 1 Or gRain8UPBDriver = 2
             iSetupXAPFieldsUsed = 260
             ' gXapAttempted only becomes True when startup succeeds. A failed attempt, or one
@@ -945,7 +945,7 @@ Module Sprinklers
                     iBackupFieldsUsed = 50
                     ' "Standby" is sent only when this instance is not master and the backup mode
                     ' is 1. Every other case reports "Active".
-                    If gMaster = False And rtiBackupMode = 1 Then
+                    If gMaster = False And rtiBackupMode = rtiSTANDBY_BACKUP Then
                         iBackupFieldsUsed = 60
                         message = "Irrigation Standby"
                         iBackupFieldsUsed = 70

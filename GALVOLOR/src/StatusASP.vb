@@ -474,7 +474,7 @@ Module StatusASP
                                 index = Val(sDC.Substring(1))
                                 ' In backup modes 0 and 3, devices 89 and 90 on the main house
                                 ' code are never listed.
-                                If rtiBackupMode = 0 Or rtiBackupMode = 3 Then
+                                If rtiBackupMode = rtiNO_BACKUP Or rtiBackupMode = rtiMONITORED_BACKUP Then
                                     If sDCCode = rtsHouseCode Then
                                         If index = 89 Or index = 90 Then
                                             bDevice_OK = False

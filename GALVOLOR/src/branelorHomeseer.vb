@@ -1612,7 +1612,7 @@ GotIt:
             iState = 20
             ' When gMaster is False the command is dropped unless rtiBackupMode is 2. ExecX10NoLog
             ' has no such check.
-            If gMaster = False And rtiBackupMode <> 2 Then
+            If gMaster = False And rtiBackupMode <> rtiACTIVE_BACKUP Then
                 iState = 30
                 Exit Sub
             Else

@@ -98,7 +98,7 @@ Module ProcessLauncher
                 RTData.rtiBackupMode = Val(.[Read]("Homeseer Devices", "BackupMode", "0"))
 
                 iCount = 170
-                If bXAPHub = True Or RTData.rtiBackupMode = 3 Then
+                If bXAPHub = True Or RTData.rtiBackupMode = RTData.rtiMONITORED_BACKUP Then
                     iCount = 180
                     sPath = GlobalData.gHomeseerPath & GlobalData.Slash & "Bin" & GlobalData.Slash & "dalraTo" & GlobalData.Slash
 

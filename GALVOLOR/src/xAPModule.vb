@@ -907,11 +907,11 @@ Public Sub ReadMessage(ByVal sMessage As String)
             iProfileItem = 4090
             sTemp = ""
             iProfileItem = 4100
-            If gPrimaryPath = "" Or (rtiBackupMode <> 0 And rtiBackupMode <> 3) Then 'no backup or using backup role as an active
+            If gPrimaryPath = "" Or (rtiBackupMode <> rtiNO_BACKUP And rtiBackupMode <> rtiMONITORED_BACKUP) Then 'no backup or using backup role as an active
                 iProfileItem = 4110
                 sTemp = "Irrigation Active"
                 iProfileItem = 4120
-            ElseIf rtiBackupMode = 1 And gPrimaryPath <> "" Then
+            ElseIf rtiBackupMode = rtiSTANDBY_BACKUP And gPrimaryPath <> "" Then
                 iProfileItem = 4130
                 If gMaster Then
                     iProfileItem = 4140
@@ -927,7 +927,7 @@ Public Sub ReadMessage(ByVal sMessage As String)
             iProfileItem = 4190
             If sCommand = "any" Or sCommand = sTemp.ToLower Then
                 iProfileItem = 4200
-                If gMaster Or rtiBackupMode = 2 Then
+                If gMaster Or rtiBackupMode = rtiACTIVE_BACKUP Then
                     iProfileItem = 4210
                     sTemp = "Irrigation Active"
                     iProfileItem = 4220
@@ -968,7 +968,7 @@ Public Sub ReadMessage(ByVal sMessage As String)
                     iProfileItem = 4360
                     FormatHTML(90, System.Net.WebUtility.HtmlEncode(sCommand), True)
                     iProfileItem = 4370
-                    If rtiBackupMode = 1 Then
+                    If rtiBackupMode = rtiSTANDBY_BACKUP Then
                         iProfileItem = 4380
                         If gMaster Then
                             iProfileItem = 4390
@@ -1010,17 +1010,17 @@ Public Sub ReadMessage(ByVal sMessage As String)
                         iProfileItem = 4570
                     End If
                     iProfileItem = 4580
-                ElseIf rtiBackupMode = 3 And rtiMonitorDetectedState <> 1 Then 'monitoring command from our computer monitor
+                ElseIf rtiBackupMode = rtiMONITORED_BACKUP And rtiMonitorDetectedState <> rtMONITOR_DETECTED Then 'monitoring command from our computer monitor
                     iProfileItem = 4590
                     If oMsg.CompareSource("branelor.MonitorRole." & rtsThisComputer) Then
                         iProfileItem = 4600
-                        If rtiMonitorDetectedState = 2 Then
+                        If rtiMonitorDetectedState = rtMONITOR_REPORTED Then
                             iProfileItem = 4610
                             hsWritelogNoBlink("dalraTo", "Backup monitor has now been detected")
                             iProfileItem = 4620
                         End If
                         iProfileItem = 4630
-                        rtiMonitorDetectedState = 1
+                        rtiMonitorDetectedState = rtMONITOR_DETECTED
                         iProfileItem = 4640
                     End If
                     iProfileItem = 4650

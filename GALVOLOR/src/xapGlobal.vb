@@ -56,7 +56,7 @@ Module XapAppModule
 140:
                 Else
 150:
-                    rtiBackupMode = 0
+                    rtiBackupMode = rtiNO_BACKUP
 160:
                 End If
 
@@ -96,7 +96,7 @@ Module XapAppModule
 280:
                 gXapVoice = (Replace(.Read("Homeseer Devices", "XapVoice", ""), """", "") = "1")
 290:
-                gXapMode = rtbXapBSC Or rtbXapWritelog Or gXapVoice Or rtiBackupMode <> 0
+                gXapMode = rtbXapBSC Or rtbXapWritelog Or gXapVoice Or rtiBackupMode <> rtiNO_BACKUP
 300:
                 gXapUsingWeatherXML = False
 
@@ -190,7 +190,7 @@ Module XapAppModule
 50:
                     gPrimaryPath = ""
 60:
-                ElseIf gPrimaryPath.ToLower = gDefaultPrimaryPath.ToLower Or rtiBackupMode = 0 Or rtiBackupMode = 3 Then
+                ElseIf gPrimaryPath.ToLower = gDefaultPrimaryPath.ToLower Or rtiBackupMode = rtiNO_BACKUP Or rtiBackupMode = rtiMONITORED_BACKUP Then
 70:
                     ' A primary path equal to this computer's own default (case-insensitive), or
                     ' backup mode 0 or 3, means there is no separate primary.
@@ -211,7 +211,7 @@ Module XapAppModule
                     gPrimaryPath = ""
 140:
                     ' Backup mode is dropped so InitXap does not count it toward gXapMode.
-                    rtiBackupMode = 0
+                    rtiBackupMode = rtiNO_BACKUP
                     SetPrimaryPath = Plugin_XAP_UID
                 Else
 170:
