@@ -410,7 +410,7 @@ Public Class CommandFusion
                                         If sValue = m_Password Then
                                             sendList.Enqueue("p=ok" & msg.clientID.ToString)
                                         Else
-                                            sendList.Enqueue("p=ok" & msg.clientID.ToString) 'no password error msg defined, display OK is the best we can do 
+                                            ' no password error msg defined, so a wrong password gets no reply and the panel is not let in
                                         End If
 
                                     ElseIf sPart.StartsWith("i=") Then

@@ -247,6 +247,10 @@ Public Class XapTests
         Using oPanel As New System.Net.Sockets.TcpClient(GALVOLOR.GlobalData.gHostIP, iPort)
             Dim oStream As NetworkStream = oPanel.GetStream()
             oStream.ReadTimeout = 200
+            ' a wrong password is not accepted: the screen asked for next comes without "p=ok"
+            Panel(oStream, "p=wrong")
+            Panel(oStream, "i=")
+            Assert.DoesNotContain("p=ok", PanelReads(oStream, "s35="))
             Panel(oStream, "p=secret")
             Assert.Contains("p=ok", PanelReads(oStream, "p=ok"))
             Panel(oStream, "i=")
