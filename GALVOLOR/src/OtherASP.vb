@@ -96,7 +96,7 @@ Module OtherASP
                 End If
             ElseIf hsForm(oRequest, "email") <> "" Then
                 Dim sFile As String
-                sFile = rtsDebugFolder & Slash & hsForm(oRequest, "email")
+                sFile = rtsDebugFolder & Slash & System.IO.Path.GetFileName(hsForm(oRequest, "email"))
                 sFile = CacheFile(sFile)
                 CompressFile(sFile)
                 sFile = Replace(sFile, ".txt", ".gz")
@@ -1771,6 +1771,9 @@ Module OtherASP
 20:         If sPath = "" Then
                 Exit Try
             End If
+            ' Only an upload saved in the cache folder is moved, under its own file name.
+            sPath = gDataPath & Slash & "HTML" & Slash & "Cache" & Slash & System.IO.Path.GetFileName(sPath)
+            sName = System.IO.Path.GetFileName(sName)
 50:         If System.IO.File.Exists(sPath) Then ' Changes for v2.0.0.111
                 iPos = InStrRev(sPath, Slash)
                 If iPos = 0 Then ' Changes for v2.1.0.56
@@ -1815,7 +1818,7 @@ Module OtherASP
             i = 0
             Do While i <= iBackupCount - 1
                 sDeleteVersion = "DeleteDLL" & i
-                sDelete = hsForm(oRequest, sDeleteVersion)
+                sDelete = System.IO.Path.GetFileName(hsForm(oRequest, sDeleteVersion))
                 If sDelete <> "" Then
                     If System.IO.File.Exists(gDataPath & Slash & "Backup" & Slash & sDelete) Then
                         System.IO.File.Delete(gDataPath & Slash & "Backup" & Slash & sDelete)
@@ -1828,6 +1831,8 @@ Module OtherASP
             If sRestart <> "" Then
                 If sRestart.Substring(0, 5).ToLower = "http:" Then
                     Try
+                        ' Only the update address that the version check offers is downloaded.
+                        If InStr(Replace(hs.DeviceString(rtsHouseCode & 94), " ", ""), "=" & sRestart & ">") = 0 Then Throw New Exception("not the offered update")
                         Dim VersionURL As String = sRestart
                         Dim objByteArray As Byte()
                         Using objWebClient As New System.Net.WebClient()
@@ -1858,6 +1863,7 @@ Module OtherASP
                 Else
                     Try
                         If System.IO.File.Exists(gDataPath & Slash & "~update") Then System.IO.File.Delete(gDataPath & Slash & "~update")
+                        sRestart = System.IO.Path.GetFileName(sRestart)
                         If System.IO.File.Exists(gDataPath & Slash & "Backup" & Slash & sRestart) Then
                             System.IO.File.Copy(gDataPath & Slash & "Backup" & Slash & sRestart, gDataPath & Slash & "~update")
                             rtbRestart = True
@@ -1877,7 +1883,7 @@ Module OtherASP
             Dim sSourceUpload As String
             Dim sFile As String
             Dim sFileLast As String
-30:         sLoadConfig = Trim(hsForm(oRequest, "LoadConfig"))
+30:         sLoadConfig = System.IO.Path.GetFileName(Trim(hsForm(oRequest, "LoadConfig")))
 40:         sSaveConfig = hsForm(oRequest, "SaveConfig")
             sSourceUpload = hsForm(oRequest, "IniUpload")
 50:         If sLoadConfig <> "" Then
@@ -1906,7 +1912,7 @@ Module OtherASP
                     AcceptConfigSelections = 1
                 End If
             ElseIf sSaveConfig <> "" Then
-80:             sSaveConfig = Trim(hsForm(oRequest, "ConfigName"))
+80:             sSaveConfig = System.IO.Path.GetFileName(Trim(hsForm(oRequest, "ConfigName")))
 90:             If sSaveConfig <> "" Then
 101:                hs.FlushIniCache()
                     Dim sFileSource As String
@@ -1951,7 +1957,7 @@ Module OtherASP
                 End If
             ElseIf hsForm(oRequest, "RestoreBackup") <> "" Then
                 ' Changes for v2.1.0.48 begin
-370:            sFileLast = gDataPath & Slash & "Config" & Slash & hsForm(oRequest, "RestoreBackup")
+370:            sFileLast = gDataPath & Slash & "Config" & Slash & System.IO.Path.GetFileName(hsForm(oRequest, "RestoreBackup"))
 380:            sFile = gDataPath & Slash & "Config" & Slash & "dalraTo.ini"
 390:            If System.IO.File.Exists(sFileLast) Then
 400:                CloseAllPorts()

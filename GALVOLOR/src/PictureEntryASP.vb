@@ -262,6 +262,8 @@ Module PictureEntryASP
 			If _Temp.Length - 1 > 0 Then
 				sTempFile = _Temp(0)
 			End If
+			' Only an upload saved in the cache folder is moved, under its own file name.
+			If sTempFile <> "" Then sTempFile = gDataPath & Slash & "HTML" & Slash & "Cache" & Slash & Path.GetFileName(sTempFile)
 
 			_HSExists = hs.DeviceExists(sDCPassed)
 			If _HSExists > -1 Then

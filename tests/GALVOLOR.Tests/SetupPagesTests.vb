@@ -317,8 +317,11 @@ Public Class SetupPagesTests
         Dim sServed As String = Path.Combine(oProgram.DataPath, "HTML", "dalraTo", "update.jpg")
         Dim sUpdate As String = Path.Combine(oProgram.DataPath, "~update")
         File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "xunit.core.dll"), sServed, True)
+        ' the update the version check offers (as the Other page lists it)
+        Dim sUrl As String = "http://localhost:" & oProgram.Port & "/dalraTo/update.jpg"
+        GALVOLOR.GlobalData.hs.SetDeviceString(GALVOLOR.RTData.rtsHouseCode & 94, "<font color='red'>2.9.9<br><a href=" & sUrl & ">Update</a><br></font>")
         Try
-            Dim sPage As String = SaveMultipart("/other", "", "", Nothing, "restart", "http://localhost:" & oProgram.Port & "/dalraTo/update.jpg")
+            Dim sPage As String = SaveMultipart("/other", "", "", Nothing, "restart", sUrl)
             Assert.Contains("Updating and Reinitializing", sPage)
             Assert.Equal(New FileInfo(sServed).Length, New FileInfo(sUpdate).Length)
             Assert.True(GALVOLOR.RTData.rtbRestart)
