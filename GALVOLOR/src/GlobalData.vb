@@ -38,6 +38,8 @@ Module GlobalData
     Public gBSCCollection As Queue(Of xapQueuedMessage)
     Public gXapUsingWeatherXML As Boolean
     Public Const BSC_SEND_INTERVAL As Short = 200
+    ' Shown in a password field in place of a stored password; posted back unchanged, it keeps it.
+    Public Const KEPT_PASSWORD As String = "********"
 
     ''' <summary>
     ''' The public constants for the project

@@ -290,10 +290,10 @@ Partial Module Rain8ASP
             sPassword = hsForm(oRequest, "EtherPassword")
             ' Input over 30 characters is replaced before encryption.
             If sPassword.Length > 30 Then sPassword = "pw" 'prevents a hack
-            ' An empty password is stored empty rather than encrypted.
+            ' An empty password is stored empty rather than encrypted; the shown placeholder keeps the stored one.
             If sPassword = "" Then
                 GlobalData.hs.SaveIniSetting("RAIN8SETUP", "EtherPassword", "", "dalraTo.ini")
-            Else
+            ElseIf sPassword <> KEPT_PASSWORD Then
                 GlobalData.hs.SaveIniSetting("RAIN8SETUP", "EtherPassword", CryptVBS(sPassword, "Ether"), "dalraTo.ini")
             End If
             GlobalData.hs.SaveIniSetting("RAIN8SETUP", "EtherPollOption", hsForm(oRequest, "EtherPollOption"), "dalraTo.ini")

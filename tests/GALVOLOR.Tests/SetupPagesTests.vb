@@ -288,6 +288,11 @@ Public Class SetupPagesTests
             Assert.Equal(45, CInt(GALVOLOR.GlobalData.gCalendarDays))
             Assert.Equal("gardener", GALVOLOR.GlobalData.gLoginUserName)
             Assert.Equal("Hose-42", GALVOLOR.GlobalData.gLoginPassword)
+            ' the page holds a placeholder, not the password, and saving it back keeps the password
+            Dim sShown As String = Text.RegularExpressions.Regex.Match(oProgram.GetPage("/other"), "value='([^']*)' name='LoginPassword'").Groups(1).Value
+            Assert.NotEqual("Hose-42", sShown)
+            SaveMultipart("/other", "", "", Nothing, "Version", "2", "ServerPort", CStr(oProgram.Port), "UseSQL", "3", "Database", sDatabase, "LoginUsername", "gardener", "LoginPassword", sShown)
+            Assert.Equal("Hose-42", GALVOLOR.GlobalData.gLoginPassword)
             Assert.Contains("name='Version' value='2' checked", sPage)
             Assert.Contains("General Status", oProgram.GetPage("/status"))
         Finally
