@@ -241,8 +241,7 @@ Partial Module InterviewASP
 
         SetInterviewProgress = 0
         ' All 51 done flags are rewritten on every post. A step without a checkbox on the posted
-        ' page reads as unchecked and is saved as "0". That covers steps above the version and
-        ' boxes cut off after step 25.
+        ' page reads as unchecked and is saved as "0". That covers steps above the version.
         For i = 0 To 50 Step 1
             sKey = "InterviewDone" & i
             ' The step named by sCompletedTitle is always marked done, whatever its checkbox said.
@@ -328,14 +327,14 @@ Partial Module InterviewASP
                             .Add("<a href=""javascript:void(0);"" onmouseover=""return overlib('" & sInterviewTitle(i) & "');"" onmouseout=""return nd();"">")
                             .Add("<input type='checkbox' value='1' name='" & sKey & "'" & InterviewCheckbox(sKey) & "></a>")
                             ' The box for step i is already written before this check. So when the
-                            ' loop stops, the first box from step 25 on is still shown.
+                            ' later boxes are hidden, the first box from step 25 on is still shown.
                             If i >= 25 Then     ' move to second row of progress
                                 ' Only for version 2: the first applicable step from 25 on starts
-                                ' a second row, but only if step i - 1 is done. Otherwise no later
-                                ' boxes are listed. Example: step 24 undone shows boxes 0 to 25
-                                ' and nothing after.
+                                ' a second row, shown only if step i - 1 is done. Otherwise the
+                                ' later boxes are hidden but still posted, so they keep their state.
+                                ' Example: step 24 undone shows boxes 0 to 25 and hides the rest.
                                 If lRowCount = 1 And RTData.rtiVersion = 2 Then
-                                    If Not InterviewBoolean("InterviewDone" & (i - 1)) Then Exit For
+                                    If Not InterviewBoolean("InterviewDone" & (i - 1)) Then .Add("<span style='display:none'>")
                                     .Add("<br>")
                                     lRowCount = 2
                                 End If

@@ -431,6 +431,9 @@ Public Class SetupPagesTests
             Assert.True(GALVOLOR.GlobalData.gInterviewComplete)
             Assert.Equal(0.7F, GALVOLOR.RTData.rtnETLimit, 3)
             Assert.Contains("value='70' name='ETLimit'", oProgram.GetPage("/sensor"))
+            ' step 24 unchecked and done again: the steps after it keep their done state
+            sPage = InterviewAdvance(InterviewAdvance(sPage.Replace("name='InterviewDone24' checked", "name='InterviewDone24'")))
+            Assert.Equal("1", IniValue("Interview", "InterviewDone30", "dalraTo_Interview.ini"))
         Finally
             SaveMultipart("/other", "", "", Nothing, "Version", CStr(iVersion), "ServerPort", CStr(oProgram.Port), "UseSQL", "3", "Database", sDatabase)
             RestoreIni(dKept)
