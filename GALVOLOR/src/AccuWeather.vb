@@ -470,11 +470,11 @@ Module AccuWeather
                                 xmlWindSpeed = CStr(Math.Round(CDbl(CStr(Val(xmlWindSpeed) * 1.60934398))))
 
                             ElseIf rtbMetricWind And Not bWindSpeedF Then
-                                xmlWindSpeed = CStr(Math.Round(CDbl(CStr(Val(xmlWindSpeed) / 3.6))))
+                                xmlWindSpeed = CStr(Math.Round(CDbl(CStr(Val(xmlWindSpeed) * 3.6))))
 
                             ElseIf Not bWindSpeedF And Not rtbMetricWind Then
-                                ' Example: 10 gives 4.47, which rounds to 4.
-                                xmlWindSpeed = CStr(Math.Round(CDbl(CStr(Val(xmlWindSpeed) / 2.23693629))))
+                                ' Example: 10 gives 22.37, which rounds to 22.
+                                xmlWindSpeed = CStr(Math.Round(CDbl(CStr(Val(xmlWindSpeed) * 2.23693629))))
                             End If
 
                         Case "humidity"

@@ -196,17 +196,17 @@ Module LocalWeather
                                     Else
                                         'kph to mph
                                         istep = 520
-                                        sValue = Math.Round(CDbl(CStr(Database.ValNum(sValue) * 1.60934398)))
+                                        sValue = Math.Round(CDbl(CStr(Database.ValNum(sValue) / 1.60934398)))
                                         istep = 530
                                     End If
                                     istep = 540
                                 Else
                                     'gw is in US units
                                     istep = 550
-                                    If rtbMetricTemp Then
+                                    If rtbMetricWind Then
                                         'mph to kph
                                         istep = 560
-                                        sValue = Math.Round(CDbl(CStr(Database.ValNum(sValue) / 1.60934398)))
+                                        sValue = Math.Round(CDbl(CStr(Database.ValNum(sValue) * 1.60934398)))
                                         istep = 570
                                     End If
                                     istep = 580

@@ -197,10 +197,17 @@ Public Class WeatherTests
 
     <Fact>
     Public Sub WeatherHawkStationReachesSensors()
-        SaveSensorPage(New NameValueCollection From {{"WeatherHawkIP", "127.0.0.1:" & oStandIn.Server.Port}, {"WeatherSensorSource1", "5"}})
+        SaveSensorPage(New NameValueCollection From {{"WeatherHawkIP", "127.0.0.1:" & oStandIn.Server.Port}, {"WeatherSensorSource1", "5"}, {"WeatherSensorSource3", "5"}, {"rtbMetricWind", "1"}})
         oStandIn.SetWeather("Humidity", "52")
-        Assert.True(Polled(Sub() GALVOLOR.LocalWeather.GetWeatherHawk(), Function() GALVOLOR.RTData.rtoHumiditySensor.Current = "52"))
-        Assert.Contains("(WH)", StatusText(71))
+        oStandIn.SetWeather("WindMph", "10")
+        Try
+            Assert.True(Polled(Sub() GALVOLOR.LocalWeather.GetWeatherHawk(), Function() GALVOLOR.RTData.rtoHumiditySensor.Current = "52"))
+            Assert.Contains("(WH)", StatusText(71))
+            ' the station's 10 mph is shown in km/h
+            Assert.Equal("16", GALVOLOR.RTData.rtoWindSensor.Current)
+        Finally
+            SaveSensorPage(New NameValueCollection From {{"rtbMetricWind", "0"}})
+        End Try
     End Sub
 
     <Fact>
