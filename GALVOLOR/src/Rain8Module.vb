@@ -905,7 +905,7 @@ Module Rain8Module
 
                             ' Candidate day checks inside a limit that wraps from one day to the next
 
-                            iMinutesUsed = dEnd + 1440 - iCandidateMinutesSinceMidnight
+                            iMinutesUsed = (dEnd + 1440 - iCandidateMinutesSinceMidnight) Mod 1440
                             bInside = True
 
                         ElseIf dEnd > dStart And (iCandidateMinutesSinceMidnight >= dStart And iCandidateMinutesSinceMidnight < dEnd) Then
