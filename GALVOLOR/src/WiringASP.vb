@@ -492,9 +492,11 @@ Module WiringASP
                 Next
             Next
 
+            sIni = hs.GetIniSetting("WIRING", "PicturePath", "", "dalraTo.ini")
             Call hs.ClearINISection("WIRING", "dalraTo.ini")
             sDC = ""
-            sIni = hs.GetIniSetting("WIRING", "PicturePath", "", "dalraTo.ini")
+            ' The picture settings are not on the form, so they are written back as they were.
+            If sIni <> "" Then hs.SaveIniSetting("WIRING", "PicturePath", sIni, "dalraTo.ini")
             For i = 0 To nMaxBanks
 
                 hs.SaveIniSetting("WIRING", "HarnessName" & i, hsForm(oRequest, "HarnessName" & i), "dalraTo.ini")
@@ -508,6 +510,7 @@ Module WiringASP
                 End If
                 For j = 0 To nMaxWires(i)
                     sKey = i & "_" & j
+                    If dic(sKey) <> "" Then hs.SaveIniSetting("WIRING", "WiringPicture" & sKey, dic(sKey), "dalraTo.ini")
 
                     sValve = Trim(hsForm(oRequest, "Valve" & sKey))
                     If sValve <> "" Then

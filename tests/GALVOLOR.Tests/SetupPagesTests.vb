@@ -165,8 +165,11 @@ Public Class SetupPagesTests
     Public Sub WiringAndLayoutPagesAssignValvesToAreas()
         Dim dKept = KeepIni()
         Try
+            GALVOLOR.GlobalData.hs.SaveIniSetting("WIRING", "WiringPicture0_0", "lawn.jpg", "dalraTo.ini")
             DefineValves()
             Assert.Equal("NET:1:1", IniValue("WIRING", "Valve0_0"))
+            ' the picture settings, which the form does not carry, are kept
+            Assert.Equal("lawn.jpg", IniValue("WIRING", "WiringPicture0_0"))
             Assert.True(GALVOLOR.GlobalData.Rain8UnitDictionary("NET:1:1").InUse)
             Dim sLayout As String = oProgram.GetPage("/layout")
             Assert.Contains("value='NET:1:2'", sLayout)
