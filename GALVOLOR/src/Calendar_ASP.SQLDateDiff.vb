@@ -13,7 +13,7 @@ Partial Module Calendar_ASP
         ElseIf GlobalData.UseSQL Then
             Return "CONVERT(INT,DATEDIFF(day," & sStartYear & ",[SampleDate])/" & sDaySpan & ")"
         ElseIf GlobalData.UseSQLite Then
-            Return "ROUND((julianday(SampleDate)-julianday(" & sStartYear & "))/" & sDaySpan & ")"
+            Return "CAST((julianday(SampleDate)-julianday(" & sStartYear & "))/" & sDaySpan & " AS INTEGER)"
         Else
             Return "INT(DateDiff(""d""," & sStartYear & ",[SampleDate])/" & sDaySpan & ")"
         End If

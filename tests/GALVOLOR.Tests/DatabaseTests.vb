@@ -157,7 +157,13 @@ Public Class DatabaseTests
                 Try
                     GlobalData.gUseFlash = False
                     Run("INSERT INTO Sensors (SampleDate, Wind) VALUES (@p0, @p1)", Common.StdTime(New Date(Now.Year, 6, 15)), 1500)
-                    Assert.Contains("tablecellmisc'>15<", oProgram.GetPage("/calendar" & RTData.rtsHouseCode & "67_A"))
+                    ' days 1 and 4 of the year fall in its first week, whose bar shows the larger, as the next (carried on) does
+                    Run("INSERT INTO Sensors (SampleDate, Wind) VALUES (@p0, @p1)", Common.StdTime(New Date(Now.Year, 1, 2)), 1100)
+                    Run("INSERT INTO Sensors (SampleDate, Wind) VALUES (@p0, @p1)", Common.StdTime(New Date(Now.Year, 1, 5)), 1200)
+                    Dim sPage As String = oProgram.GetPage("/calendar" & RTData.rtsHouseCode & "67_A")
+                    Assert.Contains("tablecellmisc'>15<", sPage)
+                    Dim aBars = Text.RegularExpressions.Regex.Matches(sPage, "green4.gif' Height='(\d+)'")
+                    Assert.Equal(aBars(1).Groups(1).Value, aBars(0).Groups(1).Value)
                 Finally
                     GlobalData.gUseFlash = bFlash
                 End Try
