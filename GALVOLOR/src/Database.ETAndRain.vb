@@ -148,7 +148,7 @@ Partial Module Database
                 RTData.rtoForecastIconSensor.Source = enumObjects.eDeviceVal Then
                 ' The device string decodes to one icon code per day, with day 1 at index 0.
                 Dim bVals() As Short = Database.GetIconValueArray(hs.DeviceString(RTData.rtoForecastIconSensor.TargetDC), "Weather/")
-                For i = 1 To jDays
+                For i = 1 To iDays
                     rFR += RainForIcon(CStr(bVals(i - 1)))
                 Next i
             End If
