@@ -489,6 +489,9 @@ Friend Class Rain8UPB
                 ' kept for a later reply.
                 If Not Rain8UPBSendTimer.Enabled Then
                     GlobalData.gUPBCommBuffer = ""
+                ElseIf iEndMarker <= 1 Then
+                    ' No whole reply yet: the rest waits for more data.
+                    Exit Do
                 End If
 
             Loop
