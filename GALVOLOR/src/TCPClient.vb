@@ -102,8 +102,8 @@ Friend Class TCPClient
                 rtoINET_Timer(0).Stop()
                 ' Set before the thread starts, since the thread reads the URL from this field.
                 URL0 = sURL
-                ' An earlier thread for this slot is not stopped; it runs on and can still write
-                ' its result.
+                ' An earlier thread for this slot is not stopped; it runs on, but drops its result
+                ' once this one has replaced it.
                 thread0 = Nothing
                 thread0 = New Thread(AddressOf DownloadURL0)
                 rtoINET_Timer(0).Start()
@@ -182,6 +182,8 @@ Friend Class TCPClient
                 uri = URL0
 20:             rtsINET_Data(index) = ""
                 Bytes = Client.DownloadData(uri)
+                ' A request made for this slot since then takes over its timer, data and file.
+                If Thread.CurrentThread IsNot thread0 Then Exit Sub
                 ' ASCII decoding turns every byte above 127 into "?".
                 rtsINET_Data(index) = System.Text.Encoding.ASCII.GetString(Bytes)
                 Bytes = Nothing
@@ -211,6 +213,7 @@ Friend Class TCPClient
 20:             rtsINET_Data(index) = ""
                 uri = URL1
                 Bytes = Client.DownloadData(uri)
+                If Thread.CurrentThread IsNot thread1 Then Exit Sub
                 rtsINET_Data(index) = System.Text.Encoding.ASCII.GetString(Bytes)
                 Bytes = Nothing
                 Client.Dispose()
@@ -236,6 +239,7 @@ Friend Class TCPClient
 20:             rtsINET_Data(index) = ""
                 uri = URL2
                 Bytes = Client.DownloadData(uri)
+                If Thread.CurrentThread IsNot thread2 Then Exit Sub
                 rtsINET_Data(index) = System.Text.Encoding.ASCII.GetString(Bytes)
                 Bytes = Nothing
                 Client.Dispose()
@@ -262,6 +266,7 @@ Friend Class TCPClient
 
                 uri = URL3
                 Bytes = Client.DownloadData(uri)
+                If Thread.CurrentThread IsNot thread3 Then Exit Sub
                 rtsINET_Data(index) = System.Text.Encoding.ASCII.GetString(Bytes)
                 Bytes = Nothing
                 Client.Dispose()
@@ -287,6 +292,7 @@ Friend Class TCPClient
 20:             rtsINET_Data(index) = ""
                 uri = URL4
                 Bytes = Client.DownloadData(uri)
+                If Thread.CurrentThread IsNot thread4 Then Exit Sub
                 rtsINET_Data(index) = System.Text.Encoding.ASCII.GetString(Bytes)
                 Bytes = Nothing
                 Client.Dispose()
@@ -312,6 +318,7 @@ Friend Class TCPClient
 20:             rtsINET_Data(index) = ""
                 uri = URL5
                 Bytes = Client.DownloadData(uri)
+                If Thread.CurrentThread IsNot thread5 Then Exit Sub
                 rtsINET_Data(index) = System.Text.Encoding.ASCII.GetString(Bytes)
                 Bytes = Nothing
                 Client.Dispose()
@@ -337,6 +344,7 @@ Friend Class TCPClient
 20:             rtsINET_Data(index) = ""
                 uri = URL6
                 Bytes = Client.DownloadData(uri)
+                If Thread.CurrentThread IsNot thread6 Then Exit Sub
                 rtsINET_Data(index) = System.Text.Encoding.ASCII.GetString(Bytes)
                 Bytes = Nothing
                 Client.Dispose()
@@ -362,6 +370,7 @@ Friend Class TCPClient
             Using Client As New WebClient
                 uri = URL7
                 Bytes = Client.DownloadData(uri)
+                If Thread.CurrentThread IsNot thread7 Then Exit Sub
                 rtsINET_Data(index) = System.Text.Encoding.ASCII.GetString(Bytes)
                 Bytes = Nothing
                 Client.Dispose()
@@ -387,6 +396,7 @@ Friend Class TCPClient
                 uri = URL8
 20:             rtsINET_Data(index) = ""
                 Bytes = Client.DownloadData(uri)
+                If Thread.CurrentThread IsNot thread8 Then Exit Sub
                 rtsINET_Data(index) = System.Text.Encoding.ASCII.GetString(Bytes)
                 Bytes = Nothing
                 Client.Dispose()
