@@ -714,6 +714,7 @@ Public Sub ReadMessage(ByVal sMessage As String)
                         iProfileItem = 3160
                         bTemp = True
                         iProfileItem = 3170
+                        Exit For
                     End If
                     iProfileItem = 3180
                 Next iFound
