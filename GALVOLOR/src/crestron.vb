@@ -199,7 +199,7 @@ Friend Class Crestron
                     Next
 
                     lLine = 120
-                    ' A frame is three bytes (0x40, unit, command), so the loop needs at least
+                    ' A frame is three bytes (0x40, unit, command, or 0x20 0x55 0x55 for all off), so the loop needs at least
                     ' three queued bytes before the two Dequeue calls after a start byte. Shorter
                     ' tails stay queued for the next event. Example: xx 40 01 31 40 drops xx,
                     ' handles 40 01 31 and keeps the last 40.
@@ -207,9 +207,9 @@ Friend Class Crestron
                         byteRead = CrestronReceiveQueue.Dequeue()
 
                         lLine = 140
-                        ' Any byte other than 0x40 is dropped one at a time, so the reader
+                        ' Any byte other than 0x40 or 0x20 is dropped one at a time, so the reader
                         ' realigns on the next start byte.
-                        If byteRead <> &H40 Then
+                        If byteRead <> &H40 And byteRead <> &H20 Then
                             lLine = 150
                             HexData &= " | Looking for Mode and Discarding " & ToHex(byteRead)
                             lLine = 170
@@ -227,7 +227,7 @@ Friend Class Crestron
                                 Dim byteArray() As Byte = {&H70, iUnit, iCmd} 'find
                                 SendCrestronOut(byteArray, "Find")
                                 lLine = 240
-                            ElseIf iCmd = &H20 Then 'All off
+                            ElseIf byteRead = &H20 Then 'All off
                                 lLine = 250
                                 If iUnit = &H55 And iCmd = &H55 Then
                                     'Old Code - Only One Valid Command
