@@ -920,11 +920,11 @@ Module Rain8Module
                         If bInside Then
 
                             ' If another window starts exactly where this one ends, that window's
-                            ' raw end value is added. The search stops at the first window whose
-                            ' end is 0.
+                            ' minutes up to its end are added. The search stops at the first window
+                            ' whose end is 0.
                             For ii = 0 To 2
                                 If RTData.rtiDontWaterHoursStart(ii) = dEnd Then
-                                    iMinutesUsed += RTData.rtiDontWaterHoursEnd(ii)
+                                    iMinutesUsed += (RTData.rtiDontWaterHoursEnd(ii) - dEnd + 1440) Mod 1440
                                     Exit For
                                 ElseIf RTData.rtiDontWaterHoursEnd(ii) = 0 Then
                                     Exit For

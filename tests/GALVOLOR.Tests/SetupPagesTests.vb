@@ -112,7 +112,7 @@ Public Class SetupPagesTests
         Try
             Dim sPage As String = Save("/site", "DontDayOfWeek_3", "1", "DontWindSpeed", "12", "DontWindMinutes", "40", "MaxCycles", "30",
                                        "Syring", "1", "SyringTemp", "85", "ManualSoil", "1", "DurationFactor", "10", "SiteName", "Test Site",
-                                       "DontWaterHoursStart_0", "22:00", "DontWaterHoursEnd_0", "06:00")
+                                       "DontWaterHoursStart_0", "22:00", "DontWaterHoursEnd_0", "06:00", "DontWaterHoursStart_1", "06:00", "DontWaterHoursEnd_1", "07:00")
             Assert.Equal("1", IniValue("DONTS", "DontDayOfWeek3"))
             Assert.True(GALVOLOR.RTData.rtbAreaDontDayofWeek(3))
             Assert.Equal(40, CInt(GALVOLOR.RTData.rtiDontWindMinutes))
@@ -121,8 +121,8 @@ Public Class SetupPagesTests
             Assert.Equal(85, CInt(GALVOLOR.RTData.rtiSyringTemp))
             Assert.True(GALVOLOR.RTData.rtbManualSoil)
             Assert.Equal(1.1F, GALVOLOR.RTData.rtnDurationFactor, 3)
-            ' 02:00 inside 22:00 to 06:00 leaves four hours of the window
-            Assert.Equal(240, GALVOLOR.Rain8Module.BetweenHours(Today.AddHours(2)))
+            ' 02:00 inside 22:00 to 06:00 leaves four hours of the window, and one of the window that follows it
+            Assert.Equal(300, GALVOLOR.Rain8Module.BetweenHours(Today.AddHours(2)))
             Assert.Contains("name ='DontDayOfWeek_3' checked", sPage)
         Finally
             RestoreIni(dKept)
