@@ -516,11 +516,11 @@ Module Rain8Module
     Public Function LastValidTimeSlot(ByVal iArea As Short) As Short
 
         LastValidTimeSlot = RTData.rtiAreaTimeSlot(iArea)
-        ' A slot whose start time is 1500, or any slot outside 0 to 23, falls back to slot 0.
-        If RTData.rtiAreaStartTime(iArea, LastValidTimeSlot) = 1500 Then
+        ' A slot outside 0 to 23, or a slot whose start time is 1500, falls back to slot 0.
+        If LastValidTimeSlot < 0 Or LastValidTimeSlot > 23 Then
             LastValidTimeSlot = 0
         End If
-        If LastValidTimeSlot < 0 Or LastValidTimeSlot > 23 Then
+        If RTData.rtiAreaStartTime(iArea, LastValidTimeSlot) = 1500 Then
             LastValidTimeSlot = 0
         End If
 
@@ -555,7 +555,8 @@ Module Rain8Module
 
             j = 0
             s = sTimeIn
-            ' PM adds 720 minutes after parsing, so "1:30PM" gives 90 + 720 = 810.
+            ' PM adds 720 minutes after parsing, so "1:30PM" gives 90 + 720 = 810; the 12 o'clock
+            ' hour is already past noon, so "12:30PM" gives 750.
             If InStr(1, s, "PM", CompareMethod.Text) > 0 Then
                 j = 720
                 s = Replace(s, "PM", "")
@@ -617,6 +618,7 @@ Module Rain8Module
                 MinutesInTime = -1
                 Exit Function
             End If
+            If i >= 720 Then j = 0
             MinutesInTime = i + j
 
         Catch ex As Exception

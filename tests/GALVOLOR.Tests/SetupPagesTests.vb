@@ -205,6 +205,9 @@ Public Class SetupPagesTests
             Assert.Equal("7:30", IniValue("AREA", "startTime10"))
             Assert.Equal(450, GALVOLOR.RTData.rtiAreaStartTime(0, 0))
             Assert.Contains("7:30", sPage)
+            ' half past twelve in the afternoon is 750 minutes, not past the day's end
+            Save("/program", "StartTime1_0", "12:30PM")
+            Assert.Equal(750, GALVOLOR.RTData.rtiAreaStartTime(0, 0))
         Finally
             RestoreIni(dKept)
         End Try
