@@ -264,7 +264,7 @@ Module LocalWeather
                                     Else
                                         'mm to in
                                         istep = 790
-                                        sValue = Math.Round(Database.ValNum(sValue) * 25.4, 2)
+                                        sValue = Math.Round(Database.ValNum(sValue) / 25.4, 2)
                                         istep = 800
                                     End If
                                     istep = 810
@@ -273,7 +273,7 @@ Module LocalWeather
                                     istep = 820
                                     If rtbMetricRain Then
                                         istep = 830
-                                        sValue = Math.Round(Database.ValNum(sValue) / 25.4, 2)
+                                        sValue = Math.Round(Database.ValNum(sValue) * 25.4, 2)
                                         istep = 840
                                     End If
                                     istep = 850
@@ -309,7 +309,7 @@ Module LocalWeather
                                     Else
                                         'mm to in
                                         istep = 980
-                                        sValue = Math.Round(Database.ValNum(sValue) * 25.4, 2)
+                                        sValue = Math.Round(Database.ValNum(sValue) / 25.4, 2)
                                         istep = 990
                                     End If
                                     istep = 1000
@@ -318,7 +318,7 @@ Module LocalWeather
                                     istep = 1010
                                     If rtbMetricRain Then
                                         istep = 1020
-                                        sValue = Math.Round(Database.ValNum(sValue) / 25.4, 2)
+                                        sValue = Math.Round(Database.ValNum(sValue) * 25.4, 2)
                                         istep = 1030
                                     End If
                                     istep = 1040
@@ -487,9 +487,14 @@ Module LocalWeather
                                     'Sum the last  records of file for last hour.
                                     sLastItem = SumLastHour(gCSVPath, oColumnCollection)
 
-                                    ' sFields stays Nothing on this path, so only fixed-column
-                                    ' parsing can read the summed line.
-                                    nColumnLast = sLastItem.Length
+                                    ' The summed line is read like the last record: split into
+                                    ' fields unless the file has fixed columns.
+                                    If Not gUseCSVFixedColumn Then
+                                        sFields = Split(sLastItem, gCSVDelimiter)
+                                        nColumnLast = sFields.Length - 1
+                                    Else
+                                        nColumnLast = sLastItem.Length
+                                    End If
 
                                 End If
 

@@ -504,9 +504,11 @@ Module WeatherASP
 660:
                 End If
 
-                ' Source 3 uses station slot 0 only. Other sources check slots 0 to 3.
+                ' Source 3 uses station slot 0 only, so slots 1 to 3 count as done. Other sources
+                ' check slots 0 to 3.
                 If rtsCurrentWeatherSource = "3" Then
                     counter = 0
+                    iWeather(3) = True : iWeather(4) = True : iWeather(5) = True
                 Else
                     counter = 3
                 End If

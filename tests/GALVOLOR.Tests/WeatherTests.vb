@@ -139,6 +139,10 @@ Public Class WeatherTests
         SaveSensorPage(New NameValueCollection From {{"CurrentWeatherSource", "3"}, {"WeatherSensorSource1", "0"}})
         oStandIn.SetWeather("Humidity", "47")
         Assert.True(Polled(Sub() GALVOLOR.WeatherAWS.GetAWS(0), Function() GALVOLOR.RTData.rtoHumiditySensor.Current = "47"))
+        ' the Weather page does not wait for the station slots that AWS-Zip leaves unused
+        Dim dAsked As Date = Now
+        oProgram.Post("/weather", New NameValueCollection From {{"feedbackshowing", "1"}})
+        Assert.InRange((Now - dAsked).TotalSeconds, 0, 15)
         ' The AWS-Zip page shows no station lists; a save of it keeps the stored stations.
         GALVOLOR.GlobalData.hs.SaveIniSetting("Homeseer Devices", "StationID0", "KAWS", "dalraTo.ini")
         SaveSensorPage(New NameValueCollection)
@@ -197,27 +201,37 @@ Public Class WeatherTests
 
     <Fact>
     Public Sub WeatherHawkStationReachesSensors()
-        SaveSensorPage(New NameValueCollection From {{"WeatherHawkIP", "127.0.0.1:" & oStandIn.Server.Port}, {"WeatherSensorSource1", "5"}, {"WeatherSensorSource3", "5"}, {"rtbMetricWind", "1"}})
+        SaveSensorPage(New NameValueCollection From {{"WeatherHawkIP", "127.0.0.1:" & oStandIn.Server.Port}, {"WeatherSensorSource1", "5"}, {"WeatherSensorSource3", "5"}, {"WeatherSensorSource2", "5"}, {"rtbMetricWind", "1"}, {"rtbMetricRain", "1"}})
         oStandIn.SetWeather("Humidity", "52")
         oStandIn.SetWeather("WindMph", "10")
+        oStandIn.SetWeather("ETTodayIn", "0.05")
         Try
             Assert.True(Polled(Sub() GALVOLOR.LocalWeather.GetWeatherHawk(), Function() GALVOLOR.RTData.rtoHumiditySensor.Current = "52"))
             Assert.Contains("(WH)", StatusText(71))
             ' the station's 10 mph is shown in km/h
             Assert.Equal("16", GALVOLOR.RTData.rtoWindSensor.Current)
+            ' and its 0.05 in of ET in mm
+            Assert.Equal("1.27", GALVOLOR.RTData.rtoETSensor.Current)
         Finally
-            SaveSensorPage(New NameValueCollection From {{"rtbMetricWind", "0"}})
+            SaveSensorPage(New NameValueCollection From {{"rtbMetricWind", "0"}, {"rtbMetricRain", "0"}, {"WeatherSensorSource2", "7"}})
         End Try
     End Sub
 
     <Fact>
     Public Sub CsvFileLastRecordReachesSensors()
         Dim sCsv As String = Path.Combine(oProgram.DataPath, "Data", "weather.csv")
-        File.WriteAllText(sCsv, "Date,Time,Wind" & vbCrLf & "2024-05-01,10:00,4" & vbCrLf & "2024-05-01,10:05,9" & vbCrLf)
-        SaveSensorPage(New NameValueCollection From {{"CSVPath", sCsv}, {"usecsvlastrecord", "1"}, {"CSVDelimiter", ","}, {"WeatherSensorSource3", "6"}, {"WindDC", "3"}})
-        GALVOLOR.LocalWeather.GetCSVWeather2()
-        Assert.Equal("9", GALVOLOR.RTData.rtoWindSensor.Current)
-        Assert.Contains("(csv)", StatusText(67))
+        File.WriteAllText(sCsv, "Date,Time,Wind,Rain" & vbCrLf & "2024-05-01,10:00,4,0.1" & vbCrLf & "2024-05-01,10:05,9,0.25" & vbCrLf)
+        SaveSensorPage(New NameValueCollection From {{"CSVPath", sCsv}, {"usecsvlastrecord", "1"}, {"CSVDelimiter", ","}, {"WeatherSensorSource3", "6"}, {"WindDC", "3"},
+                                                     {"WeatherSensorSource4", "6"}, {"RainDC", "4"}, {"WeatherSensorInterval4", "4"}})
+        Try
+            GALVOLOR.LocalWeather.GetCSVWeather2()
+            Assert.Equal("9", GALVOLOR.RTData.rtoWindSensor.Current)
+            Assert.Contains("(csv)", StatusText(67))
+            ' an incremental rain column is read from the delimited line too
+            Assert.Equal("0.25", GALVOLOR.RTData.rtoRainSensor.Current)
+        Finally
+            SaveSensorPage(New NameValueCollection From {{"WeatherSensorSource4", "0"}, {"WeatherSensorInterval4", "1"}})
+        End Try
     End Sub
 
     <Fact>
