@@ -453,9 +453,12 @@ Module AccuWeather
                                 ' Example: 0.5 in gives 12.7, which rounds to 13 mm.
                                 xmlCurrentRain = CStr(Math.Round(xmlCurrentRain * 25.4))
 
-                            ElseIf Not bRainF And Not rtbMetricRain Then 'M=>I
-                                ' Rounds to whole inches, so 12.7 mm or less gives 0.
-                                xmlCurrentRain = CStr(Math.Round(xmlCurrentRain / 25.4))
+                            ElseIf Not bRainF And Not rtbMetricRain Then 'cm=>I
+                                ' Example: 1.27 cm gives 0.5 in.
+                                xmlCurrentRain = CStr(Math.Round(xmlCurrentRain / 2.54, 2))
+
+                            ElseIf Not bRainF And rtbMetricRain Then 'cm=>M
+                                xmlCurrentRain = CStr(Math.Round(xmlCurrentRain * 10))
 
                             End If
 

@@ -342,8 +342,7 @@ Public Class WebServicesServer
 
     ''' <summary>AccuWeather forecastfox XML in F, MPH and IN, whatever metric= asks: the program
     ''' reads the units block, and these are the units it converts right for every field (it takes
-    ''' a speed other than m/s as mph and rain other than cm as inches, and its m/s and cm branches
-    ''' divide where they should multiply).</summary>
+    ''' a speed other than m/s as mph and rain other than cm as inches).</summary>
     Private Function AccuWeather(ByVal d As Dictionary(Of String, String), ByVal sLocation As String) As String
         Dim aHigh() As String = Days(d, "HighF"), aLow() As String = Days(d, "LowF")
         Dim aPop() As String = Days(d, "PopPercent"), aCond() As String = Days(d, "Conditions")
