@@ -296,8 +296,7 @@ Partial Module Database
                 fString.Dispose()
             End Using
             ' An aggregate query always returns one row. If no samples match, Avg is null, and the
-            ' value read then comes from IntegerNotNull's default of 0 rather than the preloaded
-            ' one.
+            ' preloaded value is kept as IntegerNotNull's default.
             If UseSQLite Then
                 Using cnT As New SqliteConnection
                     Using cmd As New SqliteCommand(sSQL, cnT)
@@ -305,9 +304,9 @@ Partial Module Database
                         cnT.Open()
                         Using rs As SqliteDataReader = cmd.ExecuteReader
                             Do While rs.Read
-                                rVal(0) = IntegerNotNull(rs, "AyT", 0) / 100
-                                rVal(1) = IntegerNotNull(rs, "AyH", 0) / 100
-                                rVal(2) = IntegerNotNull(rs, "AyW", 0) / 100
+                                rVal(0) = IntegerNotNull(rs, "AyT", CInt(rVal(0) * 100)) / 100
+                                rVal(1) = IntegerNotNull(rs, "AyH", CInt(rVal(1) * 100)) / 100
+                                rVal(2) = IntegerNotNull(rs, "AyW", CInt(rVal(2) * 100)) / 100
                                 ' Only the first row is read.
                                 Exit Do
                             Loop
@@ -321,9 +320,9 @@ Partial Module Database
                         cnT.Open()
                         Using rs As SqlDataReader = cmd.ExecuteReader
                             Do While rs.Read
-                                rVal(0) = IntegerNotNull(rs, "AyT", 0) / 100
-                                rVal(1) = IntegerNotNull(rs, "AyH", 0) / 100
-                                rVal(2) = IntegerNotNull(rs, "AyW", 0) / 100
+                                rVal(0) = IntegerNotNull(rs, "AyT", CInt(rVal(0) * 100)) / 100
+                                rVal(1) = IntegerNotNull(rs, "AyH", CInt(rVal(1) * 100)) / 100
+                                rVal(2) = IntegerNotNull(rs, "AyW", CInt(rVal(2) * 100)) / 100
                                 Exit Do
                             Loop
                         End Using
@@ -336,9 +335,9 @@ Partial Module Database
                         cnT.Open()
                         Using rs As MySqlDataReader = cmd.ExecuteReader
                             Do While rs.Read
-                                rVal(0) = IntegerNotNull(rs, "AyT", 0) / 100
-                                rVal(1) = IntegerNotNull(rs, "AyH", 0) / 100
-                                rVal(2) = IntegerNotNull(rs, "AyW", 0) / 100
+                                rVal(0) = IntegerNotNull(rs, "AyT", CInt(rVal(0) * 100)) / 100
+                                rVal(1) = IntegerNotNull(rs, "AyH", CInt(rVal(1) * 100)) / 100
+                                rVal(2) = IntegerNotNull(rs, "AyW", CInt(rVal(2) * 100)) / 100
                                 Exit Do
                             Loop
                         End Using
@@ -351,9 +350,9 @@ Partial Module Database
                         cnT.Open()
                         Using rs As OleDbDataReader = cmd.ExecuteReader
                             Do While rs.Read
-                                rVal(0) = IntegerNotNull(rs, "AyT", 0) / 100
-                                rVal(1) = IntegerNotNull(rs, "AyH", 0) / 100
-                                rVal(2) = IntegerNotNull(rs, "AyW", 0) / 100
+                                rVal(0) = IntegerNotNull(rs, "AyT", CInt(rVal(0) * 100)) / 100
+                                rVal(1) = IntegerNotNull(rs, "AyH", CInt(rVal(1) * 100)) / 100
+                                rVal(2) = IntegerNotNull(rs, "AyW", CInt(rVal(2) * 100)) / 100
                                 Exit Do
                             Loop
                         End Using
