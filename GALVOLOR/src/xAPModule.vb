@@ -808,7 +808,7 @@ Public Sub ReadMessage(ByVal sMessage As String)
                                 iProfileItem = 3630
                             Else
                                 iProfileItem = 3640
-                                sCommand = CStr(sCommand = oMsg.GetItem("output.state", "State")) 'turn into boolean
+                                sCommand = oMsg.GetItem("output.state", "State")
                                 iProfileItem = 3650
                                 If sCommand <> "Unknown" Then
                                     iProfileItem = 3660
@@ -1083,7 +1083,7 @@ Private Sub UpdateBSCInfo(ByVal sSource As String, ByVal sState As String, ByVal
 
     Try
         iProfileItem = 20
-        If IsReference(rtoBSCDeviceDictionary.Item(sSource)) Then   'is a collection of epa sensors
+        If TypeOf rtoBSCDeviceDictionary.Item(sSource).Item(1) Is Sensor Then   'is a collection of epa sensors
             iProfileItem = 30
             oColl = CType(rtoBSCDeviceDictionary.Item(sSource), Collection)
             iProfileItem = 40
@@ -1123,7 +1123,7 @@ Private Sub UpdateBSCInfo(ByVal sSource As String, ByVal sState As String, ByVal
                         iProfileItem = 290
                         FormatHTML(.index, sTemp & sNewText, False)
                         iProfileItem = 300
-                        UpdateSensorReading(.Field, CStr(CInt(sTemp) * 100))
+                        UpdateSensorReading(.Field, CStr(CInt(Val(sTemp) * 100)))
                         iProfileItem = 310
                     End If
                     iProfileItem = 320

@@ -83,6 +83,17 @@ Public Class XapTests
         Send("xAPBSC.cmd", sDevice, "output.state.1", "ID=*", "State=off")
         WaitFor(Function(m) m.Contains("source=" & sDevice & vbLf) AndAlso m.Contains("State=OFF"))
         Assert.False(GALVOLOR.RTData.rtbZoneManualEnable(0))
+
+        ' an event of the xAP "don't virtualize" device switches the device it stands for
+        Ini("dalraTo.ini", "DONTS", "DontVirtualDevice", "test.dont." & sHost & ":switch")
+        GALVOLOR.Common.InitHW2(0)
+        Dim sDont As String = GALVOLOR.RTData.rtsHouseCode & "86"
+        SendFrom("test.dont." & sHost & ":switch", "FF.7779:01", "xAPBSC.event", "input.state.1", "State=on")
+        Dim dEnd As Date = Now.AddSeconds(5)
+        Do While Not GALVOLOR.GlobalData.hs.isOn(sDont) AndAlso Now < dEnd
+            Threading.Thread.Sleep(50)
+        Loop
+        Assert.True(GALVOLOR.GlobalData.hs.isOn(sDont))
     End Sub
 
     <Fact>
@@ -104,7 +115,14 @@ Public Class XapTests
 
         oProgram.Post("/status", New Specialized.NameValueCollection From {{"clientinput", "V" & Asc("R") & "1"}, {"clientvalue", "OFF"}, {"complete", "1"}})
         WaitFor(Function(m) m.Contains("target=test.rain8." & sHost & ":>" & vbLf) AndAlso m.Contains("State=off"))
-        SendFrom("test.rain8." & sHost & ":valve.1", "FF.7778:01", "xAPBSC.event", "output.state.1", "State=off")
+        ' an event with only the plain output.state section answers the command too
+        SendFrom("test.rain8." & sHost & ":valve.1", "FF.7778:01", "xAPBSC.event", "output.state", "State=off")
+        dEnd = Now.AddSeconds(5)
+        Do While GALVOLOR.GlobalData.Rain8NetXapResponseDictionary.ContainsKey("01") AndAlso Now < dEnd
+            Threading.Thread.Sleep(50)
+        Loop
+        Assert.False(GALVOLOR.GlobalData.Rain8NetXapResponseDictionary.ContainsKey("01"))
+        Assert.False(GALVOLOR.GlobalData.hs.isOn("R1"))
     End Sub
 
     <Fact>
@@ -122,6 +140,23 @@ Public Class XapTests
         Loop
         Assert.Equal(sExpected, GALVOLOR.RTData.rtoTemperatureSensor.Current)
         Assert.Contains("KTEST", GALVOLOR.GlobalData.hs.DeviceString(GALVOLOR.RTData.rtsHouseCode & "69"))
+
+        ' a BSC sensor's fractional reading is logged in hundredths (the Professional edition logs)
+        If GALVOLOR.RTData.rtiVersion <> 2 Then oProgram.Post("/interview", New Specialized.NameValueCollection From {{"Interview", "Version Configuration"}, {"Version", "2"}})
+        Ini("dalraTo.ini", "Homeseer Devices", "WeatherSensorSource1", "3")
+        Ini("dalraTo.ini", "Homeseer Devices", "HumidityDC", "test.sensor." & sHost & ":humidity")
+        GALVOLOR.ASPInit.ASPIniSync()
+        SendFrom("test.sensor." & sHost & ":humidity", "FF.7780:01", "xAPBSC.event", "input.state.1", "State=on", "Text=47.5")
+        dEnd = Now.AddSeconds(5)
+        Do While GALVOLOR.RTData.rtoHumiditySensor.Current <> "47.5" AndAlso Now < dEnd
+            Threading.Thread.Sleep(50)
+        Loop
+        Using cn As New Mono.Data.Sqlite.SqliteConnection("Data Source=" & GALVOLOR.GlobalData.gTemperatureDatabase)
+            cn.Open()
+            Using cmd As New Mono.Data.Sqlite.SqliteCommand("SELECT Humidity FROM Sensors ORDER BY ID DESC LIMIT 1", cn)
+                Assert.Equal(4750, CInt(cmd.ExecuteScalar()))
+            End Using
+        End Using
     End Sub
 
     <Fact>
