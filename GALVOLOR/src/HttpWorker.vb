@@ -395,7 +395,7 @@ Public Class HttpWorker
     End Function
 
     ' sets the status code 200 (OK) and passes the default resoures back
-    Private Sub SendString(ByVal Context As HttpListenerContext, ByRef sText As String)
+    Private Sub SendString(ByVal Context As HttpListenerContext, ByRef sText As String, Optional ByVal sContentType As String = "text/html")
         Try
             Dim encoding As New UTF8Encoding
             Dim b As Byte() = encoding.GetBytes(sText)
@@ -406,7 +406,7 @@ Public Class HttpWorker
             Dim response As HttpListenerResponse = Context.Response
 
             iStep = 910
-            response.ContentType = "text/html"
+            response.ContentType = sContentType
             iStep = 1010
             response.ContentLength64 = b.Length
             iStep = 1110
@@ -453,7 +453,7 @@ Public Class HttpWorker
                 Dim fs As New System.IO.FileStream(strFile, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
                 Using fs
                     Using s As New StreamReader(fs)
-                        SendString(Context, s.ReadToEnd)
+                        SendString(Context, s.ReadToEnd, System.Web.MimeMapping.GetMimeMapping(strFile))
                         s.Close()
                         s.Dispose()
                     End Using

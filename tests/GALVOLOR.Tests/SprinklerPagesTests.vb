@@ -219,6 +219,11 @@ Public Class SprinklerPagesTests
     Public Sub ErrorAndHelpPagesShowTheirTexts()
         Assert.Contains("Timeout when reading EPROM", oProgram.GetPage("/error?Number=3"))
         Assert.Contains("Getting started", oProgram.GetPage("/help"))
+        ' the pages' style sheet goes out as one
+        Using oClient As New Net.WebClient()
+            oClient.DownloadString("http://localhost:" & oProgram.Port & "/dalraTo/StyleNoBody.css")
+            Assert.Equal("text/css", oClient.ResponseHeaders("Content-Type"))
+        End Using
     End Sub
 
     ''' <summary>
