@@ -232,16 +232,16 @@ Friend Class Rain8UPB
 
             If bInterface Then
 
-                If GlobalData.gRain8UPBDriver = 0 Then
+                ' The timers are created on the first open only, for every driver. Both start
+                ' stopped, so Rain8UPBSend sees an idle link.
+                If UPBReceiveTimer Is Nothing Then
+                    UPBReceiveTimer = New System.Timers.Timer
+                    UPBReceiveTimer.Stop()
+                    Rain8UPBSendTimer = New System.Timers.Timer
+                    Rain8UPBSendTimer.Stop()
+                End If
 
-                    ' The timers are created on the first open only. Both start stopped, so
-                    ' Rain8UPBSend sees an idle link.
-                    If UPBReceiveTimer Is Nothing Then
-                        UPBReceiveTimer = New System.Timers.Timer
-                        UPBReceiveTimer.Stop()
-                        Rain8UPBSendTimer = New System.Timers.Timer
-                        Rain8UPBSendTimer.Stop()
-                    End If
+                If GlobalData.gRain8UPBDriver = 0 Then
 
                     If GlobalData.gTCPPortUPB Then
                         OpenRain8UPBPort = OpenRain8UPB_Socket(GlobalData.gRain8UPBIP & ":" & GlobalData.gRain8UPBPort)
@@ -867,7 +867,7 @@ Friend Class Rain8UPB
 
             End If
 
-            For Each oDevice As KeyValuePair(Of String, Rain8Device) In GlobalData.Rain8DeviceDictionary
+            For Each oDevice As KeyValuePair(Of String, Rain8Device) In GlobalData.Rain8UnitDictionary
                 If oDevice.Key.Substring(0, 3) = RTData.rtsModuleType(5) Then
 
                     uDevice = oDevice.Value
@@ -1211,9 +1211,10 @@ Friend Class Rain8UPB
 
             GlobalData.gPollingAddress = GlobalData.gPollingAddress + 1
 
-            If (GlobalData.gPollingAddress < 256) And Not GlobalData.gAbortPoll Then
+            If (GlobalData.gPollingAddress < 32) And Not GlobalData.gAbortPoll Then
                 ' Polls valve 1 of the next unit, so address 1 gives ID 1 * 8 + 1 = 9, which is
-                ' unit 2. Polling stops at address 256 or on gAbortPoll.
+                ' unit 2. Polling stops at address 32, past which the ID no longer fits in one
+                ' byte, or on gAbortPoll.
                 Rain8UPBSend(CommandUPB(((GlobalData.gPollingAddress) * 8) + 1, UPB_ACTION_STATUS), "", "")
 
             Else
@@ -1927,6 +1928,13 @@ Friend Class Rain8UPB
             Dim oNetworkStream As NetworkStream = CType(ar.AsyncState, NetworkStream)
 
             Dim iRead As Integer = oNetworkStream.EndRead(ar)
+            ' 0 means the remote side closed the connection: the socket is dropped and opened
+            ' again, as W800ReadWorker does.
+            If iRead = 0 Then
+                CloseRain8UPBPort()
+                OpenRain8UPBPort()
+                Exit Sub
+            End If
 
 
             ' messages may be fragmented
@@ -1953,6 +1961,12 @@ Friend Class Rain8UPB
     Private Sub UPBConnectWorker(ByVal ar As IAsyncResult)
 
         Rain8UPBConnectTimer.Stop()
+
+        Try
+            CType(ar.AsyncState, Net.Sockets.TcpClient).EndConnect(ar)
+        Catch ex As Exception
+            Exit Sub
+        End Try
 
         GlobalData.gRain8UPBPortOpened = True
 

@@ -223,6 +223,12 @@ Public Class WateringEngineTests
         WaitFor(Function() Val(GALVOLOR.RTData.rtoAreaWaterSensor(0).Current) > 0, 40)
         Assert.Equal({"14:08000101FF226471", "14:07000101FF30C8", "14:070001C8FF3001"}, oModule.Packets().FindAll(Function(s) s.StartsWith("14:")).ToArray())
         Assert.Equal(2, GALVOLOR.GlobalData.hs.DeviceStatus("R1"))
+        ' the status round queues a request for each UPB valve
+        SyncLock GALVOLOR.GlobalData.Rain8UPBSendCollection
+            GALVOLOR.RTData.oRain8UPBClass.RequestRain8UPBStatus()
+            Assert.Equal(8, GALVOLOR.GlobalData.Rain8UPBSendCollection.Count)
+            GALVOLOR.GlobalData.Rain8UPBSendCollection.Clear()
+        End SyncLock
 
         Engine.StopNow()
         GALVOLOR.StatusASP.ResumeNow()
