@@ -529,8 +529,9 @@ Friend Class W800
 
         With RTData.oCommAndTimer
             If gConnectCountW800 < 6 And Not W800Winsock.Connected() Then
-                ' Close 
+                ' Close; a closed client cannot connect again, so a new one is made
                 W800Winsock.Close()
+                W800Winsock = New System.Net.Sockets.TcpClient
                 ' Reopen 
                 W800Winsock.Connect(GlobalData.gW800IP, CInt(sW800Port))
             Else
