@@ -422,7 +422,7 @@
     End Function
     ''' <summary>
     ''' Shifts Current into Previous and reloads it from the source device; type 23 with an interval
-    ''' set returns cumulative minus the reading.
+    ''' set returns the reading minus cumulative.
     ''' </summary>
     Public Function CurrentDC() As String
 
@@ -430,7 +430,7 @@
         sPrevious = sCurrent
         If iFunctionType = 23 Then
             If iInterval <> 0 Then
-                sCurrent = CStr(nCumulative - ValNum(Replace(StripHTML(hs.DeviceString(sSourceDC)), ",", ".")))
+                sCurrent = CStr(ValNum(Replace(StripHTML(hs.DeviceString(sSourceDC)), ",", ".")) - nCumulative)
             Else
                 sCurrent = CStr(ValNum(Replace(StripHTML(hs.DeviceString(sSourceDC)), ",", ".")))
             End If
