@@ -89,10 +89,7 @@ Public Class XapTests
         GALVOLOR.Common.InitHW2(0)
         Dim sDont As String = GALVOLOR.RTData.rtsHouseCode & "86"
         SendFrom("test.dont." & sHost & ":switch", "FF.7779:01", "xAPBSC.event", "input.state.1", "State=on")
-        Dim dEnd As Date = Now.AddSeconds(5)
-        Do While Not GALVOLOR.GlobalData.hs.isOn(sDont) AndAlso Now < dEnd
-            Threading.Thread.Sleep(50)
-        Loop
+        WaitUntil(Function() GALVOLOR.GlobalData.hs.isOn(sDont))
         Assert.True(GALVOLOR.GlobalData.hs.isOn(sDont))
     End Sub
 
@@ -106,10 +103,7 @@ Public Class XapTests
         Assert.True(GALVOLOR.GlobalData.Rain8NetXapResponseDictionary.ContainsKey("01"))
 
         SendFrom("test.rain8." & sHost & ":valve.1", "FF.7778:01", "xAPBSC.event", "output.state.1", "State=on")
-        Dim dEnd As Date = Now.AddSeconds(5)
-        Do While GALVOLOR.GlobalData.Rain8NetXapResponseDictionary.ContainsKey("01") AndAlso Now < dEnd
-            Threading.Thread.Sleep(50)
-        Loop
+        WaitUntil(Function() Not GALVOLOR.GlobalData.Rain8NetXapResponseDictionary.ContainsKey("01"))
         Assert.False(GALVOLOR.GlobalData.Rain8NetXapResponseDictionary.ContainsKey("01"))
         Assert.True(GALVOLOR.GlobalData.hs.isOn("R1"))
 
@@ -117,10 +111,7 @@ Public Class XapTests
         WaitFor(Function(m) m.Contains("target=test.rain8." & sHost & ":>" & vbLf) AndAlso m.Contains("State=off"))
         ' an event with only the plain output.state section answers the command too
         SendFrom("test.rain8." & sHost & ":valve.1", "FF.7778:01", "xAPBSC.event", "output.state", "State=off")
-        dEnd = Now.AddSeconds(5)
-        Do While GALVOLOR.GlobalData.Rain8NetXapResponseDictionary.ContainsKey("01") AndAlso Now < dEnd
-            Threading.Thread.Sleep(50)
-        Loop
+        WaitUntil(Function() Not GALVOLOR.GlobalData.Rain8NetXapResponseDictionary.ContainsKey("01"))
         Assert.False(GALVOLOR.GlobalData.Rain8NetXapResponseDictionary.ContainsKey("01"))
         Assert.False(GALVOLOR.GlobalData.hs.isOn("R1"))
     End Sub
@@ -134,10 +125,7 @@ Public Class XapTests
         Dim sExpected As String = If(GALVOLOR.RTData.rtbMetricTemp, "21.5", "70.7")
 
         Send("weather.report", "", "weather.report", "Station=KTEST", "TempF=70.7", "TempC=21.5")
-        Dim dEnd As Date = Now.AddSeconds(5)
-        Do While GALVOLOR.RTData.rtoTemperatureSensor.Current <> sExpected AndAlso Now < dEnd
-            Threading.Thread.Sleep(50)
-        Loop
+        WaitUntil(Function() GALVOLOR.RTData.rtoTemperatureSensor.Current = sExpected)
         Assert.Equal(sExpected, GALVOLOR.RTData.rtoTemperatureSensor.Current)
         Assert.Contains("KTEST", GALVOLOR.GlobalData.hs.DeviceString(GALVOLOR.RTData.rtsHouseCode & "69"))
 
@@ -147,10 +135,7 @@ Public Class XapTests
         Ini("dalraTo.ini", "Homeseer Devices", "HumidityDC", "test.sensor." & sHost & ":humidity")
         GALVOLOR.ASPInit.ASPIniSync()
         SendFrom("test.sensor." & sHost & ":humidity", "FF.7780:01", "xAPBSC.event", "input.state.1", "State=on", "Text=47.5")
-        dEnd = Now.AddSeconds(5)
-        Do While GALVOLOR.RTData.rtoHumiditySensor.Current <> "47.5" AndAlso Now < dEnd
-            Threading.Thread.Sleep(50)
-        Loop
+        WaitUntil(Function() GALVOLOR.RTData.rtoHumiditySensor.Current = "47.5")
         Using cn As New Mono.Data.Sqlite.SqliteConnection("Data Source=" & GALVOLOR.GlobalData.gTemperatureDatabase)
             cn.Open()
             Using cmd As New Mono.Data.Sqlite.SqliteCommand("SELECT Humidity FROM Sensors ORDER BY ID DESC LIMIT 1", cn)
@@ -187,10 +172,7 @@ Public Class XapTests
         ' the partner reports Active too: this instance goes to standby
         SendFrom(sPartner, "FF.0009:0000", "Homeseer.Role", "Role.Notification", "Role=Irrigation Active")
         SendFrom(sPartner, "FF.0009:0000", "Homeseer.Role", "Role.Notification", "Role=Irrigation Active")
-        Dim dEnd As Date = Now.AddSeconds(5)
-        Do While GALVOLOR.GlobalData.gMaster AndAlso Now < dEnd
-            Threading.Thread.Sleep(50)
-        Loop
+        WaitUntil(Function() Not GALVOLOR.GlobalData.gMaster)
         Assert.False(GALVOLOR.GlobalData.gMaster)
         For i As Integer = 1 To 5
             GALVOLOR.Sprinklers.NotifyBackup()
@@ -304,10 +286,7 @@ Public Class XapTests
             Panel(oStream, "d5=1")
             Assert.Contains("s28=Run Area 1", PanelReads(oStream, "s28="))
             Panel(oStream, "d28=1")
-            Dim dEnd As Date = Now.AddSeconds(5)
-            Do While Not GALVOLOR.RTData.rtbZoneManualEnable(0) AndAlso Now < dEnd
-                Threading.Thread.Sleep(50)
-            Loop
+            WaitUntil(Function() GALVOLOR.RTData.rtbZoneManualEnable(0))
             Assert.True(GALVOLOR.RTData.rtbZoneManualEnable(0))
             oProgram.Post("/status", New Specialized.NameValueCollection From {{"clientinput", "V" & Asc("R") & "1"}, {"clientvalue", "OFF"}, {"complete", "1"}})
         End Using
@@ -394,6 +373,14 @@ Public Class XapTests
     Private Sub SendFrom(ByVal sSource As String, ByVal sUID As String, ByVal sClass As String, ByVal sSection As String, ByVal ParamArray asItems() As String)
         SendRaw("xap-header" & vbLf & "{" & vbLf & "v=13" & vbLf & "hop=1" & vbLf & "uid=" & sUID & vbLf & "class=" & sClass & vbLf &
                 "source=" & sSource & vbLf & "}" & vbLf & sSection & vbLf & "{" & vbLf & String.Join(vbLf, asItems) & vbLf & "}" & vbLf)
+    End Sub
+
+    ''' <summary>Waits up to 5 s for bDone.</summary>
+    Private Shared Sub WaitUntil(ByVal bDone As Func(Of Boolean))
+        Dim dEnd As Date = Now.AddSeconds(5)
+        Do While Not bDone() AndAlso Now < dEnd
+            Threading.Thread.Sleep(50)
+        Loop
     End Sub
 
     ''' <summary>The first message relayed to this test that fits, or Nothing (or a failure) on time-out.</summary>
