@@ -224,10 +224,18 @@ Public Class WateringEngineTests
         Assert.Equal({"14:08000101FF226471", "14:07000101FF30C8", "14:070001C8FF3001"}, oModule.Packets().FindAll(Function(s) s.StartsWith("14:")).ToArray())
         Assert.Equal(2, GALVOLOR.GlobalData.hs.DeviceStatus("R1"))
         ' the status round queues a request for each UPB valve
+        ' (beside whatever the valve run still has queued; cleared after, as its answers would
+        ' reach the next test's valves of the same names)
         SyncLock GALVOLOR.GlobalData.Rain8UPBSendCollection
-            GALVOLOR.RTData.oRain8UPBClass.RequestRain8UPBStatus()
-            Assert.Equal(8, GALVOLOR.GlobalData.Rain8UPBSendCollection.Count)
-            GALVOLOR.GlobalData.Rain8UPBSendCollection.Clear()
+            Try
+                GALVOLOR.RTData.oRain8UPBClass.RequestRain8UPBStatus()
+                Dim aQueued() As String = GALVOLOR.GlobalData.Rain8UPBSendCollection.Select(Function(q) q.DC).ToArray()
+                For i As Integer = 1 To 8
+                    Assert.Contains("R" & i, aQueued)
+                Next
+            Finally
+                GALVOLOR.GlobalData.Rain8UPBSendCollection.Clear()
+            End Try
         End SyncLock
 
         Engine.StopNow()
