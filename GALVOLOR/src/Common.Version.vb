@@ -315,6 +315,11 @@ Partial Module Common
 		End Try
 	End Function
 
+	''' <summary>The placeholder that a password field shows for a stored password, or empty when none is stored.</summary>
+	Public Function KeptPassword(ByVal sStored As String) As String
+		Return If(Replace(sStored, Chr(34), "") = "", "", KEPT_PASSWORD)
+	End Function
+
 	Public Sub CheckLicensedVersion()
 		Try
 			Dim item, oInterfaces As Object

@@ -1613,7 +1613,7 @@ Module OtherASP
                     'Changes for v2.0.0.111 end
 320:                fs.Add("</tr><tr>")
 330:                fs.Add(FormatCell("Account Username<br><input type='text' size='45' value='" & Replace(hs.GetIniSetting("Homeseer Devices", "Username", "", "dalraTo.ini"), Chr(34), "") & "' name='Username'>", TABLEROWODD, "4", "left")) ' Changes for v2.2.0.38
-340:                fs.Add(FormatCell("Account Password<br><input type='password' size='15' value='" & IIf(Replace(hs.GetIniSetting("Homeseer Devices", "Password", "", "dalraTo.ini"), Chr(34), "") = "", "", KEPT_PASSWORD) & "' name='Password'>", TABLEROWODD, "2", "center"))
+340:                fs.Add(FormatCell("Account Password<br><input type='password' size='15' value='" & KeptPassword(hs.GetIniSetting("Homeseer Devices", "Password", "", "dalraTo.ini")) & "' name='Password'>", TABLEROWODD, "2", "center"))
 350:                fs.Add("</tr><tr>")
 360:                fs.Add(FormatCell("POP Server<br><input type='text' size='45' value='" & Replace(hs.GetIniSetting("Homeseer Devices", "POPServer", "", "dalraTo.ini"), Chr(34), "") & "' name='POPServer'>", TABLEROWODD, "4", "Left")) ' Changes for v2.2.0.22
 370:                If hs.GetIniSetting("Homeseer Devices", "POPLogin", "", "dalraTo.ini") <> "" Then 'Changes for v2.2.0.6 begin
@@ -1653,7 +1653,7 @@ Module OtherASP
 70:             .Add(FormatCell("Login Username and Password for Internet (WAN) Access", TABLEHEADER, "6", "Center")) ' Changes for v2.0.0.39
 80:             .Add("</tr><tr>")
 90:             .Add(FormatCell("Login Username&nbsp;<input type='text' size='15' value='" & Replace(hs.GetIniSetting("Homeseer Devices", "LoginUsername", "", "dalraTo.ini"), Chr(34), "") & "' name='LoginUsername'>", TABLEROWODD, "4", "left")) ' Changes for v2.2.0.38 begin
-100:            .Add(FormatCell("Login Password&nbsp;<input type='password' size='15' value='" & IIf(Replace(hs.GetIniSetting("Homeseer Devices", "LoginPassword", "", "dalraTo.ini"), Chr(34), "") = "", "", KEPT_PASSWORD) & "' name='LoginPassword'>", TABLEROWODD, "2", "center")) ' Changes for v2.2.0.38 end
+100:            .Add(FormatCell("Login Password&nbsp;<input type='password' size='15' value='" & KeptPassword(hs.GetIniSetting("Homeseer Devices", "LoginPassword", "", "dalraTo.ini")) & "' name='LoginPassword'>", TABLEROWODD, "2", "center")) ' Changes for v2.2.0.38 end
 81:             .Add("</tr><tr>")
                 ' Changes for v2.2.0.19 begin
 101:            .Add(FormatCell("A change in username or password settings requires dalraTo restart before it becomes effective", TABLEROWODD, "6", "center")) ' Changes for v2.2.0.38

@@ -231,7 +231,7 @@ Partial Module Rain8ASP
                     nSub = 2120
                 Next x
                 nSub = 13
-                fs.Add("<input type='hidden' name= 'EtherPassword' value='" & IIf(Replace(hs.GetIniSetting("RAIN8SETUP", "EtherPassword", CryptVBS("pw", "Ether"), "dalraTo.ini"), """", "") = "", "", KEPT_PASSWORD) & "'>")
+                fs.Add("<input type='hidden' name= 'EtherPassword' value='" & KeptPassword(hs.GetIniSetting("RAIN8SETUP", "EtherPassword", CryptVBS("pw", "Ether"), "dalraTo.ini")) & "'>")
                 nSub = 12
                 nSub = 10
                 fs.Add("<input type='hidden' name= 'EtherRainModules' value='" & hs.GetIniSetting("RAIN8SETUP", "EtherRainModules", "", "dalraTo.ini") & "'>")
@@ -324,8 +324,8 @@ Partial Module Rain8ASP
                     .Add(FormatCell("<input type='radio' name='etherrainbyip' value='0'" & sCheckByName & ">&nbsp;Identify by Module Name" &
                                "&nbsp;&nbsp;&nbsp;&nbsp;&nbsp;<input type='radio' name='etherrainbyip' value='1'" & sCheckByIP & ">&nbsp;Identify by Static IP", TABLEROWODD, "2", "Center"))
                     .Add("</tr><tr>")
-                    .Add(FormatCell("Password&nbsp;<input type='password' size='6' name='EtherPassword' value='" & IIf(Replace(hs.GetIniSetting("RAIN8SETUP", "EtherPassword", _
-                    CryptVBS("pw", "Ether"), "dalraTo.ini"), """", "") = "", "", KEPT_PASSWORD) & "'>", TABLEROWODD, "1", "Center"))
+                    .Add(FormatCell("Password&nbsp;<input type='password' size='6' name='EtherPassword' value='" & KeptPassword(hs.GetIniSetting("RAIN8SETUP", "EtherPassword", _
+                    CryptVBS("pw", "Ether"), "dalraTo.ini")) & "'>", TABLEROWODD, "1", "Center"))
 
                     nSub = 540
                     If Not bForInterview Then
