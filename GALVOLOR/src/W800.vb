@@ -438,9 +438,8 @@ Friend Class W800
 
                 W800ConnectTimer = New System.Timers.Timer
                 W800Winsock = New System.Net.Sockets.TcpClient
-            End If
-            ' A client that is closed or failed to connect cannot connect again, so a new one is made.
-            If W800Winsock.Client Is Nothing OrElse Not W800Winsock.Connected Then
+            ElseIf W800Winsock.Client Is Nothing OrElse Not W800Winsock.Connected Then
+                ' A client that is closed or failed to connect cannot connect again, so a new one is made.
                 W800Winsock.Close()
                 W800Winsock = New System.Net.Sockets.TcpClient
             End If
